@@ -821,7 +821,7 @@ Public Class C_Relog
     ''' a major without a table gives "Unknown". The names returned here are what is stored as
     ''' WorkCode and LogName, and what the pass filter matches.
     ''' </summary>
-    Private Function ProcessMinorType(dwMajor As String, dwMinor As String) As String
+    Friend Function ProcessMinorType(dwMajor As String, dwMinor As String) As String
         Dim strMinorType As String = Nothing
 
         Dim major As Integer = 0
@@ -850,7 +850,7 @@ Public Class C_Relog
         Return strMinorType
     End Function
 
-    Private Function AlarmMinorTypeMap(dwMinor As Integer) As String
+    Friend Function AlarmMinorTypeMap(dwMinor As Integer) As String
         Dim strMinorType As String = Nothing
         Select Case dwMinor
             Case &H400
@@ -977,7 +977,7 @@ Public Class C_Relog
         Return strMinorType
     End Function
 
-    Private Function ExceptionMinorTypeMap(dwMinor As Integer) As String
+    Friend Function ExceptionMinorTypeMap(dwMinor As Integer) As String
         Dim strMinorType As String = Nothing
         Select Case dwMinor
             Case &H27
@@ -1171,7 +1171,7 @@ Public Class C_Relog
         Return strMinorType
     End Function
 
-    Private Function OperationMinorTypeMap(dwMinor As Integer) As String
+    Friend Function OperationMinorTypeMap(dwMinor As Integer) As String
         Dim strMinorType As String = Nothing
         Select Case dwMinor
             Case &H5A
@@ -1312,7 +1312,7 @@ Public Class C_Relog
     ''' Names returned here are stored as LogName and matched as text by the attendance filter.
     ''' Changing a spelling changes both the stored rows and which events count as punches.
     ''' </summary>
-    Private Function EventMinorTypeMap(dwMinor As Integer) As String
+    Friend Function EventMinorTypeMap(dwMinor As Integer) As String
         Dim strMinorType As String = Nothing
         Select Case dwMinor
             Case &H1

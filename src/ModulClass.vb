@@ -57,4 +57,12 @@ Module ModulClass
     Public UseSecound As Boolean = False
     Private TmpFormat As String
     Public formatpersonCode As String
+
+    ''' <summary>
+    ''' A device time such as "2024-01-15T08:15:30+07:00" becomes "2024-01-15 08:15:30": the offset
+    ''' is dropped, so the time stays the device's own local time.
+    ''' </summary>
+    Public Function ConvertDateRelog(ByVal s As String) As String
+        Return Left(s & "", 19).Replace("T", " ")
+    End Function
 End Module
