@@ -435,7 +435,7 @@ Public Class C_LineAPINotifyPlus
             System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls Or _
             SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12
 
-            Dim url = "https://notify-api.line.me/api/notify"
+            Dim url = LineNotifyURL
             Dim wc = New WebClient()
             wc.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
             ' LineUID holds the notify token itself, sent as a bearer token.
@@ -561,7 +561,7 @@ Public Class C_LineAPINotifyPlus
 
                     Dim ls As String = ""
 
-                    Dim Env As String = "https://notify-api.line.me/api/notify"
+                    Dim Env As String = LineNotifyURL
                     client.Timeout = New TimeSpan(0, 0, 60)
                     client.BaseAddress = New Uri(Env)
                     client.DefaultRequestHeaders.Add("Authorization", "Bearer " & Machine.UID) ' คีย์ไลน์
@@ -599,7 +599,7 @@ Public Class C_LineAPINotifyPlus
 
                 Dim ls As String = ""
 
-                Dim Env As String = "https://notify-api.line.me/api/notify"
+                Dim Env As String = LineNotifyURL
                 client.Timeout = New TimeSpan(0, 0, 60)
                 client.BaseAddress = New Uri(Env)
                 client.DefaultRequestHeaders.Add("Authorization", "Bearer " & UID) ' คีย์ไลน์
@@ -644,7 +644,7 @@ Public Class C_LineAPINotifyPlus
 
                 Dim ls As String = ""
 
-                Dim Env As String = "https://notify-api.line.me/api/notify"
+                Dim Env As String = LineNotifyURL
                 client.Timeout = New TimeSpan(0, 0, 60)
                 client.BaseAddress = New Uri(Env)
                 client.DefaultRequestHeaders.Add("Authorization", "Bearer " & UIDGroup) ' คีย์ไลน์

@@ -9,6 +9,10 @@ Imports System.Threading
 ''' </summary>
 Public Class Mainserver
     Public Ehome As C_ServiceHK
+    Public IP_server As String = ""
+    Public Port_server As String = ""
+    Public IP_Cloud As String = ""
+    Public EhomeKey As String = ""
     Public HttpPort As Integer
     Private Listener As TcpListener
     ''' <summary>
@@ -18,6 +22,7 @@ Public Class Mainserver
 
     Private Sub Mainserver_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         WriteText_To_Listbox("Start : " & Now.ToString("dd-MM-yyyy HH:mm:ss"))
+        If Environment.GetEnvironmentVariable("LINE_NOTIFY_URL") <> "" Then LineNotifyURL = Environment.GetEnvironmentVariable("LINE_NOTIFY_URL")
         If Not ConnectDatabase() Then
             frmConfigBosch.ShowDialog(Me)
             Return
@@ -67,11 +72,6 @@ Public Class Mainserver
             Return False
         End Try
     End Function
-
-    Public IP_server As String = ""
-    Public Port_server As String = ""
-    Public IP_Cloud As String = ""
-    Public EhomeKey As String = ""
 
     ''' <summary>
     ''' (Re)loads the database's settings into the module's globals and the EHome addresses, ports,

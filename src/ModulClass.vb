@@ -40,6 +40,11 @@ Module ModulClass
 
     Public SendLang As String = "E"
     Public SetURL As String = ""
+    ''' <summary>
+    ''' The LINE Notify endpoint; the start takes another from the environment variable
+    ''' LINE_NOTIFY_URL when it is set.
+    ''' </summary>
+    Public LineNotifyURL As String = "https://notify-api.line.me/api/notify"
     Public FilePath_Face As String = ""
     Public FilePath_temperature As String = ""
     Public FilePath_Facehttp As String = ""
