@@ -3,7 +3,7 @@
 set -euo pipefail
 cd "$(dirname "$0")/.."
 for p in src/SellaVex.vbproj stubs/*/*.vbproj tests/SellaVex.Tests.vbproj; do
-  dotnet build "$p" -nologo -v q -clp:ErrorsOnly
+  dotnet build "$p" -nologo -v q -clp:ErrorsOnly | grep -v "^$\|Time Elapsed\|Build succeeded\|Warning(s)\|0 Error(s)" || true
 done
 out=tests/bin/Debug
 cp -r ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/. "$out/"

@@ -2,7 +2,7 @@
 
 Public Module Program
     Public Id As String = "DEV01"
-    Public Serial As String = "DS-K1T0000001"
+    Public Serial As String = "DS-K1T000001"
     Public Cms As String = "127.0.0.1:7660"
     Public Alarm As String = "127.0.0.1:7332"
     Public Storage As String = "127.0.0.1:10003"
