@@ -244,7 +244,6 @@ Public Class C_EventLog
                     strTemperature = ""
                 End Try
 
-                TemperaturePic = CDate(xml.Descendants("Time").Value.TrimEnd(vbNullChar)).ToString("yyyyMMdd_HHmmss") + ".jpg"
 
 
                 ModulClass.Service_LineNotifyPlus.MapPerson_LineUID(EnrollNumber, MDStime, XMain, Machine.MachName, strTemperature, path_temperatureFile & "\" & TemperaturePic)
@@ -330,7 +329,7 @@ Public Class C_EventLog
     End Function
 
     Private Shared Function IsInsideFolder(baseFolder As String, fileName As String) As Boolean
-        Dim baseFull As String = Path.GetFullPath(baseFolder & "\").TrimEnd("\"c, "/"c) & "\"
+        Dim baseFull As String = Path.GetFullPath(baseFolder & "\").TrimEnd("\"c, "/"c) & Path.DirectorySeparatorChar
         Dim full As String = Path.GetFullPath(baseFolder & "\" & fileName)
         Return full.StartsWith(baseFull, StringComparison.OrdinalIgnoreCase)
     End Function

@@ -21,6 +21,11 @@ Public Class C_LineAPINotifyPlus
     Public CIEn As New System.Globalization.CultureInfo("en-US")
     Public CITH As New System.Globalization.CultureInfo("th-TH")
 
+    Sub New()
+        ' Mono's th-TH has empty month names; the LINE dates use "MMMM".
+        CITH.DateTimeFormat.MonthGenitiveNames = "มกราคม กุมภาพันธ์ มีนาคม เมษายน พฤษภาคม มิถุนายน กรกฎาคม สิงหาคม กันยายน ตุลาคม พฤศจิกายน ธันวาคม ".Split(" "c)
+    End Sub
+
     ''' <summary>
     ''' Shared by all instances. The key is TDBName, an underscore and PersonCardID.
     ''' </summary>

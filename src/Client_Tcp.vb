@@ -50,7 +50,7 @@ Public Class Client_Tcp
         Return Ticks
     End Function
     Public Sub ProcessLineNotify(bReceive As Byte())
-        '   /Line/clr_Line/1/sdsds
+        '   /getrequest/<db>/Line/clr_Line/<TYPE>/<arg>/
         Dim sGETstr As String = System.Text.Encoding.UTF8.GetString(bReceive)
         Try
             Dim s() As String = sGETstr.Split("/")
@@ -58,13 +58,13 @@ Public Class Client_Tcp
                 Dim manage As New C_LineAPINotifyPlus()
                 Select Case s(5)
                     Case "ALL"
-                        manage.MEM_deleteDatabase(Trim(s(3) & ""))
+                        manage.MEM_deleteDatabase(Trim(s(2) & ""))
                     Case "USER"
-                        manage.MEM_deleteUser(Trim(s(3) & ""), Trim(s(5) & ""))
+                        manage.MEM_deleteUser(Trim(s(2) & ""), Trim(s(6) & ""))
                     Case "DEP"
-                        manage.MEM_deleteDepartmentName(Trim(s(3) & ""), Trim(s(5) & ""))
+                        manage.MEM_deleteDepartmentName(Trim(s(2) & ""), Trim(s(6) & ""))
                     Case "MACHINE"
-                        manage.MEM_deleteMachine(Trim(s(3) & ""), Trim(s(5) & ""))
+                        manage.MEM_deleteMachine(Trim(s(2) & ""), Trim(s(6) & ""))
                     Case "ConfigDatabase"
                         Main.getIPfromDB()
                     Case "loadmachine"
@@ -84,6 +84,7 @@ Public Class Client_Tcp
 
 
         If sGETstr.IndexOf("/Line/clr_Line/") > 0 Then
+            sHttpVersion = sGETstr.Substring(sGETstr.IndexOf("HTTP", 1), 8)
             Call ProcessLineNotify(bReceive)
 
             Main.WriteError_To_Listbox("Update Config from web")

@@ -44,8 +44,9 @@ Public Class Mainserver
     End Sub
 
     ''' <summary>
-    ''' Builds sqlcon from ConfigBosch.cfg, read the way frmConfigBosch reads it, and tries it.
-    ''' False when the file is missing or the database cannot be reached.
+    ''' Builds the connection string from ConfigBosch.cfg, read the way frmConfigBosch reads it, and
+    ''' takes it as sqlcon once it connects. False when the file is missing or the database cannot
+    ''' be reached.
     ''' </summary>
     Public Function ConnectDatabase() As Boolean
         If Not File.Exists(Application.StartupPath + "\ConfigBosch.cfg") Then
@@ -60,11 +61,12 @@ Public Class Mainserver
             TPW = cfg.zkPWD.Text
         End Using
         adoConn = 1
-        sqlcon = "server=" + TSVName + ";database=" + TDBName + ";uid=" + TUID + ";pwd=" + TPW
+        Dim con As String = "server=" + TSVName + ";database=" + TDBName + ";uid=" + TUID + ";pwd=" + TPW
         Try
-            Using conn As New SqlClient.SqlConnection(sqlcon)
+            Using conn As New SqlClient.SqlConnection(con)
                 conn.Open()
             End Using
+            sqlcon = con
             WriteText_To_Listbox("Connect database : " & TSVName & " " & TDBName)
             Return True
         Catch ex As Exception
@@ -199,7 +201,7 @@ Public Class Mainserver
             lst.BeginInvoke(New Action(Of ListBox, String)(AddressOf AddLine), lst, s)
             Return
         End If
-        Console.WriteLine(s)
+        Console.WriteLine(s.Replace(vbNullChar, ""))
         lst.Items.Add(s)
         If lst.Items.Count > MaxLogLines Then lst.Items.RemoveAt(0)
         lst.TopIndex = lst.Items.Count - 1

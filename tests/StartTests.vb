@@ -16,4 +16,18 @@ Public Class StartTests
         Assert.True(Directory.Exists(F.Work & "/photo/pers/biophoto/Temperature/VisibleLightPic"))
         Assert.NotNull(F.Main.Ehome)
     End Sub
+
+    <Fact>
+    Public Sub ConfigFileIsReadBackAndAWrongServerIsRefused()
+        Try
+            ProgramFixture.WriteConfig("127.0.0.1,1", "sa", "secret")
+            Assert.False(F.Main.ConnectDatabase())
+        Finally
+            ProgramFixture.WriteConfig("127.0.0.1," & ProgramFixture.SqlPort, "user one", "pass#word")
+            Assert.True(F.Main.ConnectDatabase())
+        End Try
+        Assert.Equal("user one", TUID)
+        Assert.Equal("pass#word", TPW)
+        Assert.StartsWith("#", File.ReadAllLines(Path.Combine(Application.StartupPath, "ConfigBosch.cfg"))(3))
+    End Sub
 End Class
