@@ -20,6 +20,8 @@ Friend NotInheritable Class EHomeCmsServer
     <ThreadStatic> Private Shared _lastError As Integer
 
     Private Shared ReadOnly Gate As New Object()
+    ''' <summary>Registration callbacks run one at a time, as from one SDK callback thread.</summary>
+    Private Shared ReadOnly CallbackGate As New Object()
     Private Shared ReadOnly Listeners As New Dictionary(Of Integer, Listener)()
     Private Shared ReadOnly Devices As New Dictionary(Of Integer, Device)()
     Private Shared _nextListen As Integer = 0
@@ -188,7 +190,9 @@ Friend NotInheritable Class EHomeCmsServer
         Try
             Marshal.StructureToPtr(info, pOut, False)
             Marshal.Copy(New Byte(inLen - 1) {}, 0, pIn, inLen)
-            Return l.Callback(d.UserID, 0, pOut, CUInt(outLen), pIn, CUInt(inLen), l.UserData)
+            SyncLock CallbackGate
+                Return l.Callback(d.UserID, 0, pOut, CUInt(outLen), pIn, CUInt(inLen), l.UserData)
+            End SyncLock
         Catch
             Return False
         Finally
@@ -230,7 +234,9 @@ Friend NotInheritable Class EHomeCmsServer
         End SyncLock
         EHomeWire.Quietly(Sub() d.Client.Close())
         If d.Online AndAlso Not bySdk Then
-            EHomeWire.Quietly(Sub() d.Owner.Callback(d.UserID, 1, IntPtr.Zero, 0, IntPtr.Zero, 0, d.Owner.UserData))
+            SyncLock CallbackGate
+                EHomeWire.Quietly(Sub() d.Owner.Callback(d.UserID, 1, IntPtr.Zero, 0, IntPtr.Zero, 0, d.Owner.UserData))
+            End SyncLock
         End If
     End Sub
 
