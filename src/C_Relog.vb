@@ -400,6 +400,7 @@ Public Class C_Relog
                     Dim getResponse = requestR.GetResponse()
                     Dim reader = New StreamReader(getResponse.GetResponseStream())
                     Dim strResponse = reader.ReadToEnd()
+                    getResponse.Close()
                     Dim ObjStatus = JsonConvert.DeserializeObject(Of AcsEventObject)(strResponse)
 
                     If ObjStatus Is Nothing Then
@@ -606,6 +607,7 @@ Public Class C_Relog
             ' read never leaves a partial file.
             response.GetResponseStream().CopyTo(reader)
             Dim _ByteArrayData As Byte() = reader.ToArray()
+            response.Close()
             File.WriteAllBytes(pathphoto, _ByteArrayData)
 
 
