@@ -9,7 +9,7 @@ Public Class DeviceTests
     <Fact>
     Public Sub DeviceRegistersIsFoundBySerialAgainAndLeaves()
         For i As Integer = 1 To 2
-            Using dev As New DeviceProcess("DEV02", "DS0000000002", 18192)
+            Using dev As StandInProcess = StandInProcess.Device("DEV02", "DS0000000002", 18192)
                 ProgramFixture.WaitFor(Function() C_MachineEHome.Mem2.ContainsKey("DEV02"), "DEV02 registers")
             End Using
             ProgramFixture.WaitFor(Function() Not C_MachineEHome.Mem2.ContainsKey("DEV02"), "DEV02 leaves")

@@ -63,20 +63,8 @@ Public Class EventTests
     <Fact>
     Public Sub SwipeSendsPersonDepartmentAndMachineMessagesWithPictures()
         Dim port As Integer = 18095
-        Dim line As Process = ProgramFixture.StartProgram("stubs/line/bin/LineNotify.exe", port.ToString)
-        Dim out As New System.Text.StringBuilder
-        AddHandler line.OutputDataReceived, Sub(s, e)
-                                                SyncLock out
-                                                    out.AppendLine(e.Data)
-                                                End SyncLock
-                                            End Sub
-        line.BeginOutputReadLine()
+        Dim line As New StandInProcess("stubs/line/bin/LineNotify.exe", port.ToString)
         ProgramFixture.WaitPort(port)
-        Dim Said = Function() As String
-                       SyncLock out
-                           Return out.ToString
-                       End SyncLock
-                   End Function
         Enrol("2002")
         ' Tokens added after the start: the LINE caches must load them when the event comes.
         ProgramFixture.Exec("insert into ZFM_Cmb1(Cmb1ID,UID) values(72,'TOKEN_DEP')")
@@ -88,14 +76,14 @@ Public Class EventTests
         C_MachineEHome.Mem2("DEV01").IsValidate = True
         Try
             F.Device.Send("swipe 2002 t=38.2 mask=no")
-            ProgramFixture.WaitFor(Function() System.Text.RegularExpressions.Regex.Matches(Said(), "imageFile: .*\.jpg").Count >= 3, "three LINE pictures")
+            ProgramFixture.WaitFor(Function() System.Text.RegularExpressions.Regex.Matches(line.Printed, "imageFile: .*\.jpg").Count >= 3, "three LINE pictures")
         Finally
             C_MachineEHome.Mem2("DEV01").IsValidate = False
             ProgramFixture.Exec("update ZFM_ConfigServer set chkLinePerson=0, chkLineCmb=0, chkLineMach=0, Ck_LineNotifyImage=0 where id=1")
             F.Main.getIPfromDB()
-            line.Kill()
+            line.Dispose()
         End Try
-        Dim got As String = Said()
+        Dim got As String = line.Printed
         For Each token As String In {"TOKEN_PERSON", "TOKEN_DEP"}
             Assert.Matches("token: " & token & "\s+message: รหัสบัตรรูด : 2002\s+ชื่อ : Somchai Jaidee\s+วันที่ : \d\d/[^/]+/25\d\d \d\d:\d\d\s+ชื่อเครื่อง : DEV01", got)
         Next

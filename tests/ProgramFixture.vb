@@ -17,7 +17,7 @@ Public Class ProgramFixture
     Public Shared ReadOnly Root As String = FindRoot()
     Public ReadOnly Work As String = Path.Combine(Path.GetTempPath(), "sellavex-tests-" & Guid.NewGuid.ToString("N"))
     Public Main As Mainserver
-    Public Device As DeviceProcess
+    Public Device As StandInProcess
     Private SqlServer As Process
 
     Public Sub New()
@@ -35,7 +35,7 @@ Public Class ProgramFixture
         ui.IsBackground = True
         ui.Start()
         If Not shown.WaitOne(60000) Then Throw New TimeoutException("Mainserver did not start")
-        Device = New DeviceProcess("DEV01", "DS0000000001", 18191)
+        Device = StandInProcess.Device("DEV01", "DS0000000001", 18191)
         WaitFor(Function() C_MachineEHome.Mem2.ContainsKey("DEV01"), "DEV01 registers")
     End Sub
 
@@ -114,17 +114,16 @@ Public Class ProgramFixture
 End Class
 
 ''' <summary>
-''' A device stand-in process; its console takes enrol, swipe and list.
+''' A stand-in program with its console: what it prints is kept, and a device takes enrol, swipe
+''' and list typed on it.
 ''' </summary>
-Public Class DeviceProcess
+Public Class StandInProcess
     Implements IDisposable
-    Public ReadOnly Id As String
     Private ReadOnly P As Process
     Private ReadOnly Output As New Text.StringBuilder
 
-    Public Sub New(id As String, serial As String, httpPort As Integer)
-        Me.Id = id
-        P = ProgramFixture.StartProgram("stubs/device/bin/Device.exe", "--id " & id & " --serial " & serial & " --cms 127.0.0.1:" & ProgramFixture.CmsPort & " --http 127.0.0.1:" & httpPort)
+    Public Sub New(exe As String, args As String)
+        P = ProgramFixture.StartProgram(exe, args)
         AddHandler P.OutputDataReceived, Sub(s, e)
                                              SyncLock Output
                                                  Output.AppendLine(e.Data)
@@ -133,19 +132,26 @@ Public Class DeviceProcess
         P.BeginOutputReadLine()
     End Sub
 
+    Public Shared Function Device(id As String, serial As String, httpPort As Integer) As StandInProcess
+        Return New StandInProcess("stubs/device/bin/Device.exe", "--id " & id & " --serial " & serial & " --cms 127.0.0.1:" & ProgramFixture.CmsPort & " --http 127.0.0.1:" & httpPort)
+    End Function
+
+    Public ReadOnly Property Printed As String
+        Get
+            SyncLock Output
+                Return Output.ToString
+            End SyncLock
+        End Get
+    End Property
+
     ''' <summary>
-    ''' Types a console command and returns what the device printed for it.
+    ''' Types a console command and returns what the program printed for it.
     ''' </summary>
     Public Function Send(line As String) As String
-        Dim start As Integer
-        SyncLock Output
-            start = Output.Length
-        End SyncLock
+        Dim start As Integer = Printed.Length
         P.StandardInput.WriteLine(line)
         Thread.Sleep(700)
-        SyncLock Output
-            Return Output.ToString(start, Output.Length - start)
-        End SyncLock
+        Return Printed.Substring(start)
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
