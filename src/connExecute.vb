@@ -110,7 +110,8 @@ Public Class connExecute
         Next
         Dim cmd As New SqlCommand(text.ToString, cn)
         For i As Integer = 1 To n
-            Dim p As SqlParameter = Params.Find(Function(x) x.ParameterName = "@p" & i)
+            Dim name As String = "@p" & i
+            Dim p As SqlParameter = Params.Find(Function(x) x.ParameterName = name)
             If p IsNot Nothing Then cmd.Parameters.Add(CType(CType(p, ICloneable).Clone, SqlParameter))
         Next
         Return cmd

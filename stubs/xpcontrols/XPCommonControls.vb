@@ -74,17 +74,3 @@ Namespace Global.mdobler.XPCommonControls
     End Class
 
 End Namespace
-
-' C_LineAPINotifyPlus.vb has "Imports XPCommonControls" (it uses nothing from it). VB resolves an
-' Imports from the global namespace, so the same two controls are also reachable there.
-Namespace Global.XPCommonControls
-
-    Public Class XPGradientPanel
-        Inherits Global.mdobler.XPCommonControls.XPGradientPanel
-    End Class
-
-    Public Class XPTextBox
-        Inherits Global.mdobler.XPCommonControls.XPTextBox
-    End Class
-
-End Namespace
