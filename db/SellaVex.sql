@@ -2,8 +2,9 @@
 -- Plain types: bit for flags, datetime for dates, nvarchar/int/float/varbinary otherwise;
 -- photos are stored as file names. IDENTITY only where the code inserts without a key.
 -- A DEFAULT is given where a NULL would throw in the program or make a filter skip the row.
--- No seed rows: every settings table read at start (ZFM_ConfigServer id=1, ZFP_ExportFormat
--- ExportID=4, ZFM_Case) has a default in the code when its row is missing.
+-- No seed rows. ZFP_ExportFormat ExportID=4 and ZFM_Case have a default in the code when their
+-- row is missing; the row ZFM_ConfigServer id=1 must be inserted (README), since the EHome ports
+-- and addresses come only from it.
 
 -------------------------------------------------------------------------------
 -- Devices
