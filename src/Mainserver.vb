@@ -194,7 +194,9 @@ Public Class Mainserver
     End Sub
 
     ''' <summary>
-    ''' Safe from any thread. Each line also goes to the console.
+    ''' Safe from any thread. The newest line is on top, so the list never scrolls (Mono's X11
+    ''' scrolling waits for an event that a DoEvents on another thread may take). Each line also
+    ''' goes to the console.
     ''' </summary>
     Private Sub AddLine(ByVal lst As ListBox, ByVal s As String)
         If lst.InvokeRequired Then
@@ -202,9 +204,8 @@ Public Class Mainserver
             Return
         End If
         Console.WriteLine(s.Replace(vbNullChar, ""))
-        lst.Items.Add(s)
-        If lst.Items.Count > MaxLogLines Then lst.Items.RemoveAt(0)
-        lst.TopIndex = lst.Items.Count - 1
+        lst.Items.Insert(0, s)
+        If lst.Items.Count > MaxLogLines Then lst.Items.RemoveAt(MaxLogLines)
     End Sub
 
     Public Sub WriteProgress(ByVal v As Integer)

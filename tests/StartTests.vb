@@ -21,10 +21,10 @@ Public Class StartTests
     Public Sub ConfigFileIsReadBackAndAWrongServerIsRefused()
         Try
             ProgramFixture.WriteConfig("127.0.0.1,1", "sa", "secret")
-            Assert.False(F.Main.ConnectDatabase())
+            Assert.False(F.Main.Invoke(Function() F.Main.ConnectDatabase()))
         Finally
             ProgramFixture.WriteConfig("127.0.0.1," & ProgramFixture.SqlPort, "user one", "pass#word")
-            Assert.True(F.Main.ConnectDatabase())
+            Assert.True(F.Main.Invoke(Function() F.Main.ConnectDatabase()))
         End Try
         Assert.Equal("user one", TUID)
         Assert.Equal("pass#word", TPW)
