@@ -9,7 +9,7 @@ out=tests/bin/Debug
 cp -r ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/. "$out/"
 export MONO_IOMAP=all TZ=Asia/Bangkok
 set +e
-(cd "$out" && xvfb-run -a mono xunit.console.exe SellaVex.Tests.dll -parallel none -noshadow) | tee "$out/tests.log"
+(cd "$out" && timeout 1500 xvfb-run -a mono xunit.console.exe SellaVex.Tests.dll -parallel none -noshadow) | tee "$out/tests.log"
 rc=${PIPESTATUS[0]}
 set -e
 sed -n 's/.*Total: \([0-9]*\), Errors: \([0-9]*\), Failed: \([0-9]*\), Skipped: \([0-9]*\).*/\1 \2 \3 \4/p' "$out/tests.log" |
