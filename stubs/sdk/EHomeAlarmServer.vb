@@ -50,13 +50,7 @@ Friend NotInheritable Class EHomeAlarmServer
     End Function
 
     Friend Shared Sub StopAll()
-        Dim ids As List(Of Integer)
-        SyncLock Gate
-            ids = New List(Of Integer)(Listeners.Keys)
-        End SyncLock
-        For Each h In ids
-            StopListen(h)
-        Next
+        EHomeWire.StopEach(Gate, Listeners.Keys, AddressOf StopListen)
     End Sub
 
     Private Shared Sub ReceiveLoop(ByVal l As Listener)

@@ -67,13 +67,7 @@ Friend NotInheritable Class EHomeCmsServer
     End Function
 
     Friend Shared Sub Fini()
-        Dim ids As List(Of Integer)
-        SyncLock Gate
-            ids = New List(Of Integer)(Listeners.Keys)
-        End SyncLock
-        For Each h In ids
-            StopListen(h)
-        Next
+        EHomeWire.StopEach(Gate, Listeners.Keys, AddressOf StopListen)
     End Sub
 
     Friend Shared Function StartListen(ByRef param As HCEHomeCMS.NET_EHOME_CMS_LISTEN_PARAM) As Integer

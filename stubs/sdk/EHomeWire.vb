@@ -56,6 +56,17 @@ Friend NotInheritable Class EHomeWire
         Return New IPEndPoint(ip, addr.PortNumber())
     End Function
 
+    ''' <summary>Stops every listener whose handle is in keys (read under gate), one by one.</summary>
+    Friend Shared Sub StopEach(ByVal gate As Object, ByVal keys As IEnumerable(Of Integer), ByVal stopOne As Func(Of Integer, Boolean))
+        Dim ids As List(Of Integer)
+        SyncLock gate
+            ids = New List(Of Integer)(keys)
+        End SyncLock
+        For Each h In ids
+            stopOne(h)
+        Next
+    End Sub
+
     Friend Shared Sub StartBackground(ByVal name As String, ByVal work As ThreadStart)
         Dim t As New Thread(work)
         t.IsBackground = True
