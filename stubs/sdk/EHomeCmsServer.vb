@@ -85,7 +85,7 @@ Friend NotInheritable Class EHomeCmsServer
             _nextListen += 1
             Listeners(l.Handle) = l
         End SyncLock
-        EHomeWire.StartBackground("EHome CMS accept " & l.Handle, Sub() AcceptLoop(l))
+        EHomeWire.AcceptEach("EHome CMS " & l.Handle, l.Socket, Function() l.Stopped, Sub(c) Session(l, c))
         _lastError = HCEHomeCMS.NET_EHOME_NOERROR
         Return l.Handle
     End Function
@@ -108,20 +108,6 @@ Friend NotInheritable Class EHomeCmsServer
         Next
         Return True
     End Function
-
-    Private Shared Sub AcceptLoop(ByVal l As Listener)
-        Do
-            Dim c As TcpClient
-            Try
-                c = l.Socket.AcceptTcpClient()
-            Catch
-                If l.Stopped Then Exit Do
-                Thread.Sleep(100)
-                Continue Do
-            End Try
-            EHomeWire.StartBackground("EHome CMS session", Sub() Session(l, c))
-        Loop
-    End Sub
 
     ''' <summary>One device connection: registration, then the device's replies until the socket closes.</summary>
     Private Shared Sub Session(ByVal l As Listener, ByVal c As TcpClient)

@@ -3,7 +3,6 @@ Imports System.Collections.Generic
 Imports System.Net.Sockets
 Imports System.Runtime.InteropServices
 Imports System.Text
-Imports System.Threading
 
 ''' <summary>Device -> SDK: "STORE fileName length\n" + bytes (several per connection allowed); the SDK answers "OK\n" or "FAIL\n".</summary>
 Friend NotInheritable Class EHomeStorageServer
@@ -39,7 +38,7 @@ Friend NotInheritable Class EHomeStorageServer
             _nextHandle += 1
             Listeners(l.Handle) = l
         End SyncLock
-        EHomeWire.StartBackground("EHome storage accept " & l.Handle, Sub() AcceptLoop(l))
+        EHomeWire.AcceptEach("EHome storage " & l.Handle, l.Socket, Function() l.Stopped, Sub(c) Session(l, c))
         Return l.Handle
     End Function
 
@@ -63,26 +62,12 @@ Friend NotInheritable Class EHomeStorageServer
         EHomeWire.StopEach(Gate, Listeners.Keys, AddressOf StopListen)
     End Sub
 
-    Private Shared Sub AcceptLoop(ByVal l As Listener)
-        Do
-            Dim c As TcpClient
-            Try
-                c = l.Socket.AcceptTcpClient()
-            Catch
-                If l.Stopped Then Exit Do
-                Thread.Sleep(100)
-                Continue Do
-            End Try
-            SyncLock Gate
-                If l.Stopped Then c.Close() : Exit Do
-                l.Clients.Add(c)
-            End SyncLock
-            EHomeWire.StartBackground("EHome storage session", Sub() Session(l, c))
-        Loop
-    End Sub
-
     Private Shared Sub Session(ByVal l As Listener, ByVal c As TcpClient)
         Try
+            SyncLock Gate
+                If l.Stopped Then Return
+                l.Clients.Add(c)
+            End SyncLock
             Dim s As NetworkStream = c.GetStream()
             Do
                 Dim line As String = EHomeWire.ReadLine(s)

@@ -67,6 +67,26 @@ Friend NotInheritable Class EHomeWire
         Next
     End Sub
 
+    ''' <summary>Accepts connections on socket on its own thread until accepting fails while isStopped() holds; each
+    ''' connection goes to session on a thread of its own.</summary>
+    Friend Shared Sub AcceptEach(ByVal name As String, ByVal socket As TcpListener, ByVal isStopped As Func(Of Boolean), ByVal session As Action(Of TcpClient))
+        StartBackground(name & " accept", Sub() AcceptLoop(name, socket, isStopped, session))
+    End Sub
+
+    Private Shared Sub AcceptLoop(ByVal name As String, ByVal socket As TcpListener, ByVal isStopped As Func(Of Boolean), ByVal session As Action(Of TcpClient))
+        Do
+            Dim c As TcpClient
+            Try
+                c = socket.AcceptTcpClient()
+            Catch
+                If isStopped() Then Exit Do
+                Thread.Sleep(100)
+                Continue Do
+            End Try
+            StartBackground(name & " session", Sub() session(c))
+        Loop
+    End Sub
+
     Friend Shared Sub StartBackground(ByVal name As String, ByVal work As ThreadStart)
         Dim t As New Thread(work)
         t.IsBackground = True
