@@ -88,43 +88,47 @@ Public Class C_getUserMachineToDB
             struCardInfo = CType(Marshal.PtrToStructure(lpBuffer, GetType(NET_DVR_CARD_CFG_V50)), NET_DVR_CARD_CFG_V50)
             Dim strCardNO As String = System.Text.Encoding.UTF8.GetString(struCardInfo.byCardNo)
             ' The card is copied into unmanaged memory and its pointer sent as wParam of message
-            ' 1003. DefWndProc reads it back there, so the row is added on the window's message
-            ' loop rather than inside the callback.
+            ' 1003. DefWndProc reads it back and frees it there, so the row is added on the window's
+            ' message loop rather than inside the callback.
             Dim ptrCardInfo As IntPtr = Marshal.AllocHGlobal(Marshal.SizeOf(struCardInfo))
             Marshal.StructureToPtr(struCardInfo, ptrCardInfo, True)
             PostMessage(pUserData, 1003, CType(ptrCardInfo, Integer), 0)
         ElseIf (dwType = NET_SDK_CALLBACK_TYPE_STATUS) Then
             Dim dwStatus As UInteger = CType(Marshal.ReadInt32(lpBuffer), UInteger)
-            ' Mode work starts only after the terminal reports the whole list finished. Every step
-            ' below reads the rows staged in ZFP_Person.
+            ' Mode work starts only after the terminal reports the whole list finished and the
+            ' window has staged every card posted before. Every step below reads the rows staged in
+            ' ZFP_Person.
             If (dwStatus = NET_SDK_CALLBACK_STATUS_SUCCESS) Then
                 Main.WriteText_To_Listbox(IP & "-->C_getUserMachineToDB|ProcessGetGatewayCardCallback:" &
                              Format(Now, "dd-MMM-yyy HH:mm ") & "-SUCC " & "NET_DVR_GET_CARD_CFG_V50 Get finish ")
                 PostMessage(pUserData, 1002, 0, 0)
-                Select Case xcase_
-                    Case "delfingerall"
-                        DeleteFinger()
-                    Case "delallface"
-                        DeleteFace()
-                    Case "alldeluser"
-                        DeleteFace()
-                        DeleteAlluser()
-                    ' Only "getuserall" saves to the database and fetches fingerprints. Any other
-                    ' mode that is not listed fetches faces only.
-                    Case Else
-                        If (xcase_ = "getuserall") Then
-                            SaveToDatabase()
-                        End If
+                ' Run the mode work on the window thread, after the card messages posted before it.
+                BeginInvoke(New MethodInvoker(Sub()
+                    Select Case xcase_
+                        Case "delfingerall"
+                            DeleteFinger()
+                        Case "delallface"
+                            DeleteFace()
+                        Case "alldeluser"
+                            DeleteFace()
+                            DeleteAlluser()
+                        ' Only "getuserall" saves to the database and fetches fingerprints. Any other
+                        ' mode that is not listed fetches faces only.
+                        Case Else
+                            If (xcase_ = "getuserall") Then
+                                SaveToDatabase()
+                            End If
 
-                        getFace()
-                        If (xcase_ = "getuserall") Then
-                            getFinger()
-                        End If
+                            getFace()
+                            If (xcase_ = "getuserall") Then
+                                getFinger()
+                            End If
 
-                End Select
+                    End Select
+                End Sub))
             ElseIf (dwStatus = NET_SDK_CALLBACK_STATUS_FAILED) Then
-                Dim dwErrCode As UInteger = CType(Marshal.ReadInt32(lpBuffer + 1), UInteger)
-                Dim strCardNO As String = Marshal.PtrToStringAnsi(CType(lpBuffer + 2, IntPtr))
+                Dim dwErrCode As UInteger = CType(Marshal.ReadInt32(lpBuffer + 4), UInteger)
+                Dim strCardNO As String = Marshal.PtrToStringAnsi(CType(lpBuffer + 8, IntPtr))
                 Main.WriteText_To_Listbox(IP & "-->C_getUserMachineToDB|ProcessGetGatewayCardCallback:" &
                                           Format(Now, "dd-MMM-yyy HH:mm ") & "-FAIL " & String.Format("NET_DVR_GET_CARD_CFG_V50 Get Failed,ErrorCode:{0},CardNo:{1}", dwErrCode, strCardNO))
                 PostMessage(pUserData, 1002, 0, 0)
@@ -158,6 +162,7 @@ Public Class C_getUserMachineToDB
                     Dim lpCardInfo As IntPtr = CType(m.WParam.ToInt32(), IntPtr)
                     Dim struCardInfo As New NET_DVR_CARD_CFG_V50()
                     struCardInfo = CType(Marshal.PtrToStructure(lpCardInfo, GetType(NET_DVR_CARD_CFG_V50)), NET_DVR_CARD_CFG_V50)
+                    Marshal.FreeHGlobal(lpCardInfo)
                     Dim strCardNO As String
                     Dim Str_name As String
                     Dim str_employeeNo As String
