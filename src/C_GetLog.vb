@@ -127,8 +127,9 @@ Public Class C_GetLog
                     con1.sqlStr = "update ZFM_Machine set Last_Time = getdate()  Where MachID=" & Machine.MachID
                     con1.cmdConnection()
                     con1.ExecuteNonQuery()
-                    con1.Close()
                 Catch ex As Exception
+                Finally
+                    con1.Close()
                 End Try
             End If
         Catch ex As Exception
@@ -136,6 +137,7 @@ Public Class C_GetLog
             CkCountRestart = CkCountRestart + 1
 
         End Try
+        Marshal.FreeHGlobal(ptr)
     End Sub
 
     Protected Overrides Sub DefWndProc(ByRef m As Message)
@@ -155,6 +157,8 @@ Public Class C_GetLog
                 AddAcsEventToList(struEventCfg)
                 Machine.ckActive_Time = Now
             Case 1003
+                Save_attLog()
+                Save_Evenlog()
                 GetAcsEventFinish()
                 ' ckActive_Time is refreshed on every record and cleared when the read finishes.
                 Machine.ckActive_Time = Nothing
@@ -300,14 +304,15 @@ Public Class C_GetLog
             ' NOT EXISTS skips rows already stored with the same person, time and machine. Repeats
             ' within the batch are already filtered by ckLogTimeinout.
             sqlstr = "INSERT into ZFP_TimeInOut(PersonCardID,MachID,TimeInout,InOutMode,VerifyMode,WorkCode,Temperature)  SELECT  PersonCardID,MachID,TimeInout,InOutMode,VerifyMode,WorkCode,Temperature FROM  ( select * from (values " & sb.ToString() & ") as em (PersonCardID,MachID,TimeInout,ID_TimeInout,InOutMode,VerifyMode,WorkCode,Temperature )) as b WHERE not exists (select * from ZFP_TimeInOut where ZFP_TimeInOut.PersonCardID=b.PersonCardID and  ZFP_TimeInOut.TimeInout=b.TimeInout and  ZFP_TimeInOut.MachID=b.MachID ) order by b.ID_TimeInout"
-            Dim cn As SqlClient.SqlConnection = New SqlClient.SqlConnection(ModulClass.sqlcon)
-            cn.Open()
-            Dim cmd As SqlClient.SqlCommand = New SqlClient.SqlCommand(sqlstr, cn)
-            For i As Integer = 0 To sb_Params.Count - 1
-                cmd.Parameters.AddWithValue("@p" & i, sb_Params(i))
-            Next
-            cmd.ExecuteNonQuery()
-            cn.Close()
+            Using cn As SqlClient.SqlConnection = New SqlClient.SqlConnection(ModulClass.sqlcon)
+                cn.Open()
+                Dim cmd As SqlClient.SqlCommand = New SqlClient.SqlCommand(sqlstr, cn)
+                For i As Integer = 0 To sb_Params.Count - 1
+                    cmd.Parameters.AddWithValue("@p" & i, sb_Params(i))
+                Next
+                cmd.ExecuteNonQuery()
+                cn.Close()
+            End Using
 
         Catch ex As Exception
             Save_attLog = False
@@ -327,14 +332,15 @@ Public Class C_GetLog
             ' Duplicates here are judged by LogName, time and machine, not person. Two people with
             ' the same event type in the same second keep only one row.
             sqlstr = "INSERT into ZFP_Evenlog(MachID,TimeInout,LogName,PersonCardID)  SELECT  MachID,TimeInout,LogName,PersonCardID FROM  ( select * from (values " & sb_Evenlog.ToString() & ") as em (MachID,TimeInout,LogName,PersonCardID)) as b WHERE not exists (select * from ZFP_Evenlog where ZFP_Evenlog.LogName=b.LogName and  ZFP_Evenlog.TimeInout=b.TimeInout and  ZFP_Evenlog.MachID=b.MachID ) order by b.TimeInout"
-            Dim cn As SqlClient.SqlConnection = New SqlClient.SqlConnection(ModulClass.sqlcon)
-            cn.Open()
-            Dim cmd As SqlClient.SqlCommand = New SqlClient.SqlCommand(sqlstr, cn)
-            For i As Integer = 0 To sb_EvenlogParams.Count - 1
-                cmd.Parameters.AddWithValue("@p" & i, sb_EvenlogParams(i))
-            Next
-            cmd.ExecuteNonQuery()
-            cn.Close()
+            Using cn As SqlClient.SqlConnection = New SqlClient.SqlConnection(ModulClass.sqlcon)
+                cn.Open()
+                Dim cmd As SqlClient.SqlCommand = New SqlClient.SqlCommand(sqlstr, cn)
+                For i As Integer = 0 To sb_EvenlogParams.Count - 1
+                    cmd.Parameters.AddWithValue("@p" & i, sb_EvenlogParams(i))
+                Next
+                cmd.ExecuteNonQuery()
+                cn.Close()
+            End Using
             ' ckEvenlogTime is always set before any event row is buffered, so it is non-empty
             ' here. It is parsed back from yyyy-MM-dd HH:mm:ss.
             Dim ckTimeEvenlog() As String = ckEvenlogTime.Split(" ")
@@ -375,11 +381,9 @@ Public Class C_GetLog
                 Dim intStatus As Integer = Marshal.ReadInt32(lpBuffer)
 
                 If intStatus = NET_SDK_CALLBACK_STATUS_SUCCESS Then
-                    ' On success the finish message is posted, and the rows left in the buffers
-                    ' (fewer than 200) are written.
+                    ' On success the finish message is posted. Its handler writes the rows left in
+                    ' the buffers (fewer than 200) after the records posted before it.
                     PostMessage(pUserData, 1003, 0, 0)
-                    Save_attLog()
-                    Save_Evenlog()
                 ElseIf intStatus = NET_SDK_CALLBACK_STATUS_FAILED Then
                     Main.WriteText_To_Listbox(IP + "-->C_GetLog|ProcessGetAcsEventCallback:" & Format(Now, "dd-MMM-yyy HH:mm ") + "NET_DVR_GET_ACS_EVENT failed")
                 End If
