@@ -174,9 +174,10 @@ Public Class C_Machine
             cn.sqlStr = "update ZFM_Machine set Last_Time = getdate()  Where MachID=" & MachID
             cn.cmdConnection()
             cn.ExecuteNonQuery()
-            cn.Close()
         Catch ex As Exception
 
+        Finally
+            cn.Close()
         End Try
         ' Reloads are staggered by 5 minutes per device already cached. With 2 cached, this is 360
         ' + 15 = 375 minutes from now.

@@ -206,7 +206,7 @@ Public Class C_SendFace
             Dim struCfg As New CHCNetSDK.NET_DVR_FACE_PARAM_CFG()
 
             struCfg = Marshal.PtrToStructure(dwState, GetType(CHCNetSDK.NET_DVR_FACE_PARAM_CFG))
-            Marshal.AllocHGlobal(dwState)
+            Marshal.FreeHGlobal(dwState)
 
             If (struCfg.dwSize = 0) Then
                 Return
@@ -217,7 +217,7 @@ Public Class C_SendFace
             Dim struCfg As New CHCNetSDK.NET_DVR_FAILED_FACE_INFO()
 
             struCfg = Marshal.PtrToStructure(dwState, GetType(CHCNetSDK.NET_DVR_FAILED_FACE_INFO))
-            Marshal.AllocHGlobal(dwState)
+            Marshal.FreeHGlobal(dwState)
 
             If (struCfg.dwSize = 0) Then
                 Return

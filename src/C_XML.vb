@@ -129,7 +129,9 @@ Public Class C_XML
         If strRequestUrl.IndexOf("GET") <> -1 Then
             Dim byOutputXml As [Byte]() = New [Byte](XML_ABILITY_OUT_LEN - 1) {}
             Marshal.Copy(ptrOutByte, byOutputXml, 0, byOutputXml.Length)
-            Dim sXmlInfo As String = System.Text.Encoding.UTF8.GetString(byOutputXml)
+            ' Only the reply the device returned is decoded, not the rest of the buffer.
+            struOutput = CType(Marshal.PtrToStructure(ptrStruOut, GetType(CHCNetSDK.NET_DVR_XML_CONFIG_OUTPUT)), CHCNetSDK.NET_DVR_XML_CONFIG_OUTPUT)
+            Dim sXmlInfo As String = System.Text.Encoding.UTF8.GetString(byOutputXml, 0, CInt(struOutput.dwReturnedXMLSize))
             Main.WriteText_To_Listbox(IP + "-->C_XML|SendXML_CountTime:" + ContenStr + " " + sXmlInfo)
             Try
                 Dim json As String = sXmlInfo
@@ -160,13 +162,14 @@ Public Class C_XML
         Try
 
             sqlstr = "Update ZFM_Machine set  TransactionCount=@Cno  Where MachID= @MachID"
-            Dim Sqlconn = New SqlConnection(sqlcon)
-            Sqlconn.Open()
-            Dim sqlcomd As New SqlCommand(sqlstr, Sqlconn)
-            sqlcomd.Parameters.AddWithValue("@Cno", Cno)
-            sqlcomd.Parameters.AddWithValue("@MachID", MachID)
-            sqlcomd.ExecuteNonQuery()
-            Sqlconn.Close()
+            Using Sqlconn = New SqlConnection(sqlcon)
+                Sqlconn.Open()
+                Dim sqlcomd As New SqlCommand(sqlstr, Sqlconn)
+                sqlcomd.Parameters.AddWithValue("@Cno", Cno)
+                sqlcomd.Parameters.AddWithValue("@MachID", MachID)
+                sqlcomd.ExecuteNonQuery()
+                Sqlconn.Close()
+            End Using
         Catch ex As Exception
             Update_Count = True
             Main.WriteError_To_Listbox(IP + "-->C_XML|" + "Update_Count:" + Format(Now(), "dd-MMM-yyy HH:mm ") + ex.Message + "|" + ex.StackTrace + vbCrLf + "-->" + sqlstr)

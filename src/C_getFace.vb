@@ -29,7 +29,9 @@ Public Class C_getFace
         Try
             ' Removing the key first keeps the Add below from failing when the same card is
             ' requested again.
-            If Mem_CardNo.ContainsKey(CardProx) Then Mem_CardNo.Remove(CardProx)
+            SyncLock Mem_CardNo
+                If Mem_CardNo.ContainsKey(CardProx) Then Mem_CardNo.Remove(CardProx)
+            End SyncLock
         Catch ex As Exception
         End Try
         ' Each instance holds one session at a time, so any earlier session is stopped before a
@@ -45,7 +47,9 @@ Public Class C_getFace
         struCond.byCardNo = New Byte(31) {}
         StrToByteArray(struCond.byCardNo, CardProx)
         Try
-            Mem_CardNo.Add(CardProx, New Temp_Person With {.PersonCardID = PersonCardID & ""})
+            SyncLock Mem_CardNo
+                Mem_CardNo.Add(CardProx, New Temp_Person With {.PersonCardID = PersonCardID & ""})
+            End SyncLock
         Catch ex As Exception
         End Try
         ' Only reader 1 is requested. Index 0 stands for reader 1.
@@ -112,7 +116,9 @@ Public Class C_getFace
             ' A card with no entry makes the lookup throw. That case falls back to the card number
             ' itself.
             Try
-                PersonID = Mem_CardNo.Item(sCardNo).PersonCardID
+                SyncLock Mem_CardNo
+                    PersonID = Mem_CardNo.Item(sCardNo).PersonCardID
+                End SyncLock
             Catch ex As Exception
                 PersonID = ""
             End Try
@@ -136,7 +142,7 @@ Public Class C_getFace
                     Marshal.Copy(struFaceParamCfg.pFaceBuffer, by, 0, faceLen)
                     fs.Write(by, 0, faceLen)
                 End Using
-            Catch ex As IO.IOException
+            Catch ex As Exception
                 Main.WriteError_To_Listbox(IP & "-->C_getFace|ProcessGetFaceParam:" & Format(Now(), "dd-MMM-yyy HH:mm ") & " Error")
             End Try
 

@@ -38,9 +38,9 @@ Public Class C_getFinger
         ' The buffer is freshly allocated, so there is no old content to release.
         Marshal.StructureToPtr(struCond, ptrStruCond, False)
 
-        ' The delegate is kept in a field so it is not garbage-collected while the SDK can still
-        ' call it.
-        g_fGetFingerPrintCallback = New CHCNetSDK.RemoteConfigCallback(AddressOf ProcessGetFingerPrintCfgCallbackData)
+        ' The delegate is made once and kept in a field so it is not garbage-collected while the
+        ' SDK can still call it, also for a session started by an earlier call.
+        If g_fGetFingerPrintCallback Is Nothing Then g_fGetFingerPrintCallback = New CHCNetSDK.RemoteConfigCallback(AddressOf ProcessGetFingerPrintCfgCallbackData)
         m_lGetFingerPrintCfgHandle = CHCNetSDK.NET_DVR_StartRemoteConfig(m_lUserID, 2183, ptrStruCond, dwSize, g_fGetFingerPrintCallback, Me.Handle)
 
         Marshal.FreeHGlobal(ptrStruCond)

@@ -111,9 +111,9 @@ Public Class C_sendFinger
             FingerPrintCardInfo.byEmployeeNo(i) = byteArray(i)
         Next
 
-        ' A length over 768, which is the size of byFingerData, returns the record with no
+        ' A template over 768 bytes, which is the size of byFingerData, returns the record with no
         ' template bytes copied.
-        If FingerPrintCardInfo.dwFingerPrintLen > 768 Then
+        If ba.Count > 768 Then
             Return FingerPrintCardInfo
         End If
         For i As Integer = 0 To ba.Count - 1
@@ -161,6 +161,10 @@ Public Class C_sendFinger
         m_struFingerPrintOne.byLeaderFP(0) = 1
         struCardInfo.byEnableCardReader = m_struFingerPrintOne.byEnableCardReader
         Marshal.StructureToPtr(struCardInfo, ptrCardInfo, False) 'pt...填充值
+        ' Ends the previous row's session before its handle and delegate are overwritten.
+        If m_lSetFingerPrintCfgHandle <> -1 Then
+            CHCNetSDK.NET_DVR_StopRemoteConfig(m_lSetFingerPrintCfgHandle)
+        End If
         ' The delegate is kept in a field so it stays referenced for as long as native code may
         ' call it.
         g_fSetFingerPrintCallback = New CHCNetSDK.RemoteConfigCallback(AddressOf ProcessSetFingerPrintCfgCallbackData)
@@ -305,6 +309,10 @@ Public Class C_sendFinger
     ''' </summary>
     Public Sub DeleteFinger(PersonCard As String)
         m_struDelFingerPrint.struByCard.byFingerPrintID = New Byte(9) {}
+        ' Ends the previous card's session before its handle and delegate are overwritten.
+        If m_lDelFingerPrintCfHandle <> -1 Then
+            CHCNetSDK.NET_DVR_StopRemoteConfig(m_lDelFingerPrintCfHandle)
+        End If
         g_fDelFingerPrintCallback = New CHCNetSDK.RemoteConfigCallback(AddressOf ProcessDelFingerPrintCallback)
         Dim struCardInfo As CHCNetSDK.NET_DVR_FINGER_PRINT_INFO_CTRL_BYCARD_V50
 
