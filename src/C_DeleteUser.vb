@@ -48,8 +48,8 @@ Partial Public Class C_DeleteUser
     ''' failure does not stop the loop.
     ''' </summary>
     Public Sub Delete_ByFaceUser()
-        ' One struct is reused for every row. Only the leading bytes of byCardNo are rewritten
-        ' each time.
+        ' One struct is reused for every row, so byCardNo is cleared before each card number is
+        ' copied in.
         Dim struDelCfg As New CHCNetSDK.NET_DVR_FACE_PARAM_CTRL_ByCard
         struDelCfg.Init()
 
@@ -57,7 +57,8 @@ Partial Public Class C_DeleteUser
         struDelCfg.byMode = 0
         For Each dr As DataRow In dtZFP_Person.Rows
 
-            StrToByteArray(struDelCfg.struProcessMode.byCardNo, dr("CardProx"))
+            Array.Clear(struDelCfg.struProcessMode.byCardNo, 0, struDelCfg.struProcessMode.byCardNo.Length)
+            StrToByteArray(struDelCfg.struProcessMode.byCardNo, dr("CardProx") & "")
             ' Only element 0 of each array is set to 1. The remaining elements keep their Init
             ' values.
             GetCardReaderIndex(struDelCfg.struProcessMode.byEnableCardReader)
@@ -145,8 +146,9 @@ Partial Public Class C_DeleteUser
                 m_struSelSendCardCfg.dwSize = CType(Marshal.SizeOf(m_struSelSendCardCfg), UInteger)
                 Dim cardNo() As Byte = New Byte(31) {}
                 ' This replaces the 32-byte array. The copy length is the UTF-8 length of the card
-                ' number.
-                cardNo = System.Text.Encoding.UTF8.GetBytes(drs("CardProx"))
+                ' number, so the bytes left from the previous row are cleared first.
+                cardNo = System.Text.Encoding.UTF8.GetBytes(drs("CardProx") & "")
+                Array.Clear(m_struSelSendCardCfg.byCardNo, 0, m_struSelSendCardCfg.byCardNo.Length)
                 For index As Integer = 0 To cardNo.Length - 1
                     m_struSelSendCardCfg.byCardNo(index) = cardNo(index)
                 Next

@@ -202,8 +202,8 @@ Public Class C_GetPerson
                                    & "Where  statusDel=0 and " _
                                    & " CmdContent='allsenduser' " _
                                    & " and  CmdTransTime is null and MachID= " & MachID & "  ", Nothing)
-        ' Runs only when an 'allsenduser' command is pending for this machine. This is an exact
-        ' match, unlike the prefix match in getDataBYUser.
+        ' Runs only when an 'allsenduser' command is pending for this machine; otherwise the result
+        ' is Nothing. This is an exact match, unlike the prefix match in getDataBYUser.
         If xCou > 0 Then
 
 
@@ -244,7 +244,7 @@ Public Class C_GetPerson
 
         xConn.Close()
 
-        Return ds_.Tables("ZFP_Person")
+        Return If(xCou > 0, ds_.Tables("ZFP_Person"), Nothing)
 
     End Function
     'ฟังก์ชั่นดึงข้อมูล พนักงาน
@@ -322,6 +322,14 @@ Public Class C_GetPerson
             ' the last request starts past the end and AddPerson returns the table unchanged. When
             ' xCount is 0, one request at position 0 is still sent.
             For xPage = 0 To xCount Step 20
+                ' The previous page's blocks are freed before the next request; the last page's
+                ' are freed after the loop.
+                If xPage > 0 Then
+                    Marshal.FreeHGlobal(struPTXML.pRequestUrl)
+                    Marshal.FreeHGlobal(struPTXML.pInBuffer)
+                    Marshal.FreeHGlobal(struPTXML.pOutBuffer)
+                    Marshal.FreeHGlobal(ptrCfg)
+                End If
 
                 strTemp = "/ISAPI/AccessControl/UserInfo/Search?format=json"
                 m_strInputXml = "{""UserInfoSearchCond"":{""searchID"":""1"",""searchResultPosition"":" & xPage & ",""maxResults"":20}}"
@@ -632,7 +640,7 @@ Public Class C_GetPerson
     Public Function Del_Person(ByVal Machine As C_MachineEHome, ByVal EmployeeNo As String) As Boolean
         If EmployeeNo = String.Empty Then Return False
         strTemp = "/ISAPI/AccessControl/UserInfo/Delete?format=json"
-        m_strInputXml = String.Concat("{""UserInfoDelCond"":{""EmployeeNoList"":[{""employeeNo"":""" & EmployeeNo, """}],""operateType"":""byTerminal"",""terminalNoList"":""[1]""}}")
+        m_strInputXml = String.Concat("{""UserInfoDelCond"":{""EmployeeNoList"":[{""employeeNo"":""" & EmployeeNo, """}],""operateType"":""byTerminal"",""terminalNoList"":[1]}}")
 
         Dim OutBuffLen As Integer = 1024
         Dim xClass As New C_ConfigMethod(struPTXML, m_szUrl)
@@ -793,7 +801,7 @@ Public Class C_GetPerson
                     ' PersonCode and PersonCardID both take the card ID.
                     xConn.sqlParameter_Value("@p2", "NV", xID)
                     xConn.sqlParameter_Value("@p3", "NV", xID)
-                    xConn.sqlParameter_Value("@p4", "NV", "")
+                    xConn.sqlParameter_Value("@p4", "NV", row_1!FnameE & "")
                     xConn.sqlParameter_Value("@p5", "NV", row_1!pass_Word & "")
 
                     ' Cmb1ID, Cmb2ID and PositionID default to 1.
@@ -804,7 +812,7 @@ Public Class C_GetPerson
                     xConn.sqlParameter_Value("@p9", "DT", row_1!StartDate)
                     xConn.sqlParameter_Value("@p10", "DT", row_1!EndDate)
                     xConn.sqlParameter_Value("@p11", "NV", row_1!CardProx & "")
-                    xConn.sqlParameter_Value("@p12", "NM", 0)
+                    xConn.sqlParameter_Value("@p12", "NM", Val(row_1!privilege_ & ""))
 
                     xConn.ExecuteNonQuery()
                 Catch ex As Exception

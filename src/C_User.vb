@@ -55,10 +55,10 @@ Public Class C_User
 
         Dim struCardCond As New CHCNetSDK.NET_DVR_CARD_CFG_COND
 
-        ' If dtZFP_Person is Nothing, the error is swallowed and m_dwCardNum keeps its previous
-        ' value.
+        ' A selected card (m_BSendSel) counts as one card. Otherwise, if dtZFP_Person is Nothing,
+        ' the error is swallowed and m_dwCardNum keeps its previous value.
         Try
-            m_dwCardNum = dtZFP_Person.Rows.Count
+            m_dwCardNum = If(m_BSendSel, 1, dtZFP_Person.Rows.Count)
         Catch ex As Exception
 
         End Try
@@ -161,12 +161,12 @@ Public Class C_User
             ' writes 0 over the template's employee number.
             UInteger.TryParse(Val(Row("PersonCardID") & ""), m_struCardInfo(J).dwEmployeeNo)
 
-            ' Fresh buffer for the same reason as byCardNo. A name longer than the buffer makes
-            ' CopyTo throw.
+            ' Fresh buffer for the same reason as byCardNo. A name longer than the buffer is cut
+            ' to the buffer's length.
             m_struCardInfo(J).byName = New Byte(m_struCardInfo(J).byName.Length - 1) {}
             Dim srcBytes1 As Byte() = System.Text.Encoding.[Default].GetBytes(Row("FnameE") & "")
 
-            srcBytes1.CopyTo(m_struCardInfo(J).byName, 0)
+            Array.Copy(srcBytes1, m_struCardInfo(J).byName, Math.Min(srcBytes1.Length, m_struCardInfo(J).byName.Length))
 
             ' The conversion on the first line fails before any field is written, so a missing or
             ' non-date StartDate leaves the template's begin time whole.

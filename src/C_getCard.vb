@@ -76,6 +76,14 @@ Public Class C_getCard
                 ' Parameter names restart at @e1/@c1 on every page, because each page builds a new
                 ' command.
                 n = 1
+                ' The previous page's blocks are freed before the next request; the last page's
+                ' are freed after the loop.
+                If searchresultp > 0 Then
+                    Runtime.InteropServices.Marshal.FreeHGlobal(struPTXML.pRequestUrl)
+                    Runtime.InteropServices.Marshal.FreeHGlobal(struPTXML.pInBuffer)
+                    Runtime.InteropServices.Marshal.FreeHGlobal(struPTXML.pOutBuffer)
+                    Runtime.InteropServices.Marshal.FreeHGlobal(ptrCfg)
+                End If
                 m_strInputXml = "{""CardInfoSearchCond"":{""searchID"":""1"",""searchResultPosition"":" & searchresultp & ",""maxResults"":30}}"
                 OutBufferLen = 10240
                 Con.ConfigMethod(ptrCfg, strTemp, m_strInputXml, OutBufferLen)
@@ -282,7 +290,7 @@ Public Class C_getCard
         Runtime.InteropServices.Marshal.StructureToPtr(struPTXML, ptrStruPTXML, False)
 
         If Not HCEHomeCMS.NET_ECMS_PutPTXMLConfig(Machine.m_iUserID, ptrStruPTXML) Then
-
+            Main.WriteText_To_Listbox(Machine.DeviceID_ & "-->SetCard : " & Employee & "|Error : " & HCEHomeCMS.NET_ECMS_GetLastError())
             Runtime.InteropServices.Marshal.FreeHGlobal(struPTXML.pRequestUrl)
             Runtime.InteropServices.Marshal.FreeHGlobal(struPTXML.pInBuffer)
             Runtime.InteropServices.Marshal.FreeHGlobal(struPTXML.pOutBuffer)

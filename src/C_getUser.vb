@@ -80,7 +80,7 @@ Public Class C_getUser
         Dim da As Integer = 0
         cn.Open()
         ' Persons are loaded, and the command is marked sent, only when an 'allsenduser' command
-        ' is pending for this machine.
+        ' is pending for this machine; otherwise the result is Nothing.
         da = cn.ExecuteScalar("select  count(*) as C  from ZFP_CommanManchine with(nolock) Where  statusDel=0 and  CmdContent='allsenduser'  and  CmdTransTime is null and MachID= " & MachID & "  ", Nothing)
         If da > 0 Then
             Try
@@ -106,7 +106,7 @@ Public Class C_getUser
 
         cn.Close()
 
-        Return (ds_.Tables("ZFP_Person"))
+        Return If(da > 0, ds_.Tables("ZFP_Person"), Nothing)
     End Function
 
     ''' <summary>

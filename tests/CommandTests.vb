@@ -74,6 +74,18 @@ Public Class CommandTests
         Assert.Contains("917101 -> 7101", list)
     End Sub
 
+    ''' <summary>allsenduser as the web request reads it (getDataUserAll), on a machine id no device serves,
+    ''' so no poller takes the row: once the command is taken, a second call returns no one.</summary>
+    <Fact>
+    Public Sub AllsenduserReturnsThePersonsOnlyWhileItsCommandIsPending()
+        AddPerson("7151", "All", "")
+        ProgramFixture.Exec("insert into ZFP_Person_Machine(PersonCardID,MachID) values('7151',9999)")
+        ProgramFixture.Exec("insert into ZFP_CommanManchine(MachID,CmdName,CmdContent) values(9999,'allsenduser','allsenduser')")
+        Assert.Equal(1, F.Main.Ehome.GetPerson.getDataUserAll(9999).Rows.Count)
+        Dim again As DataTable = F.Main.Ehome.GetPerson.getDataUserAll(9999)
+        Assert.True(again Is Nothing OrElse again.Rows.Count = 0)
+    End Sub
+
     <Fact>
     Public Sub DeluserRemovesThePerson()
         Enrol("7201", "-")
