@@ -96,6 +96,8 @@ Public Class C_Relog
             Dim start = 1
             sb = New Text.StringBuilder
             sb_Evenlog = New Text.StringBuilder
+            ckLogTimeinout.Clear()
+            ckEventLog.Clear()
             ' Pages through the device log 30 events at a time. searchResultPosition moves forward
             ' by numOfMatches after each page. For example, pages of 30, 30 and 12 events are
             ' requested at 0, 30 and 60, and the run reports a total of 72. The loop ends on NO
@@ -137,8 +139,8 @@ Public Class C_Relog
                 Runtime.InteropServices.Marshal.FreeHGlobal(struPTXML.pInBuffer)
                 Runtime.InteropServices.Marshal.FreeHGlobal(struPTXML.pOutBuffer)
                 Runtime.InteropServices.Marshal.FreeHGlobal(ptrCfg)
-                ' An empty reply neither saves nor exits, so the same position is requested again
-                ' on the next pass.
+                ' An empty reply is handled like a failed request: the error is stored and the
+                ' command is queued again, instead of asking for the same position forever.
                 If strResponse <> "" Then
 
                     Dim ObjStatus = JsonConvert.DeserializeObject(Of AcsEventObject)(strResponse)
@@ -251,13 +253,12 @@ Public Class C_Relog
                         Try
                             ' A reading of exactly "0" means there is no temperature. Any other
                             ' value is cut to its first five characters, for example "36.55" stays
-                            ' "36.55". A value shorter than five characters makes Substring throw,
-                            ' and the temperature is left empty.
+                            ' "36.55" and "36.5" stays "36.5".
                             If (item.currTemperature & "") = "0" Then
                                 strTemperature = ""
                             Else
                                 Try
-                                    strTemperature = SqlQuote((item.currTemperature & "").Substring(0, 5))
+                                    strTemperature = SqlQuote(Microsoft.VisualBasic.Left(item.currTemperature & "", 5))
                                 Catch ex As Exception
                                     strTemperature = ""
                                 End Try
@@ -334,7 +335,8 @@ Public Class C_Relog
                     System.Windows.Forms.Application.DoEvents()
                     ' Saving happens only at the end of the paging loop, so every page is held in
                     ' memory until OK, or a short MORE page, arrives. The dedup tables are cleared
-                    ' afterwards so the next download starts empty.
+                    ' afterwards, and again when a download starts, so no download skips events
+                    ' held from one that ended another way.
                     If ObjStatus.AcsEvent.responseStatusStrg.Equals("OK") Then
                         Main.WriteText_To_Listbox("Save EventLog : " & sb_Evenlog.ToString())
                         Save_attLog()
@@ -358,6 +360,10 @@ Public Class C_Relog
                             Exit While
                         End If
                     End If
+                Else
+                    UpdateCommand(CmbID, NET_ECMS_GetLastError())
+                    ReInsertCommand(CmbID)
+                    Exit While
                 End If
             End While
         End SyncLock
@@ -379,6 +385,7 @@ Public Class C_Relog
             Dim dic As New Hashtable
             sb = New Text.StringBuilder
             sb_Evenlog = New Text.StringBuilder
+            ckLogTimeinout.Clear()
             While (True)
                 ' A new request is created for every page, because an HttpWebRequest cannot be
                 ' sent twice.
@@ -433,6 +440,25 @@ Public Class C_Relog
                             TimeInout = oDate.ToString("yyyy-MM-dd HH:mm:ss", cien)
                         End If
                         Dim strTimeInout = oDate.ToString("yyyy-MM-dd HH:mm:ss", cien)
+                        ' Each punch takes its own in/out mode from the label, as in getEventLog,
+                        ' and its own temperature, which stays empty unless set below.
+                        Dim label As String = If(item.label Is Nothing, "", item.label)
+                        If label.ToLower = "check in" Then
+                            status = 0
+                        ElseIf label.ToLower = "check out" Then
+                            status = 1
+                        ElseIf label.ToLower = "break in" Then
+                            status = 2
+                        ElseIf label.ToLower = "break out" Then
+                            status = 3
+                        ElseIf label.ToLower = "overtime in" Then
+                            status = 4
+                        ElseIf label.ToLower = "overtime out" Then
+                            status = 5
+                        Else
+                            status = 6
+                        End If
+                        strTemperature = ""
 
                         ' A photo is handled only when the event carries a pictureURL. The file
                         ' name is built from the event time to the second, the employee number and
@@ -727,8 +753,8 @@ Public Class C_Relog
             Dim con As New SqlClient.SqlConnection(sqlcon)
             con.Open()
             Try
-                ' A SQL error is swallowed, so a failed batch loses every punch gathered in this
-                ' run while the command is still marked done with CmdReturn 0.
+                ' A SQL error closes the connection and goes on to the caller, so the command is
+                ' closed as failed (10) and not as done with CmdReturn 0.
                 sqlStr = "INSERT into ZFP_TimeInOut(PersonCardID,MachID,TimeInout,InOutMode,VerifyMode,WorkCode,Temperature) " +
                         " SELECT  PersonCardID,MachID,TimeInout,InOutMode,VerifyMode,WorkCode,Temperature" +
                         " FROM  ( select * from (values " + sb.ToString() + ") as em (PersonCardID,MachID,TimeInout,ID_TimeInout,InOutMode,VerifyMode,WorkCode,Temperature )) as b " +
@@ -739,7 +765,8 @@ Public Class C_Relog
                 Dim cmmd As New SqlClient.SqlCommand(sqlStr, con)
                 cmmd.ExecuteNonQuery()
             Catch ex As Exception
-
+                con.Close()
+                Throw
             End Try
             con.Close()
         End If
@@ -764,7 +791,8 @@ Public Class C_Relog
                 Dim cmmd As New SqlClient.SqlCommand(sqlStr, con)
                 cmmd.ExecuteNonQuery()
             Catch ex As Exception
-
+                con.Close()
+                Throw
             End Try
             con.Close()
         End If
