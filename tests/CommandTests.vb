@@ -135,8 +135,8 @@ Public Class CommandTests
     End Sub
 
     ''' <summary>Swipes emp and removes what a live event may have stored, so only relog can bring the rows.</summary>
-    Private Sub Swipe(emp As String)
-        Assert.Contains("pass for " & emp, F.Device.Send("swipe " & emp))
+    Private Sub Swipe(emp As String, Optional extra As String = "")
+        Assert.Contains("pass for " & emp, F.Device.Send("swipe " & emp & extra))
         ProgramFixture.Exec("delete from ZFP_TimeInOut where PersonCardID=@p0; delete from ZFP_Evenlog where PersonCardID=@p0", emp)
     End Sub
 
@@ -190,6 +190,37 @@ Public Class CommandTests
     <Fact>
     Public Sub RelogSentButNeverAnsweredIsSentAgain()
         Closed(Queue("relog", "relog=" & Today & "," & Today, Now.AddHours(-1)), "0")
+    End Sub
+
+    Private Shared Function Punch(emp As String) As String
+        Dim r As DataRow = ProgramFixture.Query("select InOutMode,Temperature from ZFP_TimeInOut where PersonCardID=@p0", emp).Rows(0)
+        Return r("InOutMode") & "|" & r("Temperature")
+    End Function
+
+    <Fact>
+    Public Sub RelogThroughTheServerKeepsAFourCharacterTemperature()
+        Enrol("7711", "-")
+        Swipe("7711", " t=36.5 check out")
+        Assert.Equal(0, Run("relog", "relog=" & Today & "," & Today))
+        Assert.Equal("1|36.5", Punch("7711"))
+    End Sub
+
+    ''' <summary>Each punch has its own label's mode and its own temperature, not those of the event before it.</summary>
+    <Fact>
+    Public Sub RelogOverHttpStoresEachPunchWithItsOwnModeAndTemperature()
+        Enrol("7811", "-")
+        Enrol("7812", "917812", False)
+        Swipe("7811", " t=36.5 check out")
+        Swipe("7812")
+        Dim d As C_MachineEHome = Dev
+        d.TypeRelog = 2 : d.ip = "127.0.0.1:18191" : d.username = "admin" : d.pass = "12345"
+        Try
+            Assert.Equal(0, Run("relog", "relog=" & Today & "," & Today))
+        Finally
+            d.TypeRelog = 1 : d.ip = "" : d.username = "" : d.pass = ""
+        End Try
+        Assert.Equal("1|36.5", Punch("7811"))
+        Assert.Equal("6|", Punch("7812"))
     End Sub
 
     <Fact>
