@@ -48,7 +48,7 @@ Public Class C_LineAPINotifyPlus
             Catch ex As Exception
             End Try
             sqlStr = sql_person
-            sqlStr &= " where isnull(ZFP_Person.UID,'') <> '' or isnull(ZFM_Cmb1.UID,'') <> '' "
+            sqlStr &= " where (isnull(ZFP_Person.UID,'') <> '' or isnull(ZFM_Cmb1.UID,'') <> '') "
             If PersoncardID <> "" Then
                 sqlStr &= " and ZFP_Person.PersonCardID='" & Replace(PersoncardID, "'", "''") & "'"
             End If
@@ -311,7 +311,7 @@ Public Class C_LineAPINotifyPlus
                 ' again on every scan.
                 If DsUid_Machine.Tables("UID_Machine").Rows.Count > 0 Then
                     drM = DsUid_Machine.Tables("UID_Machine").Rows(0)
-                    Mem_LineMachineUID.Add(TDBName & "_" & drM("SN"),
+                    Mem_LineMachineUID.Add(TDBName & "_" & SN,
                                                New Line_MachinePlus() With {.UID = drM("UID") & "", .LastTime = Date.Now.AddMinutes(-1), .MachName = drM("MachName") & "", .UIDGroup = "", .DatabaseName = TDBName, .DepartmentName = "", .LastTime_Clr = Date.Now.AddHours(6)})
                     Machine = Mem_LineMachineUID(TDBName & "_" & SN)
                 Else
@@ -388,6 +388,8 @@ Public Class C_LineAPINotifyPlus
         Dim for400x300 As New Bitmap(sourceBitmap, 400, 300)
 
         for400x300.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
+        for400x300.Dispose()
+        sourceBitmap.Dispose()
 
         imageBytes = ms.ToArray()
         imageStream.Close()

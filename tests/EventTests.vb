@@ -89,4 +89,29 @@ Public Class EventTests
         Next
         Assert.Matches("token: TOKEN_MACH\s+message: รหัสบัตรรูด : 2002\s+ชื่อ : Somchai Jaidee", got)
     End Sub
+
+    <Fact>
+    Public Sub SwipeAlertsTheMachineWhoseSerialIsStoredInOtherCase()
+        Dim port As Integer = 18096
+        Dim line As New StandInProcess("stubs/line/bin/LineNotify.exe", port.ToString)
+        ProgramFixture.WaitPort(port)
+        Enrol("2004")
+        ProgramFixture.Exec("update ZFM_Machine set SN='ds0000000001', UID='TOKEN_LOWER' where SN='DS0000000001'")
+        ProgramFixture.Exec("update ZFM_ConfigServer set chkLineMach=1 where id=1")
+        LineNotifyURL = "http://127.0.0.1:" & port & "/api/notify"
+        F.Main.getIPfromDB()
+        ModulClass.Service_LineNotifyPlus.MEM_deleteMachine(TDBName, "DS0000000001")
+        C_MachineEHome.Mem2("DEV01").IsValidate = True
+        Try
+            F.Device.Send("swipe 2004 mask=no")
+            ProgramFixture.WaitFor(Function() line.Printed.Contains("token: TOKEN_LOWER"), "machine message")
+        Finally
+            C_MachineEHome.Mem2("DEV01").IsValidate = False
+            ProgramFixture.Exec("update ZFM_Machine set SN='DS0000000001', UID=NULL where SN='DS0000000001'")
+            ProgramFixture.Exec("update ZFM_ConfigServer set chkLineMach=0 where id=1")
+            F.Main.getIPfromDB()
+            ModulClass.Service_LineNotifyPlus.MEM_deleteMachine(TDBName, "DS0000000001")
+            line.Dispose()
+        End Try
+    End Sub
 End Class
