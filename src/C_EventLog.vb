@@ -30,6 +30,7 @@ Public Class C_EventLog
     Public Sub ProcessEhomeAlarmACS(pXml As IntPtr, dwXmlLen As UInteger, TypeMap_ As TypeMapEhome, XMain As Mainserver, xMem As C_ServiceHK)
         Me.Main = XMain
         Me.xMem = xMem
+        Machine = Nothing
         Try
             TemperaturePic = ""
             Dim strXmlContent As String
@@ -117,7 +118,7 @@ Public Class C_EventLog
                 Try
                     cmd.ExecuteNonQuery()
                 Catch ex As Exception
-
+                    Main.WriteError_To_Listbox(Machine.DeviceID_ + "-->C_EventLog|ZFP_TimeInOut :" & Format(Now(), "dd-MMM-yyy HH:mm ") & ex.Message)
                 End Try
             End If
 
@@ -131,7 +132,7 @@ Public Class C_EventLog
             Try
                 cmdevent.ExecuteNonQuery()
             Catch ex As Exception
-
+                Main.WriteError_To_Listbox(Machine.DeviceID_ + "-->C_EventLog|ZFP_Evenlog :" & Format(Now(), "dd-MMM-yyy HH:mm ") & ex.Message)
             End Try
             conn.Close()
 
@@ -189,7 +190,7 @@ Public Class C_EventLog
                         Try
                             cmd.ExecuteNonQuery()
                         Catch ex As Exception
-
+                            Main.WriteError_To_Listbox(Machine.DeviceID_ + "-->C_EventLog|ZFP_ShowPhoto :" & Format(Now(), "dd-MMM-yyy HH:mm ") & ex.Message)
                         End Try
 
 
@@ -216,7 +217,7 @@ Public Class C_EventLog
                             Try
                                 cmd.ExecuteNonQuery()
                             Catch ex As Exception
-
+                                Main.WriteError_To_Listbox(Machine.DeviceID_ + "-->C_EventLog|ZFM_Temperature :" & Format(Now(), "dd-MMM-yyy HH:mm ") & ex.Message)
                             End Try
                         End If
                         conn.Close()
@@ -266,7 +267,7 @@ Public Class C_EventLog
             End If
 
         Catch ex As Exception
-            Main.WriteError_To_Listbox(Machine.DeviceID_ + "-->C_EventLog|ProcessEhomeAlarmACS :" & Format(Now(), "dd-MMM-yyy HH:mm ") & ex.Message + "|" & ex.StackTrace)
+            Main.WriteError_To_Listbox(If(Machine Is Nothing, "", Machine.DeviceID_) + "-->C_EventLog|ProcessEhomeAlarmACS :" & Format(Now(), "dd-MMM-yyy HH:mm ") & ex.Message + "|" & ex.StackTrace)
         End Try
 
     End Sub
