@@ -80,9 +80,10 @@ Public Class C_GetPicture
             Stateindex = CHCNetSDK.NET_DVR_GetNextRemoteConfig(EventChannel, struResult, dwCCStatusSize)
             Select Case Stateindex
                 Case CHCNetSDK.NET_SDK_GET_NEXT_STATUS_SUCCESS
-                    ' An exception while saving clears Loopre, which ends the loop after this
-                    ' record.
+                    ' An exception while saving clears Loopre, which stops the remote
+                    ' configuration and ends the loop after this record.
                     ProcessAcsEvent(struResult, Loopre)
+                    If Not Loopre Then CHCNetSDK.NET_DVR_StopRemoteConfig(EventChannel)
                 Case CHCNetSDK.NET_SDK_GET_NEXT_STATUS_NEED_WAIT
                     ' The loop has no retry limit while the device keeps answering NEED_WAIT; it
                     ' polls every 200 ms.
@@ -176,9 +177,13 @@ Public Class C_GetPicture
                             Main.WriteText_To_Listbox(Machine.IP_ + "-->C_GetPicture|AcsEventPicture :" + ex.Message)
                         End Try
                         Try
-                            ' Insert errors are swallowed, and the method still returns 1.
+                            ' An insert error is logged and the picture removed, so a later
+                            ' download of the window handles the event again; the method still
+                            ' returns 1.
                             Insert_DB(AcsEventCfg.struAcsEventInfo.dwEmployeeNo, T_Time.ToString("yyyy-MM-dd HH:mm:ss"), tepemp, "", MaskWear, temperatureFile, PictureArrayData)
                         Catch exs As Exception
+                            Main.WriteText_To_Listbox(Machine.IP_ + "-->C_GetPicture|Insert_DB :" + exs.Message)
+                            File.Delete(path_temperatureFile)
                         End Try
                     End If
                     Return 1
