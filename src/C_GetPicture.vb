@@ -208,18 +208,21 @@ Public Class C_GetPicture
              " ZFM_Temperature.MachID=b.MachID ) " +
              "order by b.TimeInout"
         Dim cConn As SqlConnection = New SqlConnection(sqlcon)
-        cConn.Open()
-        Dim cmd As SqlCommand = New SqlCommand(sqlStr, cConn)
-        cmd.Parameters.AddWithValue("@MachID", Machine.MachID)
-        ' TimeInout is passed as "yyyy-MM-dd HH:mm:ss" text, and SQL Server converts it on insert.
-        cmd.Parameters.AddWithValue("@TimeInout", T_Timeinout)
-        cmd.Parameters.AddWithValue("@LogName", workcode.Trim)
-        cmd.Parameters.AddWithValue("@PersonCardID", EnrollNumber)
-        cmd.Parameters.AddWithValue("@Temperature", CurrTemperature)
-        cmd.Parameters.AddWithValue("@TemperaturePic", File_)
-        cmd.Parameters.AddWithValue("@Mask", MaskWear)
-        cmd.ExecuteNonQuery()
-        cConn.Close()
+        Try
+            cConn.Open()
+            Dim cmd As SqlCommand = New SqlCommand(sqlStr, cConn)
+            cmd.Parameters.AddWithValue("@MachID", Machine.MachID)
+            ' TimeInout is passed as "yyyy-MM-dd HH:mm:ss" text, and SQL Server converts it on insert.
+            cmd.Parameters.AddWithValue("@TimeInout", T_Timeinout)
+            cmd.Parameters.AddWithValue("@LogName", workcode.Trim)
+            cmd.Parameters.AddWithValue("@PersonCardID", EnrollNumber)
+            cmd.Parameters.AddWithValue("@Temperature", CurrTemperature)
+            cmd.Parameters.AddWithValue("@TemperaturePic", File_)
+            cmd.Parameters.AddWithValue("@Mask", MaskWear)
+            cmd.ExecuteNonQuery()
+        Finally
+            cConn.Close()
+        End Try
     End Sub
 
 End Class

@@ -448,7 +448,7 @@ Public Class C_LineAPINotifyPlus
             ' LineUID holds the notify token itself, sent as a bearer token.
             wc.Headers.Add("Authorization", "Bearer " & LineUID & "")
             'Message 
-            Dim data As Byte() = Text.Encoding.UTF8.GetBytes("message=" & StrMessage & "")
+            Dim data As Byte() = Text.Encoding.UTF8.GetBytes("message=" & Net.WebUtility.UrlEncode(StrMessage) & "")
             ' WebClient throws WebException on an error status. The Catch then returns the
             ' exception message instead of the success text.
             Dim responsebytes As Byte() = wc.UploadData(New Uri(url), "POST", data)

@@ -65,10 +65,10 @@ Module Program
         If contentType.StartsWith("multipart/form-data", StringComparison.OrdinalIgnoreCase) Then
             ReadMultipart(contentType, body)
         Else
-            ' The program sends "message=" & text without URL-encoding it, so the raw text is printed.
+            ' The program sends "message=" & the URL-encoded text; the decoded text is printed.
             Dim text As String = Encoding.UTF8.GetString(body)
             Dim i As Integer = text.IndexOf("message=", StringComparison.Ordinal)
-            Console.WriteLine("  message: " & If(i >= 0, text.Substring(i + 8), "(none) body=" & text))
+            Console.WriteLine("  message: " & If(i >= 0, WebUtility.UrlDecode(text.Substring(i + 8)), "(none) body=" & text))
         End If
 
         Reply(ctx, 200, "{""status"":200,""message"":""ok""}")
