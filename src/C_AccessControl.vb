@@ -82,6 +82,9 @@ Public Class C_AccessControl
                 Next
             Next
             m_strInputXml &= "]}}"
+        Else
+            ' No week plan with this id: nothing is built, so nothing is sent.
+            Return False
         End If
         ' ConfigMethod fills ptrCfg and the request buffers. struPTXML and m_szUrl are read back
         ' so that the pointers freed below are the ones it set.
@@ -217,6 +220,9 @@ Public Class C_AccessControl
                 End If
             Next
             m_strInputXml &= "]}}"
+        Else
+            ' No holiday with this id: nothing is built, so nothing is sent.
+            Return False
         End If
         Dim SetCfg As New C_ConfigMethod(struPTXML, m_szUrl)
         SetCfg.ConfigMethod(ptrCfg, strTemp, m_strInputXml, OutBufferLen)

@@ -20,15 +20,18 @@ Public Class C_Command
         da_.GetDataset(ds_, sqlStr, "ZFP_CommanManchine")
         Dim cmd1 As connExecute = New connExecute()
         cmd1.Open()
-        ' Uses the same filter as the select, so the rows just loaded are the ones stamped with
-        ' CmdTransTime.
+        ' Only the rows just loaded are stamped with CmdTransTime, each by its Cmd_ID, so a
+        ' matching row inserted after the select stays for the next call.
         cmd1.sqlStr = "update ZFP_CommanManchine set CmdTransTime = getdate() " & _
-                      " Where  statusDel=0 and  CmdContent like '" & Replace(strComman, "'", "''") & "' and  CmdTransTime is null and MachID= " & MachID
+                      " Where  statusDel=0 and  CmdContent like '" & Replace(strComman, "'", "''") & "' and  CmdTransTime is null and MachID= " & MachID & " and Cmd_ID=?"
 
         cmd1.cmdConnection()
         ' A failed update is ignored. Those rows stay unsent and come back on the next call.
         Try
-            cmd1.ExecuteNonQuery()
+            For Each r As Data.DataRow In ds_.Tables("ZFP_CommanManchine").Rows
+                cmd1.sqlParameter_Value("@p1", "NM", r("Cmd_ID"))
+                cmd1.ExecuteNonQuery()
+            Next
         Catch ex As Exception
         End Try
         cmd1.Close()
@@ -44,12 +47,16 @@ Public Class C_Command
         da_.GetDataset(ds_, sqlStr, "ZFP_CommanManchine")
         Dim cmd1 As connExecute = New connExecute()
         cmd1.Open()
+        ' As in getCommand, only the rows just loaded are stamped.
         cmd1.sqlStr = "update ZFP_CommanManchine set CmdTransTime = getdate() " & _
-                      " Where  statusDel=0 and  CmdContent like '%" & Replace(strComman, "'", "''") & "%' and  CmdTransTime is null and MachID= " & MachID
+                      " Where  statusDel=0 and  CmdContent like '%" & Replace(strComman, "'", "''") & "%' and  CmdTransTime is null and MachID= " & MachID & " and Cmd_ID=?"
 
         cmd1.cmdConnection()
         Try
-            cmd1.ExecuteNonQuery()
+            For Each r As Data.DataRow In ds_.Tables("ZFP_CommanManchine").Rows
+                cmd1.sqlParameter_Value("@p1", "NM", r("Cmd_ID"))
+                cmd1.ExecuteNonQuery()
+            Next
         Catch ex As Exception
         End Try
         cmd1.Close()

@@ -28,10 +28,18 @@ Public Class C_CommandEhome
 
         cn = New connExecute(0)
         cn.Open()
-        cn.sqlStr = "update ZFP_CommanManchine set CmdTransTime = getdate()  Where  statusDel=0 and  CmdContent like '" & safeComman & "'   and  CmdTransTime is null and MachID= " & MachID
+        ' Only the rows just loaded are marked, each by its Cmd_ID, so a matching row inserted after
+        ' the select stays pending.
+        cn.sqlStr = "update ZFP_CommanManchine set CmdTransTime = getdate()  Where  statusDel=0 and  CmdContent like '" & safeComman & "'   and  CmdTransTime is null and MachID= " & MachID & " and Cmd_ID=?"
         cn.cmdConnection()
-        cn.ExecuteNonQuery()
-        cn.Close()
+        Try
+            For Each r As DataRow In ds_.Tables("ZFP_CommanManchine").Rows
+                cn.sqlParameter_Value("@p1", "NM", r("Cmd_ID"))
+                cn.ExecuteNonQuery()
+            Next
+        Finally
+            cn.Close()
+        End Try
 
     End Sub
 

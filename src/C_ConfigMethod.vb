@@ -32,7 +32,7 @@ Public Class C_ConfigMethod
         m_szUrl = System.Text.Encoding.Default.GetBytes(strTemp)
 
         'InBuffer缓冲区
-        struPTXML.pRequestUrl = Marshal.AllocHGlobal(300)
+        struPTXML.pRequestUrl = Marshal.AllocHGlobal(m_szUrl.Length)
         ' URL bytes use the system default code page, with no terminator. The length goes
         ' separately in dwRequestUrlLen.
         Marshal.Copy(m_szUrl, 0, struPTXML.pRequestUrl, m_szUrl.Length)

@@ -24,10 +24,11 @@ Public Class C_DelFace
     Public Sub Delete_ByFaceUser()
         struDelCfg.dwSize = Marshal.SizeOf(struDelCfg)
         struDelCfg.byMode = 0
-        ' Any exception ends the loop silently, so later rows are skipped without a log line.
-        Try
-            For Each dr As DataRow In dtZFP_Person.Rows
-
+        ' An exception skips only its own row, which is logged; the later rows are still tried.
+        For Each dr As DataRow In dtZFP_Person.Rows
+            Try
+                ' The card field is cleared first, so no byte of an earlier, longer card number stays.
+                Array.Clear(struDelCfg.struProcessMode.byCardNo, 0, struDelCfg.struProcessMode.byCardNo.Length)
                 StrToByteArray(struDelCfg.struProcessMode.byCardNo, dr("CardProx"))
                 GetCardReaderIndex(struDelCfg.struProcessMode.byEnableCardReader)
                 GetFaceIDWhenDelByCard(struDelCfg)
@@ -48,10 +49,10 @@ Public Class C_DelFace
 
                 ' Freed after each row's call, whatever the result.
                 FreeHGlobal(ptrStruCond)
-            Next
-        Catch ex As Exception
-
-        End Try
+            Catch ex As Exception
+                Main.WriteError_To_Listbox(IP & "-->C_DeleteUser|Delete_ByFaceUser:" & Format(Now, "dd-MMM-yyy HH:mm ") & " " & dr("PersonCardID") & " " & ex.Message)
+            End Try
+        Next
     End Sub
     ''' <summary>
     ''' Same copy rule as C_DeleteUser.StrToByteArray. Oversized input is skipped, not truncated.

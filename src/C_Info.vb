@@ -281,15 +281,20 @@ Pre_Finish_:
             If Not strTenp = String.Empty Then
 
                 strTenp = strTenp.Replace(Convert.ToChar(0), "")
-                Dim xmlRoot As XElement = XElement.Parse(strTenp)
-
-                strTenp = strTenp.Replace(Convert.ToChar(0), "")
-
-
                 Dim doc As XmlDocument = New XmlDocument()
+                ' A reply that is not well-formed XML frees the request buffers and returns False.
                 Try
+                    Dim xmlRoot As XElement = XElement.Parse(strTenp)
+
+                    strTenp = strTenp.Replace(Convert.ToChar(0), "")
+
+
                     doc.LoadXml(strTenp)
                 Catch ex As Exception
+                    Marshal.FreeHGlobal(struPTXML.pRequestUrl)
+                    Marshal.FreeHGlobal(struPTXML.pInBuffer)
+                    Marshal.FreeHGlobal(struPTXML.pOutBuffer)
+                    Marshal.FreeHGlobal(ptrCfg)
                     Return False
                 End Try
 
@@ -347,12 +352,17 @@ Pre_Finish_:
             If Not strTenp = String.Empty Then
 
                 strTenp = strTenp.Replace(Convert.ToChar(0), "")
-                Dim xmlRoot As XElement = XElement.Parse(strTenp)
-
                 Dim doc As XmlDocument = New XmlDocument()
+                ' A reply that is not well-formed XML frees the request buffers and returns False.
                 Try
+                    Dim xmlRoot As XElement = XElement.Parse(strTenp)
+
                     doc.LoadXml(strTenp)
                 Catch ex As Exception
+                    Marshal.FreeHGlobal(struPTXML.pRequestUrl)
+                    Marshal.FreeHGlobal(struPTXML.pInBuffer)
+                    Marshal.FreeHGlobal(struPTXML.pOutBuffer)
+                    Marshal.FreeHGlobal(ptrCfg)
                     Return False
                 End Try
 

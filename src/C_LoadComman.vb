@@ -28,21 +28,22 @@ Public Class C_LoadComman
         Dim idx As Integer
         idx = 1
         Dim WithCon As New SqlClient.SqlConnection(sqlcon)
-        WithCon.Open()
         Try
+            WithCon.Open()
             con.Open()
             ' The reader keeps this connection busy until it is closed, so the update inside the
             ' loop runs on the separate WithCon connection. Val turns a missing or non-numeric
             ' MachID into 0.
             sr = con.ExecuteReader("select top 1000 * from ZFP_CommanManchine with(nolock) Where CmdTransTime is null and MachID= " & Val(MachID & "") & " Order by Cmd_ID", Nothing, CommandBehavior.Default)
             While sr.Read
-                ' The row is marked as sent before it is dispatched. A failed update is ignored
-                ' and the command is still sent.
+                ' The row is marked as sent before it is dispatched. If the update fails, the
+                ' command is not sent now; the row stays queued for the next pass.
                 sqlStr = "update ZFP_CommanManchine set CmdTransTime = getdate()  Where Cmd_ID=" & Val(sr("Cmd_ID") & "")
                 Try
                     Dim cmd As New SqlClient.SqlCommand(sqlStr, WithCon)
                     cmd.ExecuteNonQuery()
                 Catch ex As Exception
+                    Continue While
                 End Try
                 ' A command with empty content is still marked as sent, but it never reaches the
                 ' terminal.
@@ -56,6 +57,9 @@ Public Class C_LoadComman
             WithCon.Close()
         Catch ex As Exception
             Main.WriteError_To_Listbox(ehomename & "Error LoadCommand :" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
+            If sr IsNot Nothing Then sr.Close()
+            con.Close()
+            WithCon.Close()
         End Try
         Main.Ehome_loadcommand.Start()
         Return re
@@ -65,7 +69,6 @@ Public Class C_LoadComman
         Main.Ehome_loadcommand.Stop()
         Dim re As String
         Dim con As New connExecute(0)
-        con.Open()
         Dim Dt As DataTable
         Dim idx As Integer
         Dim iCount As Integer
@@ -73,7 +76,7 @@ Public Class C_LoadComman
         Dim rowsrec As Integer
         Dim drNew As DataRow
         Try
-
+            con.Open()
             sqlStr = "select top 500 ZFP_CommanManchine.*,IPAddress2 from ZFP_CommanManchine With(nolock) "
             sqlStr += " inner join ZFM_Machine With(nolock) on ZFM_Machine.MachID = ZFP_CommanManchine.MachID "
             sqlStr &= " Where CmdTransTime Is null and ZFP_CommanManchine.MachID=" & Val(MachID & "") & " Order by Cmd_ID "
@@ -90,10 +93,11 @@ Public Class C_LoadComman
                     con.sqlStr = "update ZFP_CommanManchine set CmdTransTime = getdate()  Where Cmd_ID=" & Val(drNew("Cmd_ID") & "")
                     con.cmdTxt()
                     con.cmdConnection()
+                    ' A row whose update fails is not sent now; it stays queued for the next pass.
                     Try
                         con.ExecuteNonQuery()
                     Catch ex As Exception
-
+                        Continue For
                     End Try
                     ' IPAddress2 from ZFM_Machine is passed on, but only the getuser command uses
                     ' it.
@@ -121,7 +125,6 @@ Public Class C_LoadComman
 
         Dim re As String
         Dim con As New connExecute(0)
-        con.Open()
         Dim Dt As DataTable
         Dim idx As Integer
         Dim iCount As Integer
@@ -129,6 +132,7 @@ Public Class C_LoadComman
         Dim rowsrec As Integer
         Dim drNew As DataRow
         Try
+            con.Open()
             sqlStr = "select top 10 Cmd_ID from ZFP_CommanManchine With(nolock) "
             'ค้นหาคำสั่ง relog ที่ยังไม่ได้รับผล แล้วจะทำการ update CmdTransTime = NULL เพื่อให้ LoadcommandDT นำคำสั่งไปส่งให้ Machine ใหม่อีกครั้ง
             sqlStr &= " Where CmdTransTime is not null and CmdName='relog' and CmdOverTime is null and CmdReturn is null and ZFP_CommanManchine.MachID=" & Val(MachID & "") & " Order by Cmd_ID "

@@ -78,6 +78,7 @@ Public Class C_getFaceEhome
 
         Dim pNewPath As IntPtr = Marshal.AllocHGlobal(Marshal.SizeOf(PicFilepath))
         Marshal.StructureToPtr(PicFilepath, pFilepath, False)
+        Marshal.FreeHGlobal(pNewPath)
     End Sub
     Private Shared Function IsUnderFolder(ByVal baseFolder As String, ByVal candidate As String) As Boolean
         Try
@@ -242,15 +243,19 @@ Public Class C_getFaceEhome
                             Dim strthirdnew As String = tmpSTORAGE_PATH
                             Dim strfpid As String = Item.FPID & ".jpg"
                             strthirdnew = strthirdnew & "\" & Surl
+                            ' A picture URL or person ID that leads out of the temp or picture folder counts as a
+                            ' picture that could not be fetched.
+                            Dim IsInside As Boolean = IsUnderFolder(tmpSTORAGE_PATH, strthirdnew) AndAlso IsUnderFolder(tmpSTORAGE_PATH, tmpSTORAGE_PATH & "\" & Left(Surl, Math.Max(Surl.Length - 4, 0))) AndAlso
+                                IsUnderFolder(tmpSTORAGE_PATH, tmpSTORAGE_PATH & "\" & strfpid) AndAlso IsUnderFolder(webPicturePATH, webPicturePATH & "\" & strfpid)
 
                             ''-------------ลบรูปภาพ-------------------
                             Try
-                                My.Computer.FileSystem.DeleteFile(tmpSTORAGE_PATH & "\" & strfpid)
+                                If IsInside Then My.Computer.FileSystem.DeleteFile(tmpSTORAGE_PATH & "\" & strfpid)
                             Catch ex As Exception
                             End Try
 
 
-                            If (Not File.Exists(tmpSTORAGE_PATH & "\" & strfpid)) Then
+                            If IsInside AndAlso (Not File.Exists(tmpSTORAGE_PATH & "\" & strfpid)) Then
                                 Try
                                     Try
                                         My.Computer.FileSystem.RenameFile(strthirdnew, strfpid)
@@ -268,7 +273,9 @@ Public Class C_getFaceEhome
                                         My.Computer.FileSystem.RenameFile(strthirdnew, strfpid)
                                         My.Computer.FileSystem.CopyFile(tmpSTORAGE_PATH & "\" & strfpid, webPicturePATH & "\" & strfpid, True)
                                     End Try
-                                Finally
+                                Catch ex As Exception
+                                    ' The fallback name failed too; the picture is already listed as not fetched.
+                                    Continue For
                                 End Try
 
                                 Try
@@ -343,7 +350,7 @@ Public Class C_getFaceEhome
                                         Else
                                             strPersonID = strPersonID + "," + Item.FPID
                                         End If
-                                        Exit For
+                                        Continue For
                                     End If
                                     Dim strdec As String = "/kms/services/rest/dataInfoService/downloadFile?id="
                                     Dim strdec2 As String = "/pic"
@@ -356,14 +363,18 @@ Public Class C_getFaceEhome
                                     Dim strthirdnew As String = tmpSTORAGE_PATH
                                     Dim strfpid As String = Item.FPID & ".jpg"
                                     strthirdnew = strthirdnew & "\" & Surl
+                                    ' A picture URL or person ID that leads out of the temp or picture folder counts as a
+                                    ' picture that could not be fetched.
+                                    Dim IsInside As Boolean = IsUnderFolder(tmpSTORAGE_PATH, strthirdnew) AndAlso IsUnderFolder(tmpSTORAGE_PATH, tmpSTORAGE_PATH & "\" & Left(Surl, Math.Max(Surl.Length - 4, 0))) AndAlso
+                                        IsUnderFolder(tmpSTORAGE_PATH, tmpSTORAGE_PATH & "\" & strfpid) AndAlso IsUnderFolder(webPicturePATH, webPicturePATH & "\" & strfpid)
 
                                     ''-------------ลบรูปภาพ-------------------
                                     Try
-                                        My.Computer.FileSystem.DeleteFile(tmpSTORAGE_PATH & "\" & strfpid)
+                                        If IsInside Then My.Computer.FileSystem.DeleteFile(tmpSTORAGE_PATH & "\" & strfpid)
                                     Catch ex As Exception
                                     End Try
 
-                                    If (Not File.Exists(tmpSTORAGE_PATH & "\" & strfpid)) Then
+                                    If IsInside AndAlso (Not File.Exists(tmpSTORAGE_PATH & "\" & strfpid)) Then
                                         Try
                                             Try
                                                 My.Computer.FileSystem.RenameFile(strthirdnew, strfpid)
@@ -380,7 +391,9 @@ Public Class C_getFaceEhome
                                                 My.Computer.FileSystem.RenameFile(strthirdnew, strfpid)
                                                 My.Computer.FileSystem.CopyFile(tmpSTORAGE_PATH & "\" & strfpid, webPicturePATH & "\" & strfpid, True)
                                             End Try
-                                        Finally
+                                        Catch ex As Exception
+                                            ' The fallback name failed too; the picture is already listed as not fetched.
+                                            Continue For
                                         End Try
 
                                         Try

@@ -235,6 +235,12 @@ Public Class CommandTests
     End Sub
 
     <Fact>
+    Public Sub HolidayWithNoRowFailsAndSendsNothing()
+        Assert.Equal(1, Run("holiday", "holiday=66"))
+        Assert.DoesNotContain("UserRightHolidayPlanCfg/66", F.Device.Send("list"))
+    End Sub
+
+    <Fact>
     Public Sub HolidaygroupSendsTheHolidaysOfItsType()
         ProgramFixture.Exec("insert into ZFM_Holiday(HolidayID,HolidayType) values(8,3),(9,3)")
         Assert.Equal(0, Run("holidaygroup", "holidaygroup=3"))
@@ -273,6 +279,19 @@ Public Class CommandTests
         Dim list As String = F.Device.Send("list")
         Assert.Equal(0, Count(list, "faces"))
         Assert.Contains("face libraries: 1 blackFD", list)
+    End Sub
+
+    ''' <summary>A pass that cannot reach the database must not stop the poller.</summary>
+    <Fact>
+    Public Sub PollerGoesOnAfterTheDatabaseWasUnreachable()
+        Dim good As String = sqlcon
+        sqlcon = "server=127.0.0.1,1;database=SellaVex;uid=sa;pwd=secret"
+        Try
+            Threading.Thread.Sleep(7000) ' longer than the poller's 5 s interval
+        Finally
+            sqlcon = good
+        End Try
+        Assert.Equal(0, Run("info", "info"))
     End Sub
 
     <Fact>
