@@ -32,7 +32,8 @@ Public Class C_MachineEHome
     ''' <summary>
     ''' Finds the ZFM_Machine row for this serial number and loads its settings into this object. A
     ''' missing row is inserted and a changed device ID is written back; both then loop to re-read,
-    ''' so the method only exits after reading a row whose IPAddress equals DeviceID.
+    ''' so the method exits after reading a row whose IPAddress equals DeviceID, or with MachID 0
+    ''' when that insert or update fails.
     ''' </summary>
     Public Sub getDataDeviceID(DeviceID As String, sn_ As String)
         MachID = 0
@@ -59,7 +60,9 @@ Public Class C_MachineEHome
                         execute.cmdConnection()
                         execute.ExecuteNonQuery()
                     Catch ex As Exception
-
+                        execute.Close()
+                        MachID = 0
+                        Exit While
                     End Try
                     execute.Close()
                     Continue While
@@ -99,11 +102,13 @@ Public Class C_MachineEHome
                 Dim execute As New connExecute(0)
                 execute.Open()
                 Try
-                    execute.sqlStr = "Insert into ZFM_Machine(MachName,SN,SN_Code,IPAddress,chkCard,chkFinger,DeviceType,TypeRelog) values('" & (DeviceID & "").Replace("'", "''") & "','" & (sn_ & "").Replace("'", "''") & "','','" & (DeviceID & "").Replace("'", "''") & "',0,0,'att',1)"
+                    execute.sqlStr = "Insert into ZFM_Machine(MachName,SN,SN_Code,IPAddress,chkCard,chkFinger,DeviceType,TypeRelog) values('" & (DeviceID & "").Replace("'", "''") & "','" & (sn_ & "").Trim.Replace("'", "''") & "','','" & (DeviceID & "").Replace("'", "''") & "',0,0,'att',1)"
                     execute.cmdConnection()
                     execute.ExecuteNonQuery()
                 Catch ex As Exception
-
+                    execute.Close()
+                    MachID = 0
+                    Exit While
                 End Try
                 execute.Close()
             End If

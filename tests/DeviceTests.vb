@@ -19,4 +19,11 @@ Public Class DeviceTests
         Assert.Equal("DEV02", rows.Rows(0)("IPAddress"))
         Assert.False(C_MachineEHome.Mem2("DEV01").IsValidate)
     End Sub
+
+    <Fact>
+    Public Sub APaddedSerialIsStoredAsItIsLookedUp()
+        Dim m As New C_MachineEHome(F.Main)
+        Assert.True(Threading.Tasks.Task.Run(Sub() m.getDataDeviceID("DEV03", " DS0000000003")).Wait(20000), "registration returns")
+        Assert.Equal(1, ProgramFixture.Query("select MachID from ZFM_Machine where SN='DS0000000003'").Rows.Count)
+    End Sub
 End Class
