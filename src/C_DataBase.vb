@@ -75,8 +75,9 @@ Public Class C_DataBase
             dr.Close()
             cn.Close()
         Catch
+            If cn IsNot Nothing Then cn.Close()
         End Try
-        If formatpersonCode.Trim = "" Then formatpersonCode = "00000"
+        If (formatpersonCode & "").Trim = "" Then formatpersonCode = "00000"
 
         Try
             cn = New connExecute(ConStr)
@@ -90,6 +91,7 @@ Public Class C_DataBase
             dr.Close()
             cn.Close()
         Catch
+            If cn IsNot Nothing Then cn.Close()
         End Try
 
 
@@ -152,6 +154,7 @@ Public Class C_DataBase
             dr.Close()
             cn.Close()
         Catch
+            If cn IsNot Nothing Then cn.Close()
         End Try
         ' With an empty name nothing is cached, so each call reloads.
         If TDBName <> "" Then

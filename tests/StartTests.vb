@@ -22,6 +22,8 @@ Public Class StartTests
         Try
             ProgramFixture.WriteConfig("127.0.0.1,1", "sa", "secret")
             Assert.False(F.Main.Invoke(Function() F.Main.ConnectDatabase()))
+            ' Settings read from a server that can't be reached keep their defaults.
+            Assert.Equal("00000", New C_DataBase(F.Main).CheckDataBase("", "server=127.0.0.1,1;database=SellaVex;uid=sa;pwd=secret").formatpersonCode)
         Finally
             ProgramFixture.WriteConfig("127.0.0.1," & ProgramFixture.SqlPort, "user one", "pass#word")
             Assert.True(F.Main.Invoke(Function() F.Main.ConnectDatabase()))
