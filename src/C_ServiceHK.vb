@@ -97,10 +97,10 @@ Public Class C_ServiceHK
                 Dim sSessionKey As Byte() = New Byte(17 - 1) {}
                 tempRegInfo.struRegInfo.bySessionKey.CopyTo(sSessionKey, 0)
 
-                If tempRegInfo.struRegInfo.byDevProtocolVersion(0) = "2" Then
+                If tempRegInfo.struRegInfo.byDevProtocolVersion(0) = Asc("2") Then
                     oneAddLocalDevice.dwVersion = 2
 
-                ElseIf "4" = tempRegInfo.struRegInfo.byDevProtocolVersion(0) Then
+                ElseIf Asc("4") = tempRegInfo.struRegInfo.byDevProtocolVersion(0) Then
                     oneAddLocalDevice.dwVersion = 4
                 Else
                     oneAddLocalDevice.dwVersion = 5
@@ -133,7 +133,7 @@ Public Class C_ServiceHK
                 If m_bUseAccessList Then
                     For i = 0 To 64 - 1
                         If 4 > oneAddLocalDevice.dwVersion Then
-                            If tempRegInfo.struRegInfo.byDeviceID.Equals(m_stAccessDeviceList(i).sSerialNumber) Then  ' 2.0 device
+                            If IsSameSerial(tempRegInfo.struRegInfo.byDeviceID, m_stAccessDeviceList(i).sSerialNumber) Then  ' 2.0 device
                                 Marshal.StructureToPtr(oneAddLocalDevice, oneDespcIntPtr, False)
                                 Dim msg As Message = New Message()
                                 msg.Msg = WM_ADD_DEV
@@ -141,7 +141,7 @@ Public Class C_ServiceHK
                                 Return True
                             End If
                         Else
-                            If tempRegInfo.struRegInfo.sDeviceSerial.Equals(m_stAccessDeviceList(i).sSerialNumber) Then  ' 4.0 and 5.0 device
+                            If IsSameSerial(tempRegInfo.struRegInfo.sDeviceSerial, m_stAccessDeviceList(i).sSerialNumber) Then  ' 4.0 and 5.0 device
                                 Marshal.StructureToPtr(oneAddLocalDevice, oneDespcIntPtr, False)
                                 Dim msg As Message = New Message()
                                 msg.Msg = WM_ADD_DEV
@@ -237,9 +237,9 @@ Public Class C_ServiceHK
                 Dim DeviceSerial As Byte() = New Byte(12) {}
                 tempRegInfo.struRegInfo.sDeviceSerial.CopyTo(DeviceSerial, 0)
 
-                If 2 = tempRegInfo.struRegInfo.byDevProtocolVersion(0) Then
+                If Asc("2") = tempRegInfo.struRegInfo.byDevProtocolVersion(0) Then
                     oneAddLocalDevice.dwVersion = 2
-                ElseIf 4 = tempRegInfo.struRegInfo.byDevProtocolVersion(0) Then
+                ElseIf Asc("4") = tempRegInfo.struRegInfo.byDevProtocolVersion(0) Then
                     oneAddLocalDevice.dwVersion = 4
                 Else
                     oneAddLocalDevice.dwVersion = 5
@@ -248,7 +248,7 @@ Public Class C_ServiceHK
                 If m_bUseAccessList Then
                     For i = 0 To 64 - 1
                         If 4 > oneAddLocalDevice.dwVersion Then
-                            If tempRegInfo.struRegInfo.byDeviceID.Equals(m_stAccessDeviceList(i).sSerialNumber) Then
+                            If IsSameSerial(tempRegInfo.struRegInfo.byDeviceID, m_stAccessDeviceList(i).sSerialNumber) Then
 
                                 Marshal.StructureToPtr(oneAddLocalDevice, oneDespcIntPtr, False)
                                 Dim messageAccess As New Message()
@@ -257,7 +257,7 @@ Public Class C_ServiceHK
                                 Return True
                             End If
                         Else
-                            If tempRegInfo.struRegInfo.sDeviceSerial.Equals(m_stAccessDeviceList(i).sSerialNumber) Then
+                            If IsSameSerial(tempRegInfo.struRegInfo.sDeviceSerial, m_stAccessDeviceList(i).sSerialNumber) Then
 
                                 Marshal.StructureToPtr(oneAddLocalDevice, oneDespcIntPtr, False)
                                 Dim messageAccess As New Message()
@@ -948,12 +948,19 @@ Public Class C_ServiceHK
         Dim i As Integer
         For i = 0 To 64 - 1
             ' compare char array
-            If pSerialNumber.Equals(m_stAccessDeviceList(i).sSerialNumber) Then
+            If IsSameSerial(pSerialNumber, m_stAccessDeviceList(i).sSerialNumber) Then
                 Return True
             End If
 
         Next i
         Return False
+    End Function
+    ''' <summary>
+    ''' Compares two NUL-padded character buffers by their text, so buffers of different sizes
+    ''' holding the same serial match. A missing buffer matches nothing.
+    ''' </summary>
+    Private Shared Function IsSameSerial(ByVal a As Byte(), ByVal b As Byte()) As Boolean
+        Return a IsNot Nothing AndAlso b IsNot Nothing AndAlso Encoding.Default.GetString(a).TrimEnd(Chr(0)) = Encoding.Default.GetString(b).TrimEnd(Chr(0))
     End Function
     Public Function SS_Storage_Callback(ByVal iHandle As Integer, ByVal pFileName As IntPtr, ByVal pFileBuf As IntPtr, ByVal dwFileLen As Integer, ByVal pFilepath As IntPtr, ByVal pUser As IntPtr) As Boolean
 
