@@ -21,7 +21,9 @@ Public Class C_CkConnec
         Dim OutBufferLen As Integer = 1024 * 30
         ConfigMethod(ptrCfg, m_strTemp, m_strInputXml, OutBufferLen)
 
-        If (HCEHomeCMS.NET_ECMS_PostPTXMLConfig(dr("MachID"), ptrCfg) = False) Then
+        ' The terminal is addressed by the SDK login id of the connected device with this MachID.
+        Dim Machine = (From m In C_MachineEHome.Mem2.Values Where m.MachID = dr("MachID") & "" Select m).FirstOrDefault()
+        If Machine Is Nothing OrElse (HCEHomeCMS.NET_ECMS_PostPTXMLConfig(Machine.m_iUserID, ptrCfg) = False) Then
             Main.WriteText_To_Listbox("Error Connect : " & HCEHomeCMS.NET_ECMS_GetLastError())
             Marshal.FreeHGlobal(struPTXML.pRequestUrl)
             Marshal.FreeHGlobal(struPTXML.pInBuffer)
@@ -94,7 +96,7 @@ Public Class C_CkConnec
 
         Dim strTemp As String = String.Empty
         Try
-            strTemp = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, struPTXML.dwOutSize)
+            strTemp = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, struPTXML.dwOutSize).TrimEnd(Chr(0))
         Catch localArgumentException As ArgumentException
             Marshal.FreeHGlobal(struPTXML.pOutBuffer)
             Return False
@@ -139,7 +141,7 @@ Public Class C_CkConnec
 
         Dim strTemp As String = String.Empty
         Try
-            strTemp = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, struPTXML.dwOutSize)
+            strTemp = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, struPTXML.dwOutSize).TrimEnd(Chr(0))
         Catch localArgumentException As ArgumentException
             Marshal.FreeHGlobal(struPTXML.pOutBuffer)
             Return False
