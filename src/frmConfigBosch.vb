@@ -7,9 +7,10 @@ Public Class frmConfigBosch
     End Sub
     Public Sub LoadConfig()
         ' If the file is missing or has too few lines, the exception is swallowed. The remaining
-        ' fields stay as far as they were filled.
+        ' fields stay as far as they were filled, and the file is closed.
+        Dim fsFile As FileStream = Nothing
         Try
-            Dim fsFile As New FileStream(Application.StartupPath + "\ConfigBosch.cfg", FileMode.Open, FileAccess.Read)
+            fsFile = New FileStream(Application.StartupPath + "\ConfigBosch.cfg", FileMode.Open, FileAccess.Read)
             Dim Sreader As New StreamReader(fsFile)
             Dim ms As String
             ' Skips the first line, which holds the plug-in type written on save.
@@ -40,7 +41,7 @@ Public Class frmConfigBosch
             Sreader.Close()
             fsFile.Close()
         Catch ex As Exception
-
+            If fsFile IsNot Nothing Then fsFile.Close()
         End Try
     End Sub
 
