@@ -163,9 +163,9 @@ Public Class C_CkConnec
     Sub ConfigMethod(ByRef ptrCfg As System.IntPtr, ByVal strTemp As String, ByVal m_strInputXml As String, ByVal OutBufferLen As Integer)
         Dim m_szStatusBuf(strTemp.Length - 1) As Byte
         m_szUrl = System.Text.Encoding.Default.GetBytes(strTemp)
-        ' The URL block is a fixed 300 bytes, so a request path must encode to at most 300 bytes.
-        ' The length goes in dwRequestUrlLen, with no terminator.
-        struPTXML.pRequestUrl = Marshal.AllocHGlobal(300)
+        ' The URL block is sized to the encoded path. The length goes in dwRequestUrlLen, with no
+        ' terminator.
+        struPTXML.pRequestUrl = Marshal.AllocHGlobal(m_szUrl.Length)
         Marshal.Copy(m_szUrl, 0, struPTXML.pRequestUrl, m_szUrl.Length)
         struPTXML.dwRequestUrlLen = m_szUrl.Length
         strTemp = m_strInputXml

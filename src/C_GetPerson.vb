@@ -847,7 +847,7 @@ Public Class C_GetPerson
         Dim InBuf(strTemp.Length - 1) As Byte
 
         m_szUrl = Encoding.Default.GetBytes(strTemp)
-        struPTXML.pRequestUrl = Marshal.AllocHGlobal(300)
+        struPTXML.pRequestUrl = Marshal.AllocHGlobal(m_szUrl.Length)
         Marshal.Copy(m_szUrl, 0, struPTXML.pRequestUrl, m_szUrl.Length)
         struPTXML.dwRequestUrlLen = m_szUrl.Length
 
