@@ -440,24 +440,11 @@ Public Class C_Relog
                             TimeInout = oDate.ToString("yyyy-MM-dd HH:mm:ss", cien)
                         End If
                         Dim strTimeInout = oDate.ToString("yyyy-MM-dd HH:mm:ss", cien)
-                        ' Each punch takes its own in/out mode from the label, as in getEventLog,
-                        ' and its own temperature, which stays empty unless set below.
-                        Dim label As String = If(item.label Is Nothing, "", item.label)
-                        If label.ToLower = "check in" Then
-                            status = 0
-                        ElseIf label.ToLower = "check out" Then
-                            status = 1
-                        ElseIf label.ToLower = "break in" Then
-                            status = 2
-                        ElseIf label.ToLower = "break out" Then
-                            status = 3
-                        ElseIf label.ToLower = "overtime in" Then
-                            status = 4
-                        ElseIf label.ToLower = "overtime out" Then
-                            status = 5
-                        Else
-                            status = 6
-                        End If
+                        ' Each punch takes its own in/out mode from its label, with getEventLog's codes
+                        ' (0 to 5, any other label 6), and its own temperature, which stays empty unless
+                        ' set below.
+                        status = Array.IndexOf({"check in", "check out", "break in", "break out", "overtime in", "overtime out"}, If(item.label, "").ToLower)
+                        If status = "-1" Then status = 6
                         strTemperature = ""
 
                         ' A photo is handled only when the event carries a pictureURL. The file
