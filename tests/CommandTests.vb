@@ -157,21 +157,31 @@ Public Class CommandTests
         Assert.Equal("FACE_VERIFY_PASS", ProgramFixture.Query("select LogName from ZFP_Evenlog where PersonCardID=@p0", emp).Rows(0)(0))
     End Sub
 
+    Private Shared Function Punch(emp As String) As String
+        Dim r As DataRow = ProgramFixture.Query("select InOutMode,Temperature from ZFP_TimeInOut where PersonCardID=@p0", emp).Rows(0)
+        Return r("InOutMode") & "|" & r("Temperature")
+    End Function
+
+    ''' <summary>The punch keeps its label's mode and a four-character temperature.</summary>
     <Fact>
     Public Sub RelogThroughTheServerStoresTheEvents()
         Enrol("7701", "-")
-        Swipe("7701")
+        Swipe("7701", " t=36.5 check out")
         Assert.Equal(0, Run("relog", "relog=" & Today & "," & Today))
         AssertLogged("7701")
+        Assert.Equal("1|36.5", Punch("7701"))
     End Sub
 
-    ''' <summary>Each event picture is fetched too: the HTTP responses must be closed or the third request waits.</summary>
+    ''' <summary>Each event picture is fetched too: the HTTP responses must be closed or the third request waits.
+    ''' Each punch has its own label's mode and its own temperature, not those of the event before it.</summary>
     <Fact>
     Public Sub RelogOverHttpStoresTheEventsAndEveryPicture()
         Enrol("7801", "-")
         Enrol("7802", "-")
-        Swipe("7801")
+        Enrol("7803", "917803", False)
+        Swipe("7801", " t=36.5 check out")
         Swipe("7802")
+        Swipe("7803")
         Dim d As C_MachineEHome = Dev
         d.TypeRelog = 2 : d.ip = "127.0.0.1:18191" : d.username = "admin" : d.pass = "12345"
         Try
@@ -184,6 +194,8 @@ Public Class CommandTests
             Dim pic As String = ProgramFixture.Query("select PathFile from ZFP_ShowPhoto where PersonCardID=@p0", emp).Rows(0)(0)
             Assert.True(File.Exists(Path.Combine(F.Work, "photo/pers/biophoto/Temperature/VisibleLightPic", pic)))
         Next
+        Assert.Equal("1|36.5", Punch("7801"))
+        Assert.Equal("6|", Punch("7803"))
     End Sub
 
     <Fact>
@@ -202,37 +214,6 @@ Public Class CommandTests
     <Fact>
     Public Sub RelogSentButNeverAnsweredIsSentAgain()
         Closed(Queue("relog", "relog=" & Today & "," & Today, Now.AddHours(-1)), "0")
-    End Sub
-
-    Private Shared Function Punch(emp As String) As String
-        Dim r As DataRow = ProgramFixture.Query("select InOutMode,Temperature from ZFP_TimeInOut where PersonCardID=@p0", emp).Rows(0)
-        Return r("InOutMode") & "|" & r("Temperature")
-    End Function
-
-    <Fact>
-    Public Sub RelogThroughTheServerKeepsAFourCharacterTemperature()
-        Enrol("7711", "-")
-        Swipe("7711", " t=36.5 check out")
-        Assert.Equal(0, Run("relog", "relog=" & Today & "," & Today))
-        Assert.Equal("1|36.5", Punch("7711"))
-    End Sub
-
-    ''' <summary>Each punch has its own label's mode and its own temperature, not those of the event before it.</summary>
-    <Fact>
-    Public Sub RelogOverHttpStoresEachPunchWithItsOwnModeAndTemperature()
-        Enrol("7811", "-")
-        Enrol("7812", "917812", False)
-        Swipe("7811", " t=36.5 check out")
-        Swipe("7812")
-        Dim d As C_MachineEHome = Dev
-        d.TypeRelog = 2 : d.ip = "127.0.0.1:18191" : d.username = "admin" : d.pass = "12345"
-        Try
-            Assert.Equal(0, Run("relog", "relog=" & Today & "," & Today))
-        Finally
-            d.TypeRelog = 1 : d.ip = "" : d.username = "" : d.pass = ""
-        End Try
-        Assert.Equal("1|36.5", Punch("7811"))
-        Assert.Equal("6|", Punch("7812"))
     End Sub
 
     <Fact>
