@@ -80,7 +80,7 @@ Public Class C_User
         ' if it does not exist yet.
         m_lSetCardCfgHandle = CHCNetSDK.NET_DVR_StartRemoteConfig(m_lUserID, CHCNetSDK.NET_DVR_SET_CARD_CFG_V50, ptrCardCond, dwSize, g_fSetGatewayCardCallback, Me.Handle)
         If -1 = m_lSetCardCfgHandle Then
-            Main.WriteText_To_Listbox(IP & "-->C_User|SendUser:" & Format(Now, "dd-MMM-yyy HH:mm ") & "NET_DVR_SET_CARD_CFG_V50")
+            Main.WriteText_To_Listbox(IP & "-->C_User|SendUser:" & Format(Now, "dd-MMM-yyy HH:mm ") & "NET_DVR_SET_CARD_CFG_V50 Failed,ErrorCode:" & CHCNetSDK.NET_DVR_GetLastError())
         Else
             Main.WriteText_To_Listbox(IP & "-->C_User|SendUser:" & Format(Now, "dd-MMM-yyy HH:mm ") & "NET_DVR_SET_CARD_CFG_V50")
         End If
