@@ -80,6 +80,14 @@ Public Class C_getFaceEhome
         Marshal.StructureToPtr(PicFilepath, pFilepath, False)
         Marshal.FreeHGlobal(pNewPath)
     End Sub
+    ''' <summary>
+    ''' True when the downloaded file (Surl), its fallback name and the person's picture name
+    ''' (strfpid) all stay inside the temp and picture folders.
+    ''' </summary>
+    Private Function IsInsideFolders(ByVal Surl As String, ByVal strfpid As String) As Boolean
+        Return IsUnderFolder(tmpSTORAGE_PATH, tmpSTORAGE_PATH & "\" & Surl) AndAlso IsUnderFolder(tmpSTORAGE_PATH, tmpSTORAGE_PATH & "\" & Left(Surl, Math.Max(Surl.Length - 4, 0))) AndAlso
+            IsUnderFolder(tmpSTORAGE_PATH, tmpSTORAGE_PATH & "\" & strfpid) AndAlso IsUnderFolder(webPicturePATH, webPicturePATH & "\" & strfpid)
+    End Function
     Private Shared Function IsUnderFolder(ByVal baseFolder As String, ByVal candidate As String) As Boolean
         Try
             Dim root As String = Path.GetFullPath(baseFolder).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) & Path.DirectorySeparatorChar
@@ -245,8 +253,7 @@ Public Class C_getFaceEhome
                             strthirdnew = strthirdnew & "\" & Surl
                             ' A picture URL or person ID that leads out of the temp or picture folder counts as a
                             ' picture that could not be fetched.
-                            Dim IsInside As Boolean = IsUnderFolder(tmpSTORAGE_PATH, strthirdnew) AndAlso IsUnderFolder(tmpSTORAGE_PATH, tmpSTORAGE_PATH & "\" & Left(Surl, Math.Max(Surl.Length - 4, 0))) AndAlso
-                                IsUnderFolder(tmpSTORAGE_PATH, tmpSTORAGE_PATH & "\" & strfpid) AndAlso IsUnderFolder(webPicturePATH, webPicturePATH & "\" & strfpid)
+                            Dim IsInside As Boolean = IsInsideFolders(Surl, strfpid)
 
                             ''-------------ลบรูปภาพ-------------------
                             Try
@@ -365,8 +372,7 @@ Public Class C_getFaceEhome
                                     strthirdnew = strthirdnew & "\" & Surl
                                     ' A picture URL or person ID that leads out of the temp or picture folder counts as a
                                     ' picture that could not be fetched.
-                                    Dim IsInside As Boolean = IsUnderFolder(tmpSTORAGE_PATH, strthirdnew) AndAlso IsUnderFolder(tmpSTORAGE_PATH, tmpSTORAGE_PATH & "\" & Left(Surl, Math.Max(Surl.Length - 4, 0))) AndAlso
-                                        IsUnderFolder(tmpSTORAGE_PATH, tmpSTORAGE_PATH & "\" & strfpid) AndAlso IsUnderFolder(webPicturePATH, webPicturePATH & "\" & strfpid)
+                                    Dim IsInside As Boolean = IsInsideFolders(Surl, strfpid)
 
                                     ''-------------ลบรูปภาพ-------------------
                                     Try
