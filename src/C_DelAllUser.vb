@@ -23,7 +23,7 @@ Public Class C_DelAllUser
         Marshal.StructureToPtr(Param, InBuffer, False)
 
         ' The outcome is only logged. On failure the SDK last-error code is included.
-        If (Not CHCNetSDK.NET_DVR_RemoteControl(m_lUserID, 2118UI, InBuffer, lpInBuffer)) Then
+        If (Not CHCNetSDK.NET_DVR_RemoteControl(m_lUserID, CHCNetSDK.NET_DVR_CLEAR_ACS_PARAM, InBuffer, lpInBuffer)) Then
             Dim str As String = String.Format("NET_DVR_CLEAR_ACS_PARAM FAIL, ERROR CODE {0}", CHCNetSDK.NET_DVR_GetLastError())
             Main.WriteText_To_Listbox(IP & "-->C_DelAllUser|Delete_UserAll:" & Format(Now, "dd-MMM-yyy HH:mm ") & str)
         Else

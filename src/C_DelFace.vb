@@ -37,7 +37,7 @@ Public Class C_DelFace
                 StructureToPtr(struDelCfg, ptrStruCond, True)
 
                 Dim bRet As Boolean = CHCNetSDK.NET_DVR_RemoteControl(m_lUserID, _
-                                                                      2509UI, _
+                                                                      CHCNetSDK.NET_DVR_DEL_FACE_PARAM_CFG, _
                                                                       ptrStruCond, _
                                                                       CType(dwSize, UInteger))
 

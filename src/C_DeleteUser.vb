@@ -35,7 +35,7 @@ Partial Public Class C_DeleteUser
         Dim InBuffer As IntPtr = Marshal.AllocHGlobal(CInt(lpInBuffer))
         Marshal.StructureToPtr(Param, InBuffer, False)
 
-        If (Not CHCNetSDK.NET_DVR_RemoteControl(m_lUserID, 2118UI, InBuffer, lpInBuffer)) Then
+        If (Not CHCNetSDK.NET_DVR_RemoteControl(m_lUserID, CHCNetSDK.NET_DVR_CLEAR_ACS_PARAM, InBuffer, lpInBuffer)) Then
             Dim str As String = String.Format("NET_DVR_CLEAR_ACS_PARAM FAIL, ERROR CODE {0}", CHCNetSDK.NET_DVR_GetLastError())
             Main.WriteText_To_Listbox(IP & "-->C_DeleteUser|Delete_All:" & Format(Now, "dd-MMM-yyy HH:mm ") & str)
         Else
@@ -68,7 +68,7 @@ Partial Public Class C_DeleteUser
             StructureToPtr(struDelCfg, ptrStruCond, True)
 
             Dim bRet As Boolean = CHCNetSDK.NET_DVR_RemoteControl(m_lUserID, _
-                                                                  2509UI, _
+                                                                  CHCNetSDK.NET_DVR_DEL_FACE_PARAM_CFG, _
                                                                   ptrStruCond, _
                                                                   CType(dwSize, UInteger))
 
@@ -129,7 +129,7 @@ Partial Public Class C_DeleteUser
         g_fSetGatewayCardCallback = AddressOf ProcessSetGatewayCardCallback
         ' Handle is this form's window handle, so the callback's PostMessage calls reach this
         ' form. Reading it creates the handle if it does not exist yet.
-        m_lSetCardCfgHandle = CHCNetSDK.NET_DVR_StartRemoteConfig(m_lUserID, 2179UI, ptrStruCond, dwSize, g_fSetGatewayCardCallback, Handle)
+        m_lSetCardCfgHandle = CHCNetSDK.NET_DVR_StartRemoteConfig(m_lUserID, CHCNetSDK.NET_DVR_SET_CARD_CFG_V50, ptrStruCond, dwSize, g_fSetGatewayCardCallback, Handle)
 
         If (m_lSetCardCfgHandle = -1) Then
             Main.WriteText_To_Listbox(IP & "-->C_DeleteUser|Delete_ByUser:" & Format(Now, "dd-MMM-yyy HH:mm ") & "   NET_DVR_SET_CARD_CFG_V50 FAIL")
@@ -182,7 +182,7 @@ Partial Public Class C_DeleteUser
         Marshal.StructureToPtr(struCardCfg, ptrCardCfg, False)
 
         If (Not (CHCNetSDK.NET_DVR_SendRemoteConfig(m_lSetCardCfgHandle, _
-                                             3UI, _
+                                             CHCNetSDK.ENUM_ACS_SEND_DATA, _
                                              ptrCardCfg, _
                                              dwSize))) Then
             Marshal.FreeHGlobal(ptrCardCfg)
@@ -199,14 +199,14 @@ Partial Public Class C_DeleteUser
     Private Sub ProcessSetGatewayCardCallback(ByVal dwType As UInteger, ByVal lpBuffer As System.IntPtr, ByVal dwBufLen As UInteger, ByVal pUserData As System.IntPtr)
 
         Dim dwStatus As UInteger = CType(Marshal.ReadInt32(lpBuffer), UInteger)
-        If (dwStatus = 1001) Then
+        If (dwStatus = CHCNetSDK.NET_SDK_CALLBACK_STATUS_PROCESSING) Then
             Dim itemCardNo As System.Windows.Forms.ListViewItem = New System.Windows.Forms.ListViewItem()
             itemCardNo.Text = "SUCC"
             Dim strCardNoText As String = Nothing
             itemCardNo.SubItems.Add(strCardNoText)
 
             CHCNetSDK.PostMessage(pUserData, 1002, 0, 0)
-        ElseIf (dwStatus = 1002) Then
+        ElseIf (dwStatus = CHCNetSDK.NET_SDK_CALLBACK_STATUS_FAILED) Then
             Dim itemRet As System.Windows.Forms.ListViewItem = New System.Windows.Forms.ListViewItem()
             itemRet.Text = "FAIL"
             Dim strRetText As String = Nothing
@@ -216,12 +216,12 @@ Partial Public Class C_DeleteUser
             Dim dwErrorNo As UInteger = CType(Marshal.ReadInt32(lpBuffer + 32 + 4 + 4), UInteger)
 
             CHCNetSDK.PostMessage(pUserData, 1002, 0, 0)
-        ElseIf (dwStatus = 1000) Then
+        ElseIf (dwStatus = CHCNetSDK.NET_SDK_CALLBACK_STATUS_SUCCESS) Then
             Dim itemCallBackData As System.Windows.Forms.ListViewItem = New System.Windows.Forms.ListViewItem()
             itemCallBackData.Text = "SUCC"
             itemCallBackData.SubItems.Add("NET_DVR_SET_CARD_CFG_V50 Set finish")
             CHCNetSDK.PostMessage(pUserData, 1001, 0, 0)
-        ElseIf (dwStatus = 1003) Then
+        ElseIf (dwStatus = CHCNetSDK.NET_SDK_CALLBACK_STATUS_EXCEPTION) Then
             Dim itemCallBackData As System.Windows.Forms.ListViewItem = New System.Windows.Forms.ListViewItem()
             itemCallBackData.Text = "FAIL"
             itemCallBackData.SubItems.Add("NET_DVR_SET_CARD_CFG_V50 Set FAIL")

@@ -60,7 +60,7 @@ Public Class C_GetPicture
         ' return and after the loop.
         Dim lpCond As IntPtr = Marshal.AllocHGlobal(CInt(size))
         Marshal.StructureToPtr(M_EventChannel, lpCond, False)
-        EventChannel = CHCNetSDK.NET_DVR_StartRemoteConfig(Machine.m_iUserID, 2514UI, lpCond,
+        EventChannel = CHCNetSDK.NET_DVR_StartRemoteConfig(Machine.m_iUserID, CHCNetSDK.NET_DVR_GET_ACS_EVENT, lpCond,
                                                           CInt(size), Nothing, IntPtr.Zero)
 
         If EventChannel = -1 Then

@@ -111,14 +111,14 @@ Public Class C_Machine
             Dim iErrCode As UInteger = CHCNetSDK.NET_DVR_GetLastError()
             Main.WriteText_To_Listbox(IP & "-->C_Machine|Init_SDK:" & Format(Now, "dd-MMM-yyy HH:mm ") & " NET_DVR_Login_V40 [" & IP & "]")
 
-            If iErrCode = 1 Then
+            If iErrCode = CHCNetSDK.NET_DVR_PASSWORD_ERROR Then
                 Main.WriteError_To_Listbox(IP & "-->C_Machine|Init_SDK:" & Format(Now, "dd-MMM-yyy HH:mm ") & " user name or password error!")
                 If 1 = struDeviceInfoV40.bySupportLock Then
                     'Output the number of remaining error login attempts
                     Dim output As String = String.Format("Left {0} try opportunity", struDeviceInfoV40.byRetryLoginTime)
                     Main.WriteError_To_Listbox(IP & "-->C_Machine|Init_SDK:" & Format(Now, "dd-MMM-yyy HH:mm ") & output)
                 End If
-            ElseIf iErrCode = 153 Then
+            ElseIf iErrCode = CHCNetSDK.NET_DVR_USER_LOCKED Then
                 If 1 = struDeviceInfoV40.bySupportLock Then
                     ' Output remaining lock time
                     Dim output As String = String.Format("user is locked, the remaining lock time is {0}", struDeviceInfoV40.dwSurplusLockTime)

@@ -846,17 +846,16 @@ Public Class C_Relog
         Int32.TryParse(dwMajor, major)
         Int32.TryParse(dwMinor, minor)
         Select Case major
-        'alarm
-            Case 1
+            Case CHCNetSDK.MAJOR_ALARM
                 strMinorType = AlarmMinorTypeMap(minor)
                 Exit Select
-            Case 2
+            Case CHCNetSDK.MAJOR_EXCEPTION
                 strMinorType = ExceptionMinorTypeMap(minor)
                 Exit Select
-            Case 3
+            Case CHCNetSDK.MAJOR_OPERATION
                 strMinorType = OperationMinorTypeMap(minor)
                 Exit Select
-            Case 5
+            Case CHCNetSDK.MAJOR_EVENT
                 strMinorType = EventMinorTypeMap(minor)
                 Exit Select
             Case Else

@@ -103,7 +103,7 @@ Public Class C_SendFace
         Next
 
         ' This data type is used for every SendRemoteConfig call in the session.
-        m_dwDataType = 9
+        m_dwDataType = CHCNetSDK.ENUM_ACS_INTELLIGENT_IDENTITY_DATA
     End Sub
 
     Private Sub GetCardReaderIndex(ByRef CardReader() As Byte)
@@ -154,7 +154,7 @@ Public Class C_SendFace
 
         ' The form's Handle is passed as user data and comes back as pUserData, so the callback's
         ' PostMessage 1002 lands in this form's DefWndProc.
-        Me.m_lSetFaceParamCfgHandle = CHCNetSDK.NET_DVR_StartRemoteConfig(m_lServerID, 2508UI, lpInBuffer, dwLen, g_fSetFaceParamCallback, Handle)
+        Me.m_lSetFaceParamCfgHandle = CHCNetSDK.NET_DVR_StartRemoteConfig(m_lServerID, CHCNetSDK.NET_DVR_SET_FACE_PARAM_CFG, lpInBuffer, dwLen, g_fSetFaceParamCallback, Handle)
 
         If (-1 = m_lSetFaceParamCfgHandle) Then
             Me.Main.WriteText_To_Listbox(IP & "-->C_SendFace|SendFace:" & Format(Now, "dd-MMM-yyy HH:mm ") + " NET_DVR_SET_FACE_PARAM_CFG failed")
@@ -245,7 +245,7 @@ Public Class C_SendFace
     End Function
 
     Private Sub ProcessSetFaceParamCallback(ByVal dwType As UInt32, ByVal lpBuffer As IntPtr, ByVal dwBufLen As UInt32, ByVal pUserData As IntPtr)
-        If (0 = dwType) Then
+        If (CHCNetSDK.NET_SDK_CALLBACK_TYPE_STATUS = dwType) Then
             Select Case (Marshal.ReadInt32(lpBuffer))
                 ' Every status or data callback triggers the next send, so only one face is in
                 ' flight at a time.

@@ -60,17 +60,17 @@ Public Class C_TakeFace
             Return
         End If
         Select Case dwType
-            Case 0 'get the configurationstate
+            Case CHCNetSDK.NET_SDK_CALLBACK_TYPE_STATUS 'get the configurationstate
                 Dim dwStatus As UInteger = CUInt(System.Runtime.InteropServices.Marshal.ReadInt32(lpBuffer))
-                If 1001 = dwStatus Then 'processing
+                If CHCNetSDK.NET_SDK_CALLBACK_STATUS_PROCESSING = dwStatus Then 'processing
                     Main.WriteText_To_Listbox(IP & "-->C_TakeFace|ProcessGetFacePicCallback:" & Format(Now, "dd-MMM-yyy HH:mm ") & " " & IP & " GetFacePicture Processing")
-                ElseIf 1002 = dwStatus Then
+                ElseIf CHCNetSDK.NET_SDK_CALLBACK_STATUS_FAILED = dwStatus Then
                     Main.WriteText_To_Listbox(IP & "-->C_TakeFace|ProcessGetFacePicCallback:" & Format(Now, "dd-MMM-yyy HH:mm ") & " " & IP & " GetFacePicture Failed")
                     CHCNetSDK.PostMessage(pUserData, 1003, 0, 0) 'end
-                ElseIf 1000 = dwStatus Then 'success
+                ElseIf CHCNetSDK.NET_SDK_CALLBACK_STATUS_SUCCESS = dwStatus Then 'success
                     Main.WriteText_To_Listbox(IP & "-->C_TakeFace|ProcessGetFacePicCallback:" & Format(Now, "dd-MMM-yyy HH:mm ") & " " & IP & " GetFacePicture Success")
                     CHCNetSDK.PostMessage(pUserData, 1003, 0, 0)
-                ElseIf 1003 = dwStatus Then
+                ElseIf CHCNetSDK.NET_SDK_CALLBACK_STATUS_EXCEPTION = dwStatus Then
                     Main.WriteText_To_Listbox(IP & "-->C_TakeFace|ProcessGetFacePicCallback:" & Format(Now, "dd-MMM-yyy HH:mm ") & " " & IP & " GetFaceParam Exception")
                     'stop
                     CHCNetSDK.PostMessage(pUserData, 1003, 0, 0)
@@ -78,7 +78,7 @@ Public Class C_TakeFace
                     Main.WriteText_To_Listbox(IP & "-->C_TakeFace|ProcessGetFacePicCallback:" & Format(Now, "dd-MMM-yyy HH:mm ") & " " & IP & " Unknown Status")
                     CHCNetSDK.PostMessage(pUserData, 1003, 0, 0)
                 End If
-            Case 2
+            Case CHCNetSDK.NET_SDK_CALLBACK_TYPE_DATA
                 Dim struFacePicCfg As Object = System.Runtime.InteropServices.Marshal.PtrToStructure(lpBuffer, GetType(CHCNetSDK.NET_DVR_CAPTURE_FACE_CFG))
 
                 Dim struPicCfg As CHCNetSDK.NET_DVR_CAPTURE_FACE_CFG = If(TypeOf struFacePicCfg Is CHCNetSDK.NET_DVR_CAPTURE_FACE_CFG, CType(struFacePicCfg, CHCNetSDK.NET_DVR_CAPTURE_FACE_CFG), New CHCNetSDK.NET_DVR_CAPTURE_FACE_CFG)

@@ -99,17 +99,17 @@ Public Class C_User
     ''' </summary>
     Private Sub ProcessSetGatewayCardCallback(dwType As UInteger, lpBuffer As IntPtr, dwBufLen As UInteger, pUserData As IntPtr)
         Dim dwStatus = CUInt(System.Runtime.InteropServices.Marshal.ReadInt32(lpBuffer))
-        If 1001 = dwStatus Then
+        If CHCNetSDK.NET_SDK_CALLBACK_STATUS_PROCESSING = dwStatus Then
             Dim strTemp As String = Nothing
             strTemp = String.Format(" Send SUCC,CardNO:{0}", System.Text.Encoding.UTF8.GetString(m_struCardInfo(CInt(m_dwSendIndex)).byCardNo).TrimEnd(Chr(0)))
             Main.WriteText_To_Listbox(IP & "-->C_User|ProcessSetGatewayCardCallback:" & Format(Now, "dd-MMM-yyy HH:mm ") & strTemp)
             CHCNetSDK.PostMessage(pUserData, 1002, 0, 0) 'send successfully,send the next card
-        ElseIf 1002 = dwStatus Then
+        ElseIf CHCNetSDK.NET_SDK_CALLBACK_STATUS_FAILED = dwStatus Then
             CHCNetSDK.PostMessage(pUserData, 1002, 0, 0) 'send successfully,send the next card
-        ElseIf 1000 = dwStatus Then
+        ElseIf CHCNetSDK.NET_SDK_CALLBACK_STATUS_SUCCESS = dwStatus Then
             Main.WriteText_To_Listbox(IP & "-->C_User|ProcessSetGatewayCardCallback:" & Format(Now, "dd-MMM-yyy HH:mm ") & " SUCC NET_DVR_SET_CARD_CFG_V50 " & "Set finish")
             CHCNetSDK.PostMessage(pUserData, 1001, 0, 0)
-        ElseIf 1003 = dwStatus Then
+        ElseIf CHCNetSDK.NET_SDK_CALLBACK_STATUS_EXCEPTION = dwStatus Then
             Main.WriteText_To_Listbox(IP & "-->C_User|ProcessSetGatewayCardCallback:" & Format(Now, "dd-MMM-yyy HH:mm ") & " FAIL NET_DVR_SET_CARD_CFG_V50 " & "Set FAIL")
             CHCNetSDK.PostMessage(pUserData, 1001, 0, 0) 'send finish
         End If

@@ -62,7 +62,7 @@ Public Class C_getFace
         ' still call it.
         g_fGetFaceParamCallback = New CHCNetSDK.RemoteConfigCallback(AddressOf ProcessGetFaceParam)
         ' Me.Handle is passed as user data. The callback posts its messages to this window.
-        m_lGetFaceParamCfgHandle = CHCNetSDK.NET_DVR_StartRemoteConfig(m_lServerID, 2507, ptrStruCond, dwSize, g_fGetFaceParamCallback, Me.Handle)
+        m_lGetFaceParamCfgHandle = CHCNetSDK.NET_DVR_StartRemoteConfig(m_lServerID, CHCNetSDK.NET_DVR_GET_FACE_PARAM_CFG, ptrStruCond, dwSize, g_fGetFaceParamCallback, Me.Handle)
         If m_lGetFaceParamCfgHandle = -1 Then
             Main.WriteText_To_Listbox(IP & "-->C_getFace|getFace:" & Format(Now(), "dd-MMM-yyy HH:mm ") & " NET_DVR_GET_FACE_PARAM_CFG failed=" & PersonCardID)
         Else

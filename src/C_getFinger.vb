@@ -41,7 +41,7 @@ Public Class C_getFinger
         ' The delegate is made once and kept in a field so it is not garbage-collected while the
         ' SDK can still call it, also for a session started by an earlier call.
         If g_fGetFingerPrintCallback Is Nothing Then g_fGetFingerPrintCallback = New CHCNetSDK.RemoteConfigCallback(AddressOf ProcessGetFingerPrintCfgCallbackData)
-        m_lGetFingerPrintCfgHandle = CHCNetSDK.NET_DVR_StartRemoteConfig(m_lUserID, 2183, ptrStruCond, dwSize, g_fGetFingerPrintCallback, Me.Handle)
+        m_lGetFingerPrintCfgHandle = CHCNetSDK.NET_DVR_StartRemoteConfig(m_lUserID, CHCNetSDK.NET_DVR_GET_FINGERPRINT_CFG_V50, ptrStruCond, dwSize, g_fGetFingerPrintCallback, Me.Handle)
 
         Marshal.FreeHGlobal(ptrStruCond)
     End Sub

@@ -169,7 +169,7 @@ Public Class C_sendFinger
         ' call it.
         g_fSetFingerPrintCallback = New CHCNetSDK.RemoteConfigCallback(AddressOf ProcessSetFingerPrintCfgCallbackData)
 
-        m_lSetFingerPrintCfgHandle = CHCNetSDK.NET_DVR_StartRemoteConfig(m_lUserID, 2184, ptrCardInfo, dwSize, g_fSetFingerPrintCallback, Me.Handle)
+        m_lSetFingerPrintCfgHandle = CHCNetSDK.NET_DVR_StartRemoteConfig(m_lUserID, CHCNetSDK.NET_DVR_SET_FINGERPRINT_CFG_V50, ptrCardInfo, dwSize, g_fSetFingerPrintCallback, Me.Handle)
         SendFirstCard()
         ' This buffer is only needed for the start call, because SendFirstCard marshals its own
         ' copy of the record.
@@ -199,7 +199,7 @@ Public Class C_sendFinger
 
         ' Each send allocates its own buffer and frees it on both the success and the failure
         ' path.
-        If CHCNetSDK.NET_DVR_SendRemoteConfig(m_lSetFingerPrintCfgHandle, 3, ptrCardInfo, dwSize) = False Then
+        If CHCNetSDK.NET_DVR_SendRemoteConfig(m_lSetFingerPrintCfgHandle, CHCNetSDK.ENUM_ACS_SEND_DATA, ptrCardInfo, dwSize) = False Then
             Main.WriteText_To_Listbox(IP + "-->C_sendFinger|SendFirstCard:" + Format(Now(), "dd-MMM-yyy HH:mm ") + "-" + "FAIL")
             Marshal.FreeHGlobal(ptrCardInfo)
             Return False
@@ -230,7 +230,7 @@ Public Class C_sendFinger
         ptrCardInfo = Marshal.AllocHGlobal(CType(dwSize, Integer))
         Marshal.StructureToPtr(m_struRecordCardCfg(m_iSendIndex), ptrCardInfo, False)
 
-        If CHCNetSDK.NET_DVR_SendRemoteConfig(m_lSetFingerPrintCfgHandle, 3, ptrCardInfo, dwSize) = False Then
+        If CHCNetSDK.NET_DVR_SendRemoteConfig(m_lSetFingerPrintCfgHandle, CHCNetSDK.ENUM_ACS_SEND_DATA, ptrCardInfo, dwSize) = False Then
             Main.WriteText_To_Listbox(IP + "-->C_sendFinger|SendNextFingerPrint:" + Format(Now(), "dd-MMM-yyy HH:mm ") + "-" + "FAIL")
             Marshal.FreeHGlobal(ptrCardInfo)
             Return False
@@ -364,7 +364,7 @@ Public Class C_sendFinger
 
         Marshal.StructureToPtr(struCardInfo, ptrCardInfo1, False) 'pt...填充值
 
-        m_lDelFingerPrintCfHandle = CHCNetSDK.NET_DVR_StartRemoteConfig(m_lUserID, 2517, ptrCardInfo1, dwSize1, g_fDelFingerPrintCallback, Me.Handle)
+        m_lDelFingerPrintCfHandle = CHCNetSDK.NET_DVR_StartRemoteConfig(m_lUserID, CHCNetSDK.NET_DVR_DEL_FINGERPRINT_CFG_V50, ptrCardInfo1, dwSize1, g_fDelFingerPrintCallback, Me.Handle)
         Marshal.FreeHGlobal(ptrCardInfo1)
 
 
