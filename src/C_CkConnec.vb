@@ -102,9 +102,6 @@ Public Class C_CkConnec
             Return False
         End Try
 
-        Dim String1 As String = ""
-        Dim found = 0
-        Dim tgt = False
         ' Last_Time and the success line are written only when reply text came back. The call
         ' still returns True when it is empty.
         If (strTemp <> String.Empty) Then

@@ -51,8 +51,7 @@ Public Class C_DataBase
     ''' </summary>
     Public Function CheckDataBase(xDB As String, ConStr As String) As C_DataBase
         If MemDB.ContainsKey(xDB) Then
-            Dim mDB As C_DataBase = MemDB.Item(xDB)
-            Return mDB
+            Return MemDB.Item(xDB)
         End If
 
         TDBName = xDB
@@ -70,7 +69,7 @@ Public Class C_DataBase
             ' FormatText is blank.
             formatpersonCode = "00000"
             Do While dr.Read()
-                formatpersonCode = CStr(dr("FormatText") & "")
+                formatpersonCode = dr("FormatText") & ""
             Loop
             dr.Close()
             cn.Close()
@@ -100,7 +99,7 @@ Public Class C_DataBase
             cn.Open()
             dr = cn.ExecuteReader("select * from ZFM_ConfigServer Where id=1", Nothing, CommandBehavior.Default)
             Do While dr.Read()
-                conStr_ = CStr(dr("Path_server") & "")
+                conStr_ = dr("Path_server") & ""
                 ' A null Ck_TigerDB throws here, which the outer Catch takes. The remaining
                 ' settings then keep their defaults.
                 If (dr("Ck_TigerDB") = True) Then
@@ -109,7 +108,7 @@ Public Class C_DataBase
                     Ck_TigerDB = False
                 End If
                 Try
-                    SendLang = CStr(dr("SendLang") & "")
+                    SendLang = dr("SendLang") & ""
                 Catch
                     SendLang = "E"
                 End Try
@@ -121,7 +120,7 @@ Public Class C_DataBase
                     End If
                 Catch ex As Exception
                 End Try
-                pathPhoto = CStr(conStr_ & "")
+                pathPhoto = conStr_ & ""
                 Try
                     ' Ck_LineNotifyPlus is on when any of the three flags is set, and off when a
                     ' column is missing or unreadable.

@@ -83,10 +83,8 @@ Public Class C_GetLog
         m_struAcsEventCond.struEndTime.dwMinute = TE.Minute
         m_struAcsEventCond.struEndTime.dwSecond = TE.Second
         m_struAcsEventCond.byPicEnable = 0
-        Dim test1 = UInt32.Parse("0")
-        m_struAcsEventCond.dwBeginSerialNo = test1
-        Dim test2 = UInt32.Parse("0")
-        m_struAcsEventCond.dwEndSerialNo = test2
+        m_struAcsEventCond.dwBeginSerialNo = UInt32.Parse("0")
+        m_struAcsEventCond.dwEndSerialNo = UInt32.Parse("0")
         m_struAcsEventCond.dwIOTChannelNo = UInt32.Parse("0")
         m_struAcsEventCond.wInductiveEventType = 1
 
@@ -422,22 +420,16 @@ Public Class C_GetLog
         End Try
     End Function
     Private Function GetStrLogTimeNoSecound(ByRef time As NET_DVR_TIME) As String
-        Dim strLogTime As String
         ' Seconds are forced to 00 so attendance punches compare and store per minute.
-        strLogTime = time.dwYear.ToString("0000") & "-" + time.dwMonth.ToString("00") & "-" + time.dwDay.ToString("00") & " " + time.dwHour.ToString("00") & ":" + time.dwMinute.ToString("00") & ":00"
-        Return strLogTime
+        Return time.dwYear.ToString("0000") & "-" + time.dwMonth.ToString("00") & "-" + time.dwDay.ToString("00") & " " + time.dwHour.ToString("00") & ":" + time.dwMinute.ToString("00") & ":00"
     End Function
 
     Private Function GetStrLogTime(ByRef time As NET_DVR_TIME) As String
-        Dim strLogTime As String
-        strLogTime = time.dwYear.ToString("0000") & "-" + time.dwMonth.ToString("00") & "-" + time.dwDay.ToString("00") & " " + time.dwHour.ToString("00") & ":" + time.dwMinute.ToString("00") & ":" + time.dwSecond.ToString("00")
-        Return strLogTime
+        Return time.dwYear.ToString("0000") & "-" + time.dwMonth.ToString("00") & "-" + time.dwDay.ToString("00") & " " + time.dwHour.ToString("00") & ":" + time.dwMinute.ToString("00") & ":" + time.dwSecond.ToString("00")
     End Function
 
     Private Function GetDateTime(ByRef time As NET_DVR_TIME) As DateTime
-        Dim dateTime As DateTime
-        dateTime = New DateTime(time.dwYear, time.dwMonth, time.dwDay, time.dwHour, time.dwMinute, time.dwSecond)
-        Return dateTime
+        Return New DateTime(time.dwYear, time.dwMonth, time.dwDay, time.dwHour, time.dwMinute, time.dwSecond)
     End Function
 
     Private Function ProcessMinorType(ByRef struEventCfg As NET_DVR_ACS_EVENT_CFG) As String

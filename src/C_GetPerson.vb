@@ -486,7 +486,7 @@ Public Class C_GetPerson
         Dim localUIRight As String
 
         ' 14 means local UI rights, matching the mapping AddPerson reads back.
-        If Val(privilege_) = 14 Then
+        If privilege_ = 14 Then
             localUIRight = "true"
         Else
             localUIRight = "false"
@@ -546,8 +546,8 @@ Public Class C_GetPerson
         ' takes the device's statusCode otherwise.
         Dim Result_ As Integer = 1
         Try
-            If Not buffStr.ToString = String.Empty Then
-                Dim ZZ As ResponseStatus = JsonConvert.DeserializeObject(Of ResponseStatus)(buffStr.ToString)
+            If Not buffStr = String.Empty Then
+                Dim ZZ As ResponseStatus = JsonConvert.DeserializeObject(Of ResponseStatus)(buffStr)
 
                 If 1 = ZZ.statusCode Then '1 สำเร็จ
                     Main.WriteText_To_Listbox(Machine.DeviceID_ & "--> เริ่มส่งรหัสพนักงาน : " & EmployeeNo & " สำเร็จ " & Now.ToString("dd-MM-yyyy HH:mm:ss"))

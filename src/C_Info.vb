@@ -152,7 +152,6 @@ Public Class C_Info
                     ' still returns True.
                     Dim jsonText As String = Newtonsoft.Json.JsonConvert.SerializeXmlNode(doc)
 
-                    Dim jsonText2 As String = JsonConvert.SerializeObject(strTemp)
 
                     Dim deviceInfoRoot As DeviceInfoSearchRoot = JsonConvert.DeserializeObject(Of DeviceInfoSearchRoot)(jsonText)
 
@@ -585,7 +584,6 @@ Pre_Finish_:
                     doc.LoadXml(strTenp)
 
                     Dim jsonText As String = Newtonsoft.Json.JsonConvert.SerializeXmlNode(doc)
-                    Dim jsonText2 As String = JsonConvert.SerializeObject(strTenp)
 
                     Try
                         Dim deserializedProduct = JsonConvert.DeserializeObject(jsonText)

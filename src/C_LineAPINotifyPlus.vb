@@ -451,10 +451,8 @@ Public Class C_LineAPINotifyPlus
             Dim data As Byte() = Text.Encoding.UTF8.GetBytes("message=" & Net.WebUtility.UrlEncode(StrMessage) & "")
             ' WebClient throws WebException on an error status. The Catch then returns the
             ' exception message instead of the success text.
-            Dim responsebytes As Byte() = wc.UploadData(New Uri(url), "POST", data)
-            Dim responsebody As String = Text.Encoding.UTF8.GetString(responsebytes)
-            responsebody = "สำเร็จ"
-            Return responsebody
+            wc.UploadData(New Uri(url), "POST", data)
+            Return "สำเร็จ"
         Catch ex As Exception
             strError = ex.Message
             Return strError
@@ -462,13 +460,10 @@ Public Class C_LineAPINotifyPlus
     End Function
 
     Function MEM_deleteDatabase(T_DBName As String)
-        Dim dbn As String = T_DBName
-
-
         ' The keys are copied to an array first, because removing entries from a Dictionary while
         ' enumerating it throws InvalidOperationException.
         For Each ky As String In (From el As KeyValuePair(Of String, Line_PersonPlus)
-                                           In Mem_LineUID Where el.Value.DatabaseName = dbn).Select(Function(el) el.Key).ToArray
+                                           In Mem_LineUID Where el.Value.DatabaseName = T_DBName).Select(Function(el) el.Key).ToArray
             Mem_LineUID.Remove(ky)
         Next
 
@@ -476,11 +471,8 @@ Public Class C_LineAPINotifyPlus
     End Function
 
     Function MEM_deleteDepartmentName(T_DBName As String, DepartmentName As String)
-        Dim dbn As String = T_DBName
-        Dim dpm As String = DepartmentName
-
         For Each ky As String In (From el As KeyValuePair(Of String, Line_PersonPlus)
-                                           In Mem_LineUID Where el.Value.DatabaseName = dbn And el.Value.DepartmentName = dpm).Select(Function(el) el.Key).ToArray
+                                           In Mem_LineUID Where el.Value.DatabaseName = T_DBName And el.Value.DepartmentName = DepartmentName).Select(Function(el) el.Key).ToArray
             Mem_LineUID.Remove(ky)
         Next
     End Function

@@ -425,15 +425,13 @@ Public Class C_Relog
                     End If
 
                     For Each item In ObjStatus.AcsEvent.InfoList
-                        Dim strMinnorType As String = ProcessMinorType(item.major.ToString(), item.minor.ToString())
+                        Dim strworkcode As String = ProcessMinorType(item.major.ToString(), item.minor.ToString())
                         Dim dateCvt As String = item.time
-                        Dim empid As String = If(item.employeeNoString Is Nothing, "", item.employeeNoString)
+                        Dim strEmpid As String = If(item.employeeNoString Is Nothing, "", item.employeeNoString)
 
                         dateCvt = ConvertDateRelog(item.time)
                         Dim oDate = DateTime.Parse(dateCvt, cien)
-                        Dim strEmpid = empid
                         Dim TimeInout As Object
-                        Dim strworkcode = strMinnorType
                         If UseSecound = False Then
                             TimeInout = oDate.ToString("yyyy-MM-dd HH:mm:00", cien)
                         Else

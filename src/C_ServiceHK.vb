@@ -744,9 +744,7 @@ Public Class C_ServiceHK
             Dim chTempAddress As Char() = New Char(tempAddress.Length * Marshal.SizeOf(GetType(Char)) + 1 - 1) {} '1 Char=2 byte
             Buffer.BlockCopy(tempAddress.ToCharArray(), 0, chTempAddress, 0, chTempAddress.Length)
             Marshal.Copy(chTempAddress, 0, pOutValue, chTempAddress.Length)
-            Dim int_pSubValue As Integer = 8000
-
-            pSubValue = int_pSubValue
+            pSubValue = 8000
 
         End If
 
@@ -775,9 +773,7 @@ Public Class C_ServiceHK
             Dim chTempAddress As Char() = New Char(tempAddress.Length * Marshal.SizeOf(GetType(Char)) + 1 - 1) {}
             Buffer.BlockCopy(tempAddress.ToCharArray(), 0, chTempAddress, 0, chTempAddress.Length)
             Marshal.Copy(chTempAddress, 0, pOutValue, chTempAddress.Length)
-            Dim int_pSubValue As Integer = 7500
-
-            pSubValue = int_pSubValue
+            pSubValue = 7500
         End If
         If IsNULLAddress(pOutValue) Then ' device register, server map address is null, use the default address if mapping failed or user doesn't configure
             tempAddress = m_csLocalIP
@@ -801,8 +797,7 @@ Public Class C_ServiceHK
                 tempAddress = IP_Cloud
             End If
             pOutValue = Marshal.StringToHGlobalAnsi(tempAddress)
-            Dim int_pSubValue As Integer = CInt(Port_server)
-            pSubValue = int_pSubValue
+            pSubValue = CInt(Port_server)
 
         End If
         If IsNULLAddress(pOutValue) Then ' device register, server map address is null, use the default address if mapping failed or user doesn't configure
@@ -833,9 +828,7 @@ Public Class C_ServiceHK
             Dim chTempAddress As Byte() = New Byte(tempAddress.Length - 1) {}
             StrTobyte(chTempAddress, tempAddress)
             Marshal.Copy(chTempAddress, 0, pOutValue, tempAddress.Length)
-            Dim int_pSubValue As Integer = 10003
-
-            pSubValue = int_pSubValue
+            pSubValue = 10003
         End If
         If IsNULLAddress(pOutValue) Then ' device register, server map address is null, use the default address if mapping failed or user doesn't configure
             Dim tempAddress As String = m_csLocalIP

@@ -36,7 +36,7 @@ Public Class C_TakePic
     Public Sub getFace()
         Dim Picfarm As New CHCNetSDK.NET_DVR_JPEGPARA
         Dim picquality As Short = PicQualityMap("best")
-        Picfarm.wPicSize = Short.Parse("0")
+        Picfarm.wPicSize = 0
         Dim dwAlarmSubType As Integer = 0
         ' The directory must exist before the SDK writes the file.
         If Not (Directory.Exists(tmpPicPath)) Then

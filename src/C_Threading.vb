@@ -37,7 +37,7 @@ Public Class C_Threading
                 For Each row_1 As DataRow In dt.Rows
                     Try
                         Dim xRe As Integer = SendPersonRow(xi, row_1)
-                        If xRe = 0 Then xCount += 1 Else Result_ = xRe
+                        If xRe = RET_OK Then xCount += 1 Else Result_ = xRe
                     Catch ex As Exception
                         Result_ = RET_EXCEPTION
                         Main.WriteError_To_Listbox(xi.DeviceID_ & "-->C_Threading|sendPersonToMachine Error : " & row_1!PersonCardID & "" & " : " & ex.Message & "|" & ex.StackTrace)
@@ -220,7 +220,7 @@ Public Class C_Threading
         Dim beginTime As Date = If(IsDBNull(row_1!StartDate), New Date(2019, 1, 1), row_1!StartDate)
         Dim endTime As Date = If(IsDBNull(row_1!EndDate), New Date(2030, 1, 1), row_1!EndDate)
         Dim xRe As Integer = Ehome.GetPerson.Set_Person(xi, PersonCardID, row_1!FnameE & "", beginTime, endTime, "1", Val(row_1!privilege_ & ""), row_1!pass_Word & "")
-        If xRe = 0 AndAlso xi.chkCard AndAlso (row_1!CardProx & "") <> "" Then
+        If xRe = RET_OK AndAlso xi.chkCard AndAlso (row_1!CardProx & "") <> "" Then
             Try
                 Ehome.CardManagement_.SetCard(xi, PersonCardID, row_1!CardProx & "", Main)
             Catch ex As Exception

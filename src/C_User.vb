@@ -412,7 +412,7 @@ Public Class C_User
 
         Select Case m.Msg
             Case 1001  'finish
-                Dim dwStatus As Integer = CInt(m.WParam.ToInt32)
+                Dim dwStatus As Integer = m.WParam.ToInt32
 
                 If -1 <> m_lSetCardCfgHandle Then
                     If CHCNetSDK.NET_DVR_StopRemoteConfig(m_lSetCardCfgHandle) Then

@@ -134,8 +134,7 @@ Public Class C_XML
             Dim sXmlInfo As String = System.Text.Encoding.UTF8.GetString(byOutputXml, 0, CInt(struOutput.dwReturnedXMLSize))
             Main.WriteText_To_Listbox(IP + "-->C_XML|SendXML_CountTime:" + ContenStr + " " + sXmlInfo)
             Try
-                Dim json As String = sXmlInfo
-                Dim jsonObject As Object = JsonConvert.DeserializeObject(json)
+                Dim jsonObject As Object = JsonConvert.DeserializeObject(sXmlInfo)
                 ' A missing count becomes an empty string through & "", and Val of that is 0.
                 Dim attendanceNumber As String = jsonObject("TimeAttendanceCount")("attendanceNumber") & ""
                 ' A zero or non-numeric count leaves the stored value unchanged, and any parse

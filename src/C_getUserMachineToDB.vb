@@ -63,7 +63,7 @@ Public Class C_getUserMachineToDB
         ' 0xFFFFFFFF is 4294967295. Together with controller 0, this makes the all-cards request.
         struCOND.dwCardNum = UInteger.Parse("FFFFFFFF", NumberStyles.HexNumber)
         struCOND.byCheckCardNo = 1
-        Dim dwSize As Integer = CType(Marshal.SizeOf(struCOND), Int32)
+        Dim dwSize As Integer = Marshal.SizeOf(struCOND)
         Dim ptrStruCond As IntPtr = Marshal.AllocHGlobal(dwSize)
         Marshal.StructureToPtr(struCOND, ptrStruCond, False)
         g_fGetGatewayCardCallback = New RemoteConfigCallback(AddressOf ProcessGetGatewayCardCallback)
@@ -128,7 +128,7 @@ Public Class C_getUserMachineToDB
                 End Sub))
             ElseIf (dwStatus = NET_SDK_CALLBACK_STATUS_FAILED) Then
                 Dim dwErrCode As UInteger = CType(Marshal.ReadInt32(lpBuffer + 4), UInteger)
-                Dim strCardNO As String = Marshal.PtrToStringAnsi(CType(lpBuffer + 8, IntPtr))
+                Dim strCardNO As String = Marshal.PtrToStringAnsi(lpBuffer + 8)
                 Main.WriteText_To_Listbox(IP & "-->C_getUserMachineToDB|ProcessGetGatewayCardCallback:" &
                                           Format(Now, "dd-MMM-yyy HH:mm ") & "-FAIL " & String.Format("NET_DVR_GET_CARD_CFG_V50 Get Failed,ErrorCode:{0},CardNo:{1}", dwErrCode, strCardNO))
                 PostMessage(pUserData, 1002, 0, 0)

@@ -16,7 +16,7 @@ Public Class C_setTime
         Dim struTime As New CHCNetSDK.NET_DVR_TIME
         Dim dwReturnLen As UInteger = 0
         Dim ptrTime As IntPtr
-        Dim dwSize As Integer = CUInt(Marshal.SizeOf(struTime))
+        Dim dwSize As Integer = Marshal.SizeOf(struTime)
 
         ptrTime = Marshal.AllocHGlobal(dwSize)
         Marshal.StructureToPtr(struTime, ptrTime, True)
@@ -46,7 +46,7 @@ Public Class C_setTime
         struTime.dwSecond = Now.Second
         ' dwSize is sized from a NET_DVR_TIME built only so that SizeOf has an instance to
         ' measure.
-        Dim dwSize As Integer = CUInt(Marshal.SizeOf(struTime))
+        Dim dwSize As Integer = Marshal.SizeOf(struTime)
         Dim ptrTime As IntPtr
         ptrTime = Marshal.AllocHGlobal(dwSize)
         Marshal.StructureToPtr(struTime, ptrTime, True)
