@@ -12,14 +12,14 @@ Public Class C_CkConnec
     ''' is never read, and success stamps Last_Time for dr("MachID").
     ''' </summary>
     Public Function Connect(ByVal dr As DataRow, Main As Mainserver) As Boolean
-        Dim m_strTemp As String = "/ISAPI/AccessControl/UserInfo/Search?format=json"
+        Dim strRequestUrl As String = "/ISAPI/AccessControl/UserInfo/Search?format=json"
         Dim m_strInputXml As String = "{""UserInfoSearchCond"":{""searchID"":""1"",""searchResultPosition"":0,""maxResults"":2}}"
 
         Dim ptrCfg As System.IntPtr = System.IntPtr.Zero
         ' The 30 KB output buffer (1024 * 30 = 30720 bytes) leaves room for the JSON search reply,
         ' while the other requests use 1024 bytes.
         Dim OutBufferLen As Integer = 1024 * 30
-        ConfigMethod(ptrCfg, m_strTemp, m_strInputXml, OutBufferLen)
+        ConfigMethod(ptrCfg, strRequestUrl, m_strInputXml, OutBufferLen)
 
         ' The terminal is addressed by the SDK login id of the connected device with this MachID.
         Dim Machine = (From m In C_MachineEHome.Mem2.Values Where m.MachID = dr("MachID") & "" Select m).FirstOrDefault()
@@ -43,7 +43,7 @@ Public Class C_CkConnec
         Return True
     End Function
     Public Function Settime(Machine As C_MachineEHome, Main As Mainserver) As Boolean
-        Dim m_strTemp As String = "/ISAPI/System/time"
+        Dim strRequestUrl As String = "/ISAPI/System/time"
         Dim m_strInputXml As String
 
         ' This formats with the culture held in ModulClass.cien, not the thread's current culture,
@@ -55,7 +55,7 @@ Public Class C_CkConnec
 
         Dim ptrCfg As System.IntPtr = System.IntPtr.Zero
         Dim OutBufferLen As Integer = 1024
-        ConfigMethod(ptrCfg, m_strTemp, m_strInputXml, OutBufferLen)
+        ConfigMethod(ptrCfg, strRequestUrl, m_strInputXml, OutBufferLen)
 
         ' The terminal is addressed by its SDK login id m_iUserID, while the ZFM_Machine row is
         ' keyed by MachID.
@@ -78,12 +78,12 @@ Public Class C_CkConnec
         Return True
     End Function
     Public Function Reboot(Machine As C_MachineEHome, Main As Mainserver) As Boolean
-        Dim m_strTemp As String = "/ISAPI/System/Reboot"
+        Dim strRequestUrl As String = "/ISAPI/System/Reboot"
         Dim m_strInputXml As String = ""
 
         Dim ptrCfg As System.IntPtr = System.IntPtr.Zero
         Dim OutBufferLen As Integer = 1024
-        ConfigMethod(ptrCfg, m_strTemp, m_strInputXml, OutBufferLen)
+        ConfigMethod(ptrCfg, strRequestUrl, m_strInputXml, OutBufferLen)
 
         If (HCEHomeCMS.NET_ECMS_PutPTXMLConfig(Machine.m_iUserID, ptrCfg) = False) Then
             Main.WriteText_To_Listbox(Machine.DeviceID_ & "--> Reboot Error !!! : " & HCEHomeCMS.NET_ECMS_GetLastError())
@@ -94,9 +94,9 @@ Public Class C_CkConnec
             Return False
         End If
 
-        Dim strTemp As String = String.Empty
+        Dim strResponse As String = String.Empty
         Try
-            strTemp = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, struPTXML.dwOutSize).TrimEnd(Chr(0))
+            strResponse = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, struPTXML.dwOutSize).TrimEnd(Chr(0))
         Catch localArgumentException As ArgumentException
             Marshal.FreeHGlobal(struPTXML.pOutBuffer)
             Return False
@@ -104,7 +104,7 @@ Public Class C_CkConnec
 
         ' Last_Time and the success line are written only when reply text came back. The call
         ' still returns True when it is empty.
-        If (strTemp <> String.Empty) Then
+        If (strResponse <> String.Empty) Then
             Save_LastTime(Machine.MachID)
             Main.WriteText_To_Listbox("Reboot : " & Machine.DeviceID_ & "  Success " & Now.ToString("dd-MM-yyyy HH:mm:ss"))
         End If
@@ -121,12 +121,12 @@ Public Class C_CkConnec
     ''' not stamp Last_Time.
     ''' </summary>
     Public Function DeployInfo(Machine As C_MachineEHome, Main As Mainserver) As Boolean
-        Dim m_strTemp As String = "/ISAPI/AccessControl/DeployInfo"
+        Dim strRequestUrl As String = "/ISAPI/AccessControl/DeployInfo"
         Dim m_strInputXml As String = ""
 
         Dim ptrCfg As System.IntPtr = System.IntPtr.Zero
         Dim OutBufferLen As Integer = 1024
-        ConfigMethod(ptrCfg, m_strTemp, m_strInputXml, OutBufferLen)
+        ConfigMethod(ptrCfg, strRequestUrl, m_strInputXml, OutBufferLen)
         If (HCEHomeCMS.NET_ECMS_GetPTXMLConfig(Machine.m_iUserID, ptrCfg) = False) Then
             Main.WriteText_To_Listbox(Machine.DeviceID_ & "--> Connect Fail (ErrorCode = " & HCEHomeCMS.NET_ECMS_GetLastError() & " ) " & Now.ToString("dd-MM-yyyy HH:mm:ss"))
             Marshal.FreeHGlobal(struPTXML.pRequestUrl)
@@ -136,14 +136,14 @@ Public Class C_CkConnec
             Return False
         End If
 
-        Dim strTemp As String = String.Empty
+        Dim strResponse As String = String.Empty
         Try
-            strTemp = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, struPTXML.dwOutSize).TrimEnd(Chr(0))
+            strResponse = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, struPTXML.dwOutSize).TrimEnd(Chr(0))
         Catch localArgumentException As ArgumentException
             Marshal.FreeHGlobal(struPTXML.pOutBuffer)
             Return False
         End Try
-        If (strTemp <> String.Empty) Then
+        If (strResponse <> String.Empty) Then
             Main.WriteText_To_Listbox(Machine.DeviceID_ & " --> Connect : " & Now.ToString("dd-MM-yyyy HH:mm:ss"))
         End If
 

@@ -18,23 +18,23 @@ Public Class C_Command
                  " and  ZFP_CommanManchine.MachID = " & MachID
 
         da_.GetDataset(ds_, sqlStr, "ZFP_CommanManchine")
-        Dim cmd1 As connExecute = New connExecute()
-        cmd1.Open()
+        Dim cn As connExecute = New connExecute()
+        cn.Open()
         ' Only the rows just loaded are stamped with CmdTransTime, each by its Cmd_ID, so a
         ' matching row inserted after the select stays for the next call.
-        cmd1.sqlStr = "update ZFP_CommanManchine set CmdTransTime = getdate() " & _
+        cn.sqlStr = "update ZFP_CommanManchine set CmdTransTime = getdate() " & _
                       " Where  statusDel=0 and  CmdContent like '" & Replace(strComman, "'", "''") & "' and  CmdTransTime is null and MachID= " & MachID & " and Cmd_ID=?"
 
-        cmd1.cmdConnection()
+        cn.cmdConnection()
         ' A failed update is ignored. Those rows stay unsent and come back on the next call.
         Try
             For Each r As Data.DataRow In ds_.Tables("ZFP_CommanManchine").Rows
-                cmd1.sqlParameter_Value("@p1", "NM", r("Cmd_ID"))
-                cmd1.ExecuteNonQuery()
+                cn.sqlParameter_Value("@p1", "NM", r("Cmd_ID"))
+                cn.ExecuteNonQuery()
             Next
         Catch ex As Exception
         End Try
-        cmd1.Close()
+        cn.Close()
     End Sub
     Public Sub getCommandByUser(ByVal MachID As Double, ByVal strComman As String)
         ' Only the command table is cleared here. ZFP_Person keeps its earlier contents.
@@ -45,20 +45,20 @@ Public Class C_Command
                  " and  ZFP_CommanManchine.MachID = " & MachID
 
         da_.GetDataset(ds_, sqlStr, "ZFP_CommanManchine")
-        Dim cmd1 As connExecute = New connExecute()
-        cmd1.Open()
+        Dim cn As connExecute = New connExecute()
+        cn.Open()
         ' As in getCommand, only the rows just loaded are stamped.
-        cmd1.sqlStr = "update ZFP_CommanManchine set CmdTransTime = getdate() " & _
+        cn.sqlStr = "update ZFP_CommanManchine set CmdTransTime = getdate() " & _
                       " Where  statusDel=0 and  CmdContent like '%" & Replace(strComman, "'", "''") & "%' and  CmdTransTime is null and MachID= " & MachID & " and Cmd_ID=?"
 
-        cmd1.cmdConnection()
+        cn.cmdConnection()
         Try
             For Each r As Data.DataRow In ds_.Tables("ZFP_CommanManchine").Rows
-                cmd1.sqlParameter_Value("@p1", "NM", r("Cmd_ID"))
-                cmd1.ExecuteNonQuery()
+                cn.sqlParameter_Value("@p1", "NM", r("Cmd_ID"))
+                cn.ExecuteNonQuery()
             Next
         Catch ex As Exception
         End Try
-        cmd1.Close()
+        cn.Close()
     End Sub
 End Class

@@ -57,34 +57,34 @@ Public Class C_Info
 
         Else
 
-            Dim strTenp As String = String.Empty
+            Dim strResponse As String = String.Empty
 
             Try
                 ' Reads exactly dwOutSize bytes from the output buffer instead of scanning for a
                 ' terminator.
-                strTenp = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, CType(struPTXML.dwOutSize, Integer))
+                strResponse = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, CType(struPTXML.dwOutSize, Integer))
             Catch ex As ArgumentException
                 Marshal.FreeHGlobal(struPTXML.pOutBuffer)
                 Return False
             End Try
 
-            Dim temp0 As String = ""
+            Dim countText As String = ""
             Dim nStartNumb As Integer = 0
             Dim Stop_ As Boolean = False
 
-            If Not strTenp = String.Empty Then
+            If Not strResponse = String.Empty Then
 
                 ' The count is the digits starting at the first digit after the last colon, up to
                 ' the next line feed. For example, "userNumber": 42 followed by a line feed saves
                 ' "42". If no line feed follows the digits, nothing is saved and the method still
                 ' returns True.
-                nStartNumb = strTenp.LastIndexOf(":")
+                nStartNumb = strResponse.LastIndexOf(":")
 
-                For i As Integer = nStartNumb To strTenp.Length - 1
-                    If strTenp(i) >= "0"c AndAlso strTenp(i) <= "9"c Then
-                        For j As Integer = i To strTenp.Length - 1
-                            If strTenp(j) = vbLf Then
-                                temp0 = strTenp.Substring(i, j - i)
+                For i As Integer = nStartNumb To strResponse.Length - 1
+                    If strResponse(i) >= "0"c AndAlso strResponse(i) <= "9"c Then
+                        For j As Integer = i To strResponse.Length - 1
+                            If strResponse(j) = vbLf Then
+                                countText = strResponse.Substring(i, j - i)
                                 Stop_ = True
                                 Exit For
                             End If
@@ -93,7 +93,7 @@ Public Class C_Info
                     End If
                     If Stop_ = True Then
 
-                        Save_LastTime(Machine.MachID, temp0, "UserCount")
+                        Save_LastTime(Machine.MachID, countText, "UserCount")
 
                         Exit For
                     End If
@@ -200,30 +200,30 @@ Public Class C_Info
 
         Else
 
-            Dim strTenp As String = String.Empty
+            Dim strResponse As String = String.Empty
             Try
-                strTenp = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, CType(struPTXML.dwOutSize, Integer))
+                strResponse = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, CType(struPTXML.dwOutSize, Integer))
             Catch ex As ArgumentException
 
                 Marshal.FreeHGlobal(struPTXML.pOutBuffer)
                 Return False
             End Try
 
-            Dim temp0 As String = ""
+            Dim countText As String = ""
             Dim nStartNumb As Integer = 0
             Dim Stop_ As Boolean = False
 
-            If strTenp = String.Empty Then GoTo Pre_Finish_
+            If strResponse = String.Empty Then GoTo Pre_Finish_
 
             ' Same parsing as Count_Person: the first digit after the last colon, up to the next
             ' line feed, becomes TransactionCount. If no line feed follows, no value is written.
-            nStartNumb = strTenp.LastIndexOf(":")
+            nStartNumb = strResponse.LastIndexOf(":")
 
-            For i As Integer = nStartNumb To strTenp.Length - 1
-                If strTenp(i) >= "0"c AndAlso strTenp(i) <= "9"c Then
-                    For j As Integer = i To strTenp.Length - 1
-                        If strTenp(j) = vbLf Then
-                            temp0 = strTenp.Substring(i, j - i)
+            For i As Integer = nStartNumb To strResponse.Length - 1
+                If strResponse(i) >= "0"c AndAlso strResponse(i) <= "9"c Then
+                    For j As Integer = i To strResponse.Length - 1
+                        If strResponse(j) = vbLf Then
+                            countText = strResponse.Substring(i, j - i)
                             Stop_ = True
                             Exit For
                         End If
@@ -231,7 +231,7 @@ Public Class C_Info
 
                 End If
                 If Stop_ = True Then
-                    Save_LastTime(Machine.MachID, temp0, "TransactionCount")
+                    Save_LastTime(Machine.MachID, countText, "TransactionCount")
                     Exit For
                 End If
             Next
@@ -267,28 +267,28 @@ Pre_Finish_:
 
         Else
 
-            Dim strTenp As String = String.Empty
+            Dim strResponse As String = String.Empty
 
             Try
-                strTenp = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, CType(struPTXML.dwOutSize, Integer))
+                strResponse = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, CType(struPTXML.dwOutSize, Integer))
             Catch ex As ArgumentException
                 Marshal.FreeHGlobal(struPTXML.pOutBuffer)
                 Return False
             End Try
 
 
-            If Not strTenp = String.Empty Then
+            If Not strResponse = String.Empty Then
 
-                strTenp = strTenp.Replace(Convert.ToChar(0), "")
+                strResponse = strResponse.Replace(Convert.ToChar(0), "")
                 Dim doc As XmlDocument = New XmlDocument()
                 ' A reply that is not well-formed XML frees the request buffers and returns False.
                 Try
-                    Dim xmlRoot As XElement = XElement.Parse(strTenp)
+                    Dim xmlRoot As XElement = XElement.Parse(strResponse)
 
-                    strTenp = strTenp.Replace(Convert.ToChar(0), "")
+                    strResponse = strResponse.Replace(Convert.ToChar(0), "")
 
 
-                    doc.LoadXml(strTenp)
+                    doc.LoadXml(strResponse)
                 Catch ex As Exception
                     Marshal.FreeHGlobal(struPTXML.pRequestUrl)
                     Marshal.FreeHGlobal(struPTXML.pInBuffer)
@@ -299,10 +299,10 @@ Pre_Finish_:
 
                 Dim jsonText As String = Newtonsoft.Json.JsonConvert.SerializeXmlNode(doc)
 
-                Dim m As NetworkInfoSearchRoot = JsonConvert.DeserializeObject(Of NetworkInfoSearchRoot)(jsonText)
+                Dim networkInfoRoot As NetworkInfoSearchRoot = JsonConvert.DeserializeObject(Of NetworkInfoSearchRoot)(jsonText)
 
                 ' A missing ipAddress is saved as an empty string.
-                Save_LastTime(Machine.MachID, If(m.IPAddress.ipAddress Is Nothing, "", m.IPAddress.ipAddress), "IPAddress2")
+                Save_LastTime(Machine.MachID, If(networkInfoRoot.IPAddress.ipAddress Is Nothing, "", networkInfoRoot.IPAddress.ipAddress), "IPAddress2")
 
             End If
 
@@ -338,25 +338,25 @@ Pre_Finish_:
 
         Else
 
-            Dim strTenp As String = String.Empty
+            Dim strResponse As String = String.Empty
 
             Try
-                strTenp = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, CType(struPTXML.dwOutSize, Integer))
+                strResponse = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, CType(struPTXML.dwOutSize, Integer))
             Catch ex As ArgumentException
                 Marshal.FreeHGlobal(struPTXML.pOutBuffer)
                 Return False
             End Try
 
 
-            If Not strTenp = String.Empty Then
+            If Not strResponse = String.Empty Then
 
-                strTenp = strTenp.Replace(Convert.ToChar(0), "")
+                strResponse = strResponse.Replace(Convert.ToChar(0), "")
                 Dim doc As XmlDocument = New XmlDocument()
                 ' A reply that is not well-formed XML frees the request buffers and returns False.
                 Try
-                    Dim xmlRoot As XElement = XElement.Parse(strTenp)
+                    Dim xmlRoot As XElement = XElement.Parse(strResponse)
 
-                    doc.LoadXml(strTenp)
+                    doc.LoadXml(strResponse)
                 Catch ex As Exception
                     Marshal.FreeHGlobal(struPTXML.pRequestUrl)
                     Marshal.FreeHGlobal(struPTXML.pInBuffer)
@@ -367,9 +367,9 @@ Pre_Finish_:
 
                 Dim jsonText As String = Newtonsoft.Json.JsonConvert.SerializeXmlNode(doc)
 
-                Dim m2 = JsonConvert.DeserializeObject(jsonText)
+                Dim networkJson = JsonConvert.DeserializeObject(jsonText)
 
-                Dim networkInterfaceList = m2("NetworkInterfaceList")
+                Dim networkInterfaceList = networkJson("NetworkInterfaceList")
 
                 ' Interfaces are scanned in order and the last match sets the flag. Interface "1"
                 ' sets it True and supplies IPAddress; any other interface with wireless enabled
@@ -477,19 +477,19 @@ Pre_Finish_:
             Return False
 
         Else
-            Dim strTenp As String
+            Dim strResponse As String
 
-            strTenp = ""
+            strResponse = ""
             ' The response is JSON and is parsed as is, with no NUL stripping.
-            strTenp = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, CType(struPTXML.dwOutSize, Integer))
+            strResponse = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, CType(struPTXML.dwOutSize, Integer))
 
-            If Not strTenp = String.Empty Then
+            If Not strResponse = String.Empty Then
 
                 Try
 
-                    Dim deserializedProduct = JsonConvert.DeserializeObject(strTenp)
+                    Dim responseJson = JsonConvert.DeserializeObject(strResponse)
 
-                    Dim FDRecordDataInfo = deserializedProduct("FDRecordDataInfo")
+                    Dim FDRecordDataInfo = responseJson("FDRecordDataInfo")
 
                     ' Only the FDID "1" record is saved. If no such record exists, or the response
                     ' has another shape, nothing is written and True is returned.
@@ -519,7 +519,7 @@ Pre_Finish_:
         End If
 
     End Function
-    Public Function Save_LastTime(ByVal MachID As String, ByVal Count_ As String, ByVal columnName As String) As Boolean
+    Public Function Save_LastTime(ByVal MachID As String, ByVal columnValue As String, ByVal columnName As String) As Boolean
 
         ' A failure to open the connection propagates to the caller. Failures of the update itself
         ' are swallowed and leave the row unchanged.
@@ -533,7 +533,7 @@ Pre_Finish_:
             sql = sql & " Where MachID=@MachID"
             Dim com As New SqlClient.SqlCommand(sql, connection)
             ' A Nothing value is stored as an empty string, so the column is always overwritten.
-            com.Parameters.AddWithValue("@Value", If(Count_, ""))
+            com.Parameters.AddWithValue("@Value", If(columnValue, ""))
             com.Parameters.AddWithValue("@MachID", MachID)
             com.ExecuteNonQuery()
         Catch ex As Exception
@@ -566,29 +566,29 @@ Pre_Finish_:
 
         Else
 
-            Dim strTenp As String = String.Empty
+            Dim strResponse As String = String.Empty
 
             Try
-                strTenp = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, CType(struPTXML.dwOutSize, Integer))
+                strResponse = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, CType(struPTXML.dwOutSize, Integer))
             Catch ex As ArgumentException
                 Marshal.FreeHGlobal(struPTXML.pOutBuffer)
                 Return False
             End Try
 
-            If Not strTenp = String.Empty Then
-                strTenp = strTenp.Replace(Convert.ToChar(0), "")
+            If Not strResponse = String.Empty Then
+                strResponse = strResponse.Replace(Convert.ToChar(0), "")
 
                 Dim doc As XmlDocument = New XmlDocument()
 
                 Try
-                    doc.LoadXml(strTenp)
+                    doc.LoadXml(strResponse)
 
                     Dim jsonText As String = Newtonsoft.Json.JsonConvert.SerializeXmlNode(doc)
 
                     Try
-                        Dim deserializedProduct = JsonConvert.DeserializeObject(jsonText)
+                        Dim responseJson = JsonConvert.DeserializeObject(jsonText)
 
-                        Dim ResponseStatus = deserializedProduct("ResponseStatus")
+                        Dim ResponseStatus = responseJson("ResponseStatus")
                         Dim statusCode As String = ResponseStatus("statusCode").ToString
 
                         ' The statusCode only decides what is logged. The method returns True
@@ -646,27 +646,27 @@ Pre_Finish_:
             Return False
         Else
 
-            Dim strTenp As String = String.Empty
+            Dim strResponse As String = String.Empty
 
             Try
-                strTenp = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, CType(struPTXML.dwOutSize, Integer))
+                strResponse = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, CType(struPTXML.dwOutSize, Integer))
             Catch ex As ArgumentException
                 Marshal.FreeHGlobal(struPTXML.pOutBuffer)
                 Return False
             End Try
 
-            If Not strTenp = String.Empty Then
+            If Not strResponse = String.Empty Then
                 Try
-                    Dim deserializedProduct = JsonConvert.DeserializeObject(strTenp)
+                    Dim responseJson = JsonConvert.DeserializeObject(strResponse)
                     ' statusCode is read from the top level of the JSON response. Any parse
                     ' failure is swallowed, and True is still returned.
-                    If deserializedProduct("statusCode").ToString = "1" Then
+                    If responseJson("statusCode").ToString = "1" Then
 
                         Main.WriteText_To_Listbox(Machine.DeviceID_ + "--> ClearTransaction success")
 
                     Else
 
-                        Main.WriteText_To_Listbox(Machine.DeviceID_ + "--> Error ClearTransaction StatusCode : " & deserializedProduct("statusCode").ToString)
+                        Main.WriteText_To_Listbox(Machine.DeviceID_ + "--> Error ClearTransaction StatusCode : " & responseJson("statusCode").ToString)
 
                     End If
 
@@ -705,26 +705,26 @@ Pre_Finish_:
             Return False
         Else
 
-            Dim strTenp As String = String.Empty
+            Dim strResponse As String = String.Empty
 
             Try
-                strTenp = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, CType(struPTXML.dwOutSize, Integer))
+                strResponse = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, CType(struPTXML.dwOutSize, Integer))
             Catch ex As ArgumentException
                 Marshal.FreeHGlobal(struPTXML.pOutBuffer)
                 Return False
             End Try
 
-            If Not strTenp = String.Empty Then
+            If Not strResponse = String.Empty Then
                 Try
-                    Dim deserializedProduct = JsonConvert.DeserializeObject(strTenp)
+                    Dim responseJson = JsonConvert.DeserializeObject(strResponse)
 
-                    If deserializedProduct("statusCode").ToString = "1" Then
+                    If responseJson("statusCode").ToString = "1" Then
 
                         Main.WriteText_To_Listbox(Machine.DeviceID_ + "--> SetCycleMode success")
 
                     Else
 
-                        Main.WriteText_To_Listbox(Machine.DeviceID_ + "--> Error SetCycleMode StatusCode : " & deserializedProduct("statusCode").ToString)
+                        Main.WriteText_To_Listbox(Machine.DeviceID_ + "--> Error SetCycleMode StatusCode : " & responseJson("statusCode").ToString)
 
                     End If
 
@@ -765,26 +765,26 @@ Pre_Finish_:
             Return False
         Else
 
-            Dim strTenp As String = String.Empty
+            Dim strResponse As String = String.Empty
 
             Try
-                strTenp = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, CType(struPTXML.dwOutSize, Integer))
+                strResponse = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, CType(struPTXML.dwOutSize, Integer))
             Catch ex As ArgumentException
                 Marshal.FreeHGlobal(struPTXML.pOutBuffer)
                 Return False
             End Try
 
-            If Not strTenp = String.Empty Then
+            If Not strResponse = String.Empty Then
                 Try
-                    Dim deserializedProduct = JsonConvert.DeserializeObject(strTenp)
+                    Dim responseJson = JsonConvert.DeserializeObject(strResponse)
 
-                    If deserializedProduct("statusCode").ToString = "1" Then
+                    If responseJson("statusCode").ToString = "1" Then
 
                         Main.WriteText_To_Listbox(Machine.DeviceID_ + "--> ClearAttPhoto success")
 
                     Else
 
-                        Main.WriteText_To_Listbox(Machine.DeviceID_ + "--> Error ClearAttPhoto StatusCode : " & deserializedProduct("statusCode").ToString)
+                        Main.WriteText_To_Listbox(Machine.DeviceID_ + "--> Error ClearAttPhoto StatusCode : " & responseJson("statusCode").ToString)
 
                     End If
 
@@ -823,26 +823,26 @@ Pre_Finish_:
             Return False
         Else
 
-            Dim strTenp As String = String.Empty
+            Dim strResponse As String = String.Empty
 
             Try
-                strTenp = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, CType(struPTXML.dwOutSize, Integer))
+                strResponse = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, CType(struPTXML.dwOutSize, Integer))
             Catch ex As ArgumentException
                 Marshal.FreeHGlobal(struPTXML.pOutBuffer)
                 Return False
             End Try
 
-            If Not strTenp = String.Empty Then
+            If Not strResponse = String.Empty Then
                 Try
-                    Dim deserializedProduct = JsonConvert.DeserializeObject(strTenp)
+                    Dim responseJson = JsonConvert.DeserializeObject(strResponse)
 
-                    If deserializedProduct("statusCode").ToString = "1" Then
+                    If responseJson("statusCode").ToString = "1" Then
 
                         Main.WriteText_To_Listbox(Machine.DeviceID_ + "--> ClearBioPhoto success")
 
                     Else
 
-                        Main.WriteText_To_Listbox(Machine.DeviceID_ + "--> Error ClearBioPhoto StatusCode : " & deserializedProduct("statusCode").ToString)
+                        Main.WriteText_To_Listbox(Machine.DeviceID_ + "--> Error ClearBioPhoto StatusCode : " & responseJson("statusCode").ToString)
 
                     End If
 
@@ -883,26 +883,26 @@ Pre_Finish_:
             Return False
         Else
 
-            Dim strTenp As String = String.Empty
+            Dim strResponse As String = String.Empty
 
             Try
-                strTenp = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, CType(struPTXML.dwOutSize, Integer))
+                strResponse = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, CType(struPTXML.dwOutSize, Integer))
             Catch ex As ArgumentException
                 Marshal.FreeHGlobal(struPTXML.pOutBuffer)
                 Return False
             End Try
 
-            If Not strTenp = String.Empty Then
+            If Not strResponse = String.Empty Then
                 Try
-                    Dim deserializedProduct = JsonConvert.DeserializeObject(strTenp)
+                    Dim responseJson = JsonConvert.DeserializeObject(strResponse)
 
-                    If deserializedProduct("statusCode").ToString = "1" Then
+                    If responseJson("statusCode").ToString = "1" Then
 
                         Main.WriteText_To_Listbox(Machine.DeviceID_ + "--> ClearUserpic success")
 
                     Else
 
-                        Main.WriteText_To_Listbox(Machine.DeviceID_ + "--> Error ClearUserpic StatusCode : " & deserializedProduct("statusCode").ToString)
+                        Main.WriteText_To_Listbox(Machine.DeviceID_ + "--> Error ClearUserpic StatusCode : " & responseJson("statusCode").ToString)
 
                     End If
 
@@ -951,24 +951,24 @@ Pre_Finish_:
             Return False
         Else
 
-            Dim strTenp As String = String.Empty
+            Dim strResponse As String = String.Empty
 
             Try
-                strTenp = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, CType(struPTXML.dwOutSize, Integer))
+                strResponse = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, CType(struPTXML.dwOutSize, Integer))
             Catch ex As ArgumentException
                 Marshal.FreeHGlobal(struPTXML.pOutBuffer)
                 Return False
             End Try
 
-            If Not strTenp = String.Empty Then
+            If Not strResponse = String.Empty Then
                 Try
-                    Dim deserializedProduct = JsonConvert.DeserializeObject(strTenp)
+                    Dim responseJson = JsonConvert.DeserializeObject(strResponse)
 
                     ' statusCode "1" is treated as success, as in the other methods.
-                    If deserializedProduct("statusCode").ToString = "1" Then
+                    If responseJson("statusCode").ToString = "1" Then
                     Else
 
-                        Main.WriteText_To_Listbox(Machine.DeviceID_ + "--> Error CreateLibBioPhoto StatusCode : " & deserializedProduct("statusCode").ToString)
+                        Main.WriteText_To_Listbox(Machine.DeviceID_ + "--> Error CreateLibBioPhoto StatusCode : " & responseJson("statusCode").ToString)
 
                     End If
 

@@ -40,7 +40,7 @@ Public Class C_Relog
     ''' </summary>
     Public Sub getDataRelog(ByVal MachID As Double, ByVal strComman As String, ByRef Startdate As String, ByRef Enddate As String)
         Dim MyData As New DataSet
-        Dim Mccommand As New Mydata(adoConn, "", "")
+        Dim MyAdo As New Mydata(adoConn, "", "")
         Dim myStrcommand As String
         Try
             MyData.Tables("ZFP_CommanManchine").Clear()
@@ -52,38 +52,38 @@ Public Class C_Relog
                 " Where  statusDel=0 and CmdContent like '" & SqlQuote(strComman) & "%' " & _
                 " and  CmdTransTime is null " & _
                 " and  ZFP_CommanManchine.MachID = " & MachID
-        Mccommand.GetDataset(MyData, sqlStr, "ZFP_CommanManchine", False)
+        MyAdo.GetDataset(MyData, sqlStr, "ZFP_CommanManchine", False)
         If MyData.Tables("ZFP_CommanManchine").Rows.Count > 0 Then
             For Each dr As DataRow In MyData.Tables("ZFP_CommanManchine").Rows
                 Try
                     myStrcommand = (dr("CmdContent") & "").Replace("relog=", "")
-                    Dim srCommand() As String = myStrcommand.Split(",")
-                    Startdate = srCommand(0) & ""
-                    Enddate = srCommand(1) & ""
+                    Dim dateRange() As String = myStrcommand.Split(",")
+                    Startdate = dateRange(0) & ""
+                    Enddate = dateRange(1) & ""
                 Catch ex As Exception
                 End Try
             Next
         End If
 
-        Dim connExecute As New connExecute(0)
-        connExecute.Open()
+        Dim cn As New connExecute(0)
+        cn.Open()
         ' Marks every matching pending row as taken, not only the one whose dates were returned,
         ' so none of them is read again. This update has to keep the same filter as the select
         ' above, or rows would be marked without being read, or read again on the next call.
-        connExecute.sqlStr = "update ZFP_CommanManchine set CmdTransTime = getdate() " & _
+        cn.sqlStr = "update ZFP_CommanManchine set CmdTransTime = getdate() " & _
             " Where  statusDel=0 and " & _
             " CmdContent like '" & SqlQuote(strComman) & "%' " & _
                     "  and  CmdTransTime is null and MachID= " & MachID
 
-        connExecute.cmdConnection()
+        cn.cmdConnection()
         Try
-            connExecute.ExecuteNonQuery()
+            cn.ExecuteNonQuery()
         Catch ex As Exception
 
         End Try
-        connExecute.Close()
+        cn.Close()
     End Sub
-    Public Sub getEventLog(ByVal Machine As C_MachineEHome, ByVal Main As Mainserver, ByVal startdate As String, ByVal Enddate As String, ByVal CmbID As String)
+    Public Sub getEventLog(ByVal Machine As C_MachineEHome, ByVal Main As Mainserver, ByVal startdate As String, ByVal Enddate As String, ByVal CmdID As String)
         ' The StringBuilders sb and sb_Evenlog and the table ckLogTimeinout are class fields that
         ' both download methods share, so each download holds m_csLock from the first page until
         ' the final save.
@@ -126,8 +126,8 @@ Public Class C_Relog
                     ' The SDK error code is stored as CmdReturn first. ReInsertCommand then clears
                     ' CmdOverTime and CmdReturn again when a retry is still allowed, so the stored
                     ' error only remains once retries are used up.
-                    UpdateCommand(CmbID, NET_ECMS_GetLastError())
-                    ReInsertCommand(CmbID)
+                    UpdateCommand(CmdID, NET_ECMS_GetLastError())
+                    ReInsertCommand(CmdID)
                     Return
                 End If
                 Dim strResponse As String = ""
@@ -143,31 +143,31 @@ Public Class C_Relog
                 ' command is queued again, instead of asking for the same position forever.
                 If strResponse <> "" Then
 
-                    Dim ObjStatus = JsonConvert.DeserializeObject(Of AcsEventObject)(strResponse)
+                    Dim acsReply = JsonConvert.DeserializeObject(Of AcsEventObject)(strResponse)
 
                     ' A reply that deserializes to Nothing, or has no AcsEvent, ends the download
                     ' as a success with CmdReturn 0, and nothing gathered so far is saved.
-                    If ObjStatus Is Nothing Then
-                        UpdateCommand(CmbID, 0)
+                    If acsReply Is Nothing Then
+                        UpdateCommand(CmdID, 0)
                         Exit While
                     End If
-                    If ObjStatus.AcsEvent Is Nothing Then
+                    If acsReply.AcsEvent Is Nothing Then
                         Main.WriteText_To_Listbox("AcsEvent is NULL!")
-                        UpdateCommand(CmbID, 0)
+                        UpdateCommand(CmdID, 0)
                         Exit While
                     End If
-                    Dim responseStatusStrg As String = ObjStatus.AcsEvent.responseStatusStrg
+                    Dim responseStatusStrg As String = acsReply.AcsEvent.responseStatusStrg
                     ' NO MATCH also ends with CmdReturn 0. Rows from earlier pages are not written
                     ' on this path.
                     If responseStatusStrg.Equals("NO MATCH") Then
                         Main.WriteText_To_Listbox("NO MATCH")
-                        UpdateCommand(CmbID, 0)
+                        UpdateCommand(CmdID, 0)
                         Exit While
                     End If
 
                     ' Most of the fields below are read and mapped but only the time, employee
                     ' number, event name, label and temperature reach the database.
-                    For Each item In ObjStatus.AcsEvent.InfoList
+                    For Each item In acsReply.AcsEvent.InfoList
                         Dim strMajorType As String = ProcessMajorType(item.major.ToString())
                         Dim strMinnorType As String = ProcessMinorType(item.major.ToString(), item.minor.ToString())
                         Dim DateOrg As String = item.time
@@ -324,11 +324,11 @@ Public Class C_Relog
 
                     ' purgePosition is stored as text and converted to Integer here. The next
                     ' request sends the sum as the new searchResultPosition.
-                    Dim tmp As Integer = 0
-                    tmp = purgePosition
-                    Dim numOfMatched As Integer = ObjStatus.AcsEvent.numOfMatches
-                    tmp += numOfMatched
-                    purgePosition = tmp.ToString()
+                    Dim nextPosition As Integer = 0
+                    nextPosition = purgePosition
+                    Dim numOfMatched As Integer = acsReply.AcsEvent.numOfMatches
+                    nextPosition += numOfMatched
+                    purgePosition = nextPosition.ToString()
 
                     ' DoEvents lets the Windows Forms message loop run between pages, so the log
                     ' list box can update during long downloads.
@@ -337,16 +337,16 @@ Public Class C_Relog
                     ' memory until OK, or a short MORE page, arrives. The dedup tables are cleared
                     ' afterwards, and again when a download starts, so no download skips events
                     ' held from one that ended another way.
-                    If ObjStatus.AcsEvent.responseStatusStrg.Equals("OK") Then
+                    If acsReply.AcsEvent.responseStatusStrg.Equals("OK") Then
                         Main.WriteText_To_Listbox("Save EventLog : " & sb_Evenlog.ToString())
                         Save_attLog()
                         Save_Eventlog()
                         Main.WriteText_To_Listbox("OK Total : " & purgePosition)
                         ckLogTimeinout.Clear()
                         ckEventLog.Clear()
-                        UpdateCommand(CmbID, 0)
+                        UpdateCommand(CmdID, 0)
                         Exit While
-                    ElseIf ObjStatus.AcsEvent.responseStatusStrg.Equals("MORE") Then
+                    ElseIf acsReply.AcsEvent.responseStatusStrg.Equals("MORE") Then
                         ' A MORE reply with fewer than 30 items is treated as the last page, just
                         ' like OK.
                         If numOfMatched < 30 Then
@@ -356,13 +356,13 @@ Public Class C_Relog
                             Main.WriteText_To_Listbox("OK Total : " & purgePosition)
                             ckLogTimeinout.Clear()
                             ckEventLog.Clear()
-                            UpdateCommand(CmbID, 0)
+                            UpdateCommand(CmdID, 0)
                             Exit While
                         End If
                     End If
                 Else
-                    UpdateCommand(CmbID, NET_ECMS_GetLastError())
-                    ReInsertCommand(CmbID)
+                    UpdateCommand(CmdID, NET_ECMS_GetLastError())
+                    ReInsertCommand(CmdID)
                     Exit While
                 End If
             End While
@@ -373,7 +373,7 @@ Public Class C_Relog
     ''' at ip, authenticating with NetworkCredential. It also downloads snapshot photos and stores
     ''' temperature and mask readings per event.
     ''' </summary>
-    Public Sub getEventLogHTTP(ByVal Machine As C_MachineEHome, ByVal Main As Mainserver, ByVal startdate As String, ByVal Enddate As String, ByVal CmbID As String, ByVal ip As String, ByVal username As String, ByVal pass As String)
+    Public Sub getEventLogHTTP(ByVal Machine As C_MachineEHome, ByVal Main As Mainserver, ByVal startdate As String, ByVal Enddate As String, ByVal CmdID As String, ByVal ip As String, ByVal username As String, ByVal pass As String)
         Dim strRequestUrl As String = "/ISAPI/AccessControl/AcsEvent?format=json"
         Dim requestUri As String = "http://" & ip & strRequestUrl
         SyncLock m_csLock
@@ -382,49 +382,49 @@ Public Class C_Relog
             Dim minor = 0
             ' Event log keys are kept in this local table instead of ckEventLog. Punch keys still
             ' use the shared ckLogTimeinout.
-            Dim dic As New Hashtable
+            Dim eventLogKeys As New Hashtable
             sb = New Text.StringBuilder
             sb_Evenlog = New Text.StringBuilder
             ckLogTimeinout.Clear()
             While (True)
                 ' A new request is created for every page, because an HttpWebRequest cannot be
                 ' sent twice.
-                Dim requestR As HttpWebRequest = WebRequest.Create(requestUri)
-                requestR.ContentType = "application/json"
-                requestR.Method = "POST"
-                requestR.Credentials = New NetworkCredential(username, pass)
+                Dim request As HttpWebRequest = WebRequest.Create(requestUri)
+                request.ContentType = "application/json"
+                request.Method = "POST"
+                request.Credentials = New NetworkCredential(username, pass)
                 Dim strParams As String = "{""AcsEventCond"":{""searchID"":""1"",""searchResultPosition"":" & purgePosition & ",""maxResults"":30,""major"":5,""minor"":0,""startTime"":""" + startdate + """,""endTime"":""" + Enddate
                 strParams = strParams & """}}"
                 ' Any exception in a page, including a failed request, a bad JSON reply, or an
                 ' unparsable time or temperature, drops to the Catch at the end. The command is
                 ' then closed with CmdReturn 10 and no retry is scheduled.
                 Try
-                    Using streamWriter = New StreamWriter(requestR.GetRequestStream())
+                    Using streamWriter = New StreamWriter(request.GetRequestStream())
                         streamWriter.Write(strParams)
                         streamWriter.Flush()
                         streamWriter.Close()
                     End Using
-                    Dim getResponse = requestR.GetResponse()
-                    Dim reader = New StreamReader(getResponse.GetResponseStream())
+                    Dim response = request.GetResponse()
+                    Dim reader = New StreamReader(response.GetResponseStream())
                     Dim strResponse = reader.ReadToEnd()
-                    getResponse.Close()
-                    Dim ObjStatus = JsonConvert.DeserializeObject(Of AcsEventObject)(strResponse)
+                    response.Close()
+                    Dim acsReply = JsonConvert.DeserializeObject(Of AcsEventObject)(strResponse)
 
-                    If ObjStatus Is Nothing Then
-                        UpdateCommand(CmbID, 0)
+                    If acsReply Is Nothing Then
+                        UpdateCommand(CmdID, 0)
                         Exit While
                     End If
-                    If ObjStatus.AcsEvent Is Nothing Then
-                        UpdateCommand(CmbID, 0)
+                    If acsReply.AcsEvent Is Nothing Then
+                        UpdateCommand(CmdID, 0)
                         Exit While
                     End If
-                    Dim responseStatusStrg As String = ObjStatus.AcsEvent.responseStatusStrg
+                    Dim responseStatusStrg As String = acsReply.AcsEvent.responseStatusStrg
                     If responseStatusStrg.Equals("NO MATCH") Then
-                        UpdateCommand(CmbID, 0)
+                        UpdateCommand(CmdID, 0)
                         Exit While
                     End If
 
-                    For Each item In ObjStatus.AcsEvent.InfoList
+                    For Each item In acsReply.AcsEvent.InfoList
                         Dim strworkcode As String = ProcessMinorType(item.major.ToString(), item.minor.ToString())
                         Dim dateCvt As String = item.time
                         Dim strEmpid As String = If(item.employeeNoString Is Nothing, "", item.employeeNoString)
@@ -540,8 +540,8 @@ Public Class C_Relog
                         End Try
 
                         Try
-                            If Not dic.Contains(strEventLog) Then
-                                dic.Add(strEventLog, "")
+                            If Not eventLogKeys.Contains(strEventLog) Then
+                                eventLogKeys.Add(strEventLog, "")
                                 If sb_Evenlog.ToString().Length = 0 Then
                                     sb_Evenlog.AppendLine("(" & strEventLog & ")")
                                 Else
@@ -552,32 +552,32 @@ Public Class C_Relog
                         End Try
                     Next
 
-                    Dim tmp As Integer = 0
-                    tmp = purgePosition
-                    Dim numOfMatched As Integer = ObjStatus.AcsEvent.numOfMatches
-                    tmp += numOfMatched
-                    purgePosition = tmp.ToString()
+                    Dim nextPosition As Integer = 0
+                    nextPosition = purgePosition
+                    Dim numOfMatched As Integer = acsReply.AcsEvent.numOfMatches
+                    nextPosition += numOfMatched
+                    purgePosition = nextPosition.ToString()
                     System.Windows.Forms.Application.DoEvents()
                     ' Same ending rules as getEventLog: OK, or MORE with fewer than 30 items,
                     ' saves both batches and closes the command with 0.
-                    If ObjStatus.AcsEvent.responseStatusStrg.Equals("OK") Then
+                    If acsReply.AcsEvent.responseStatusStrg.Equals("OK") Then
                         Main.WriteText_To_Listbox("Save EventLog : " & sb_Evenlog.ToString())
                         Save_attLog()
                         Save_Eventlog()
                         Main.WriteText_To_Listbox("OK Total : " & purgePosition)
                         ckLogTimeinout.Clear()
-                        dic.Clear()
-                        UpdateCommand(CmbID, 0)
+                        eventLogKeys.Clear()
+                        UpdateCommand(CmdID, 0)
                         Exit While
-                    ElseIf ObjStatus.AcsEvent.responseStatusStrg.Equals("MORE") Then
+                    ElseIf acsReply.AcsEvent.responseStatusStrg.Equals("MORE") Then
                         If numOfMatched < 30 Then
                             Main.WriteText_To_Listbox("Save EventLog : " & sb_Evenlog.ToString())
                             Save_attLog()
                             Save_Eventlog()
                             Main.WriteText_To_Listbox("OK Total : " & purgePosition)
                             ckLogTimeinout.Clear()
-                            dic.Clear()
-                            UpdateCommand(CmbID, 0)
+                            eventLogKeys.Clear()
+                            UpdateCommand(CmdID, 0)
                             Exit While
                         End If
                     End If
@@ -586,7 +586,7 @@ Public Class C_Relog
                     Main.WriteText_To_Listbox(ex.Message & Chr(13) & Chr(10) & ex.StackTrace)
                     ' 10 is the CmdReturn this method writes for any exception during the HTTP
                     ' download.
-                    UpdateCommand(CmbID, 10)
+                    UpdateCommand(CmdID, 10)
                     Exit While
                 End Try
             End While
@@ -613,13 +613,13 @@ Public Class C_Relog
             Dim response As WebResponse = request.GetResponse()
 
             Dim data As Stream = response.GetResponseStream()
-            Dim reader As MemoryStream = New MemoryStream()
+            Dim buffer As MemoryStream = New MemoryStream()
             ' The body is buffered completely in memory before the file is written, so a failed
             ' read never leaves a partial file.
-            response.GetResponseStream().CopyTo(reader)
-            Dim _ByteArrayData As Byte() = reader.ToArray()
+            response.GetResponseStream().CopyTo(buffer)
+            Dim photoBytes As Byte() = buffer.ToArray()
             response.Close()
-            File.WriteAllBytes(pathphoto, _ByteArrayData)
+            File.WriteAllBytes(pathphoto, photoBytes)
 
 
         Catch ex As Exception
@@ -629,9 +629,9 @@ Public Class C_Relog
     End Sub
     ''' <summary>
     ''' Closes a command by stamping CmdOverTime and storing CmdReturn. Val turns non-numeric input
-    ''' into 0, so a bad cmb_id updates the row with Cmd_ID 0 instead of throwing.
+    ''' into 0, so a bad cmd_id updates the row with Cmd_ID 0 instead of throwing.
     ''' </summary>
-    Public Sub UpdateCommand(ByVal cmb_id As String, ByVal CmdReturn As String)
+    Public Sub UpdateCommand(ByVal cmd_id As String, ByVal CmdReturn As String)
         Dim Con As New SqlClient.SqlConnection(sqlcon)
         Con.Open()
         Try
@@ -639,7 +639,7 @@ Public Class C_Relog
             ' CmdOverTime.
             sqlStr = "update ZFP_CommanManchine set CmdOverTime = getdate() " & _
                     ",CmdReturn=" & Val(CmdReturn & "") & _
-                    " Where Cmd_ID=" & Val(cmb_id & "")
+                    " Where Cmd_ID=" & Val(cmd_id & "")
 
 
             Dim cmmd As New SqlClient.SqlCommand(sqlStr, Con)
