@@ -57,7 +57,7 @@ Public Class C_DataBase
         TDBName = xDB
         Dim cn As connExecute
         Dim dr As IDataReader
-        Dim conStr_ As String
+        Dim photoPath As String
 
         If ConStr <> "" Then C_ConStr = ConStr
 
@@ -99,7 +99,7 @@ Public Class C_DataBase
             cn.Open()
             dr = cn.ExecuteReader("select * from ZFM_ConfigServer Where id=1", Nothing, CommandBehavior.Default)
             Do While dr.Read()
-                conStr_ = dr("Path_server") & ""
+                photoPath = dr("Path_server") & ""
                 ' A null Ck_TigerDB throws here, which the outer Catch takes. The remaining
                 ' settings then keep their defaults.
                 If (dr("Ck_TigerDB") = True) Then
@@ -113,14 +113,14 @@ Public Class C_DataBase
                     SendLang = "E"
                 End Try
                 Try
-                    If conStr_ Is Nothing = False Then
-                        If conStr_ <> "" Then
-                            CreatePathPhoto(conStr_)
+                    If photoPath Is Nothing = False Then
+                        If photoPath <> "" Then
+                            CreatePathPhoto(photoPath)
                         End If
                     End If
                 Catch ex As Exception
                 End Try
-                pathPhoto = conStr_ & ""
+                pathPhoto = photoPath & ""
                 Try
                     ' Ck_LineNotifyPlus is on when any of the three flags is set, and off when a
                     ' column is missing or unreadable.

@@ -18,12 +18,12 @@ Public Class C_DelAllUser
         ' dwSize must equal the marshalled size of the struct.
         Param.dwSize = CType(Marshal.SizeOf(Param), UInteger)
         Param.dwParamType = &H1000
-        Dim lpInBuffer As UInteger = CType(Marshal.SizeOf(Param), UInteger)
-        Dim InBuffer As IntPtr = Marshal.AllocHGlobal(CInt(lpInBuffer))
+        Dim dwInBufferSize As UInteger = CType(Marshal.SizeOf(Param), UInteger)
+        Dim InBuffer As IntPtr = Marshal.AllocHGlobal(CInt(dwInBufferSize))
         Marshal.StructureToPtr(Param, InBuffer, False)
 
         ' The outcome is only logged. On failure the SDK last-error code is included.
-        If (Not CHCNetSDK.NET_DVR_RemoteControl(m_lUserID, CHCNetSDK.NET_DVR_CLEAR_ACS_PARAM, InBuffer, lpInBuffer)) Then
+        If (Not CHCNetSDK.NET_DVR_RemoteControl(m_lUserID, CHCNetSDK.NET_DVR_CLEAR_ACS_PARAM, InBuffer, dwInBufferSize)) Then
             Dim str As String = String.Format("NET_DVR_CLEAR_ACS_PARAM FAIL, ERROR CODE {0}", CHCNetSDK.NET_DVR_GetLastError())
             Main.WriteText_To_Listbox(IP & "-->C_DelAllUser|Delete_UserAll:" & Format(Now, "dd-MMM-yyy HH:mm ") & str)
         Else

@@ -31,11 +31,11 @@ Partial Public Class C_DeleteUser
         Dim Param As CHCNetSDK.NET_DVR_ACS_PARAM_TYPE = New CHCNetSDK.NET_DVR_ACS_PARAM_TYPE()
         Param.dwSize = CType(Marshal.SizeOf(Param), UInteger)
         Param.dwParamType = &H1000
-        Dim lpInBuffer As UInteger = CType(Marshal.SizeOf(Param), UInteger)
-        Dim InBuffer As IntPtr = Marshal.AllocHGlobal(CInt(lpInBuffer))
+        Dim dwInBufferSize As UInteger = CType(Marshal.SizeOf(Param), UInteger)
+        Dim InBuffer As IntPtr = Marshal.AllocHGlobal(CInt(dwInBufferSize))
         Marshal.StructureToPtr(Param, InBuffer, False)
 
-        If (Not CHCNetSDK.NET_DVR_RemoteControl(m_lUserID, CHCNetSDK.NET_DVR_CLEAR_ACS_PARAM, InBuffer, lpInBuffer)) Then
+        If (Not CHCNetSDK.NET_DVR_RemoteControl(m_lUserID, CHCNetSDK.NET_DVR_CLEAR_ACS_PARAM, InBuffer, dwInBufferSize)) Then
             Dim str As String = String.Format("NET_DVR_CLEAR_ACS_PARAM FAIL, ERROR CODE {0}", CHCNetSDK.NET_DVR_GetLastError())
             Main.WriteText_To_Listbox(IP & "-->C_DeleteUser|Delete_All:" & Format(Now, "dd-MMM-yyy HH:mm ") & str)
         Else

@@ -21,15 +21,15 @@ Public Class C_EventLog
     Dim EmployeeID As String
     Dim Main As Mainserver
     Dim Machine As C_MachineEHome
-    Dim xMem As C_ServiceHK
+    Dim ehomeService As C_ServiceHK
     Dim path_temperatureFile As String
     Dim TemperaturePic As String
     Dim sql As String
     Dim MaskWear As String = ""
 
-    Public Sub ProcessEhomeAlarmACS(pXml As IntPtr, dwXmlLen As UInteger, TypeMap_ As TypeMapEhome, XMain As Mainserver, xMem As C_ServiceHK)
+    Public Sub ProcessEhomeAlarmACS(pXml As IntPtr, dwXmlLen As UInteger, TypeMap_ As TypeMapEhome, XMain As Mainserver, ehomeService As C_ServiceHK)
         Me.Main = XMain
-        Me.xMem = xMem
+        Me.ehomeService = ehomeService
         Machine = Nothing
         Try
             TemperaturePic = ""

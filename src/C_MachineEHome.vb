@@ -199,11 +199,10 @@ Public Class C_MachineEHome
         Return DeviceID
     End Function
     ''' <summary>
-    ''' The parameter is matched against DeviceID_ and against the IPAddress column, not against
-    ''' user IDs.
+    ''' DeviceID is matched against DeviceID_ and against the IPAddress column.
     ''' </summary>
-    Public Sub loadMachine(m_iUserID As String)
-        Dim Machine = From m In C_MachineEHome.Mem2.Values Where m.DeviceID_ = m_iUserID Select m
+    Public Sub loadMachine(DeviceID As String)
+        Dim Machine = From m In C_MachineEHome.Mem2.Values Where m.DeviceID_ = DeviceID Select m
         If Machine.Count >= 1 Then
 
             Dim mydata1 As New Mydata(adoConn, "", "")
@@ -213,7 +212,7 @@ Public Class C_MachineEHome
             Catch ex As Exception
 
             End Try
-            sqlStr = "select * from ZFM_Machine with(nolock) Where IPAddress='" & (m_iUserID & "").Replace("'", "''") & "' "
+            sqlStr = "select * from ZFM_Machine with(nolock) Where IPAddress='" & (DeviceID & "").Replace("'", "''") & "' "
             mydata1.GetDataset(dtset1, sqlStr, "ZFM_Machine", False)
             If dtset1.Tables("ZFM_Machine").Rows.Count > 0 Then
                 Try

@@ -410,13 +410,13 @@ Public Class C_ServiceHK
             Array.Copy(m_struServInfo.struPictureSever.szIP, 0, struAddress.szIP, 0, 128)
             Dim structureSize As Integer = Marshal.SizeOf(struAddress)
 
-            Dim SetSDKtInit As IntPtr = Marshal.AllocHGlobal(structureSize)
-            Marshal.StructureToPtr(struAddress, SetSDKtInit, False)
+            Dim ptrPublicAddress As IntPtr = Marshal.AllocHGlobal(structureSize)
+            Marshal.StructureToPtr(struAddress, ptrPublicAddress, False)
 
-            If (HCEHomeSS.NET_ESS_SetSDKInitCfg(HCEHomeSS.NET_EHOME_SS_INIT_CFG_TYPE.NET_EHOME_SS_INIT_CFG_PUBLIC_IP_PORT, SetSDKtInit)) Then
+            If (HCEHomeSS.NET_ESS_SetSDKInitCfg(HCEHomeSS.NET_EHOME_SS_INIT_CFG_TYPE.NET_EHOME_SS_INIT_CFG_PUBLIC_IP_PORT, ptrPublicAddress)) Then
             End If
 
-            Marshal.FreeHGlobal(SetSDKtInit)
+            Marshal.FreeHGlobal(ptrPublicAddress)
 
             Dim struSSListen As HCEHomeSS.NET_EHOME_SS_LISTEN_PARAM = New HCEHomeSS.NET_EHOME_SS_LISTEN_PARAM()
             struSSListen.Init()
@@ -709,16 +709,16 @@ Public Class C_ServiceHK
             netAddress.struPictureSever.wPort = 10003
         End If
 
-        Dim chdoc As New String(netAddress.struTCPAlarmSever.szIP, 0, 128)
-        Dim pChar As IntPtr = Marshal.StringToHGlobalAnsi(chdoc)
+        Dim alarmIp As New String(netAddress.struTCPAlarmSever.szIP, 0, 128)
+        Dim pChar As IntPtr = Marshal.StringToHGlobalAnsi(alarmIp)
         If IsNULLAddress(pChar) Then ' device register, server map address is null, use the default address if mapping failed or server is internal net
 
             Dim tempAddress As String = m_csLocalIP
             Buffer.BlockCopy(tempAddress.ToCharArray(), 0, netAddress.struTCPAlarmSever.szIP, 0, tempAddress.Length)
         End If
         Marshal.FreeHGlobal(pChar)
-        chdoc = New String(netAddress.struUDPAlarmSever.szIP, 0, 128)
-        pChar = Marshal.StringToHGlobalAnsi(chdoc)
+        alarmIp = New String(netAddress.struUDPAlarmSever.szIP, 0, 128)
+        pChar = Marshal.StringToHGlobalAnsi(alarmIp)
         If IsNULLAddress(pChar) Then ' device register, server map address is null, use the default address if mapping failed or server is internal net
             Dim tempAddress As String = m_csLocalIP
             Buffer.BlockCopy(tempAddress.ToCharArray(), 0, netAddress.struUDPAlarmSever.szIP, 0, tempAddress.Length)
