@@ -68,9 +68,9 @@ Public Class C_GetPerson
                 Try
 
                     ' CmdContent is expected as a command word, then '=', then the card ID.
-                    ' xTemp_(1) is the text between the first and second '='. Without any '=' the
+                    ' cmdParts(1) is the text between the first and second '='. Without any '=' the
                     ' index throws and the Try skips that row.
-                    Dim xTemp_ = Split(row_1!CmdContent, "=")
+                    Dim cmdParts = Split(row_1!CmdContent, "=")
 
 
                     ' 'send' loads the person only if ZFP_Person_Machine links them to this
@@ -79,12 +79,12 @@ Public Class C_GetPerson
                         sqlStr = " SELECT ZFP_Person.* " _
                             & " FROM ZFP_Person" _
                             & " INNER JOIN ZFP_Person_Machine ON ZFP_Person.PersonCardID =ZFP_Person_Machine.PersonCardID" _
-                            & " Where  ZFP_Person.PersonCardID='" & Replace(xTemp_(1), "'", "''") & "'" _
+                            & " Where  ZFP_Person.PersonCardID='" & Replace(cmdParts(1), "'", "''") & "'" _
                             & " and  ZFP_Person_Machine.MachID = " & MachID
                     End If
 
                     If Case_ = "del" Then
-                        sqlStr = " SELECT ZFP_Person.* FROM ZFP_Person Where PersonCardID='" & Replace(xTemp_(1), "'", "''") & "'  "
+                        sqlStr = " SELECT ZFP_Person.* FROM ZFP_Person Where PersonCardID='" & Replace(cmdParts(1), "'", "''") & "'  "
                     End If
 
                     da_.GetDataset(ds_, sqlStr, "ZFP_Person", False)
@@ -148,19 +148,19 @@ Public Class C_GetPerson
 
                 Try
 
-                    Dim xTemp_ = Split(row_1!CmdContent, "=")
+                    Dim cmdParts = Split(row_1!CmdContent, "=")
 
 
                     If Case_ = "send" Then
                         sqlStr = " SELECT ZFP_Person.* " _
                             & " FROM ZFP_Person" _
                             & " INNER JOIN ZFP_Person_Machine ON ZFP_Person.PersonCardID =ZFP_Person_Machine.PersonCardID" _
-                            & " Where  ZFP_Person.PersonCardID='" & Replace(xTemp_(1), "'", "''") & "'" _
+                            & " Where  ZFP_Person.PersonCardID='" & Replace(cmdParts(1), "'", "''") & "'" _
                             & " and  ZFP_Person_Machine.MachID = " & MachID
                     End If
 
                     If Case_ = "del" Then
-                        sqlStr = " SELECT ZFP_Person.* FROM ZFP_Person Where PersonCardID='" & Replace(xTemp_(1), "'", "''") & "'  "
+                        sqlStr = " SELECT ZFP_Person.* FROM ZFP_Person Where PersonCardID='" & Replace(cmdParts(1), "'", "''") & "'  "
                     End If
 
                     da_.GetDataset(ds_, sqlStr, "ZFP_Person", False)
@@ -277,16 +277,16 @@ Public Class C_GetPerson
         Dim xCount = 0
         Dim strOutXML As String = ""
         Dim OutBuffLen = 0
-        Dim xClass As C_ConfigMethod
+        Dim configBuilder As C_ConfigMethod
         If EmployeeNo <> "" Then
             strTemp = "/ISAPI/AccessControl/UserInfo/Search?format=json"
             ' A single-employee search returns up to 30 results in a 5120-byte buffer.
             m_strInputXml = "{""UserInfoSearchCond"":{""searchID"":""1"",""searchResultPosition"":0,""maxResults"":30,""EmployeeNoList"":[{""employeeNo"":""" & EmployeeNo & """}]}}"
             OutBuffLen = 5120
-            xClass = New C_ConfigMethod(struPTXML, m_szUrl)
-            xClass.ConfigMethod(ptrCfg, strTemp, m_strInputXml, OutBuffLen)
-            struPTXML = xClass.struPTXML
-            m_szUrl = xClass.m_szUrl
+            configBuilder = New C_ConfigMethod(struPTXML, m_szUrl)
+            configBuilder.ConfigMethod(ptrCfg, strTemp, m_strInputXml, OutBuffLen)
+            struPTXML = configBuilder.struPTXML
+            m_szUrl = configBuilder.m_szUrl
             If Not HCEHomeCMS.NET_ECMS_PostPTXMLConfig(Machine.m_iUserID, ptrCfg) Then
                 Marshal.FreeHGlobal(struPTXML.pRequestUrl)
                 Marshal.FreeHGlobal(struPTXML.pInBuffer)
@@ -315,7 +315,7 @@ Public Class C_GetPerson
             xCount = Count_Person(Machine.m_iUserID)
 
 
-            xClass = New C_ConfigMethod(struPTXML, m_szUrl)
+            configBuilder = New C_ConfigMethod(struPTXML, m_szUrl)
 
             ' Pages start at 0, 20, 40 and so on up to xCount. For 45 users that is three
             ' requests, at positions 0, 20 and 40. When xCount is an exact multiple, such as 40,
@@ -337,9 +337,9 @@ Public Class C_GetPerson
                 ' lookup.
                 OutBuffLen = 30720
 
-                xClass.ConfigMethod(ptrCfg, strTemp, m_strInputXml, OutBuffLen)
-                struPTXML = xClass.struPTXML
-                m_szUrl = xClass.m_szUrl
+                configBuilder.ConfigMethod(ptrCfg, strTemp, m_strInputXml, OutBuffLen)
+                struPTXML = configBuilder.struPTXML
+                m_szUrl = configBuilder.m_szUrl
 
                 If Not HCEHomeCMS.NET_ECMS_PostPTXMLConfig(Machine.m_iUserID, ptrCfg) Then
                     Main.WriteText_To_Listbox(Machine.DeviceID_ & "-->Get_Person|Error : " & HCEHomeCMS.NET_ECMS_GetLastError)
@@ -386,37 +386,37 @@ Public Class C_GetPerson
         ' Returns the table unchanged when the device reports no matches or no UserInfo list. Each
         ' item must carry employeeNo, name, userType, doorRight, belongGroup, password and Valid,
         ' because they are trimmed or parsed without a null check.
-        Dim Emplyee As UserInfoSearchRoot = JsonConvert.DeserializeObject(Of UserInfoSearchRoot)(strOutXML)
+        Dim searchRoot As UserInfoSearchRoot = JsonConvert.DeserializeObject(Of UserInfoSearchRoot)(strOutXML)
 
-        If Emplyee.UserInfoSearch.numOfMatches = 0 Then Return DT_
-        If Emplyee.UserInfoSearch.totalMatches <= 0 Then Return DT_
-        If IsNothing(Emplyee.UserInfoSearch.UserInfo) Then Return DT_
+        If searchRoot.UserInfoSearch.numOfMatches = 0 Then Return DT_
+        If searchRoot.UserInfoSearch.totalMatches <= 0 Then Return DT_
+        If IsNothing(searchRoot.UserInfoSearch.UserInfo) Then Return DT_
 
         Dim dr_ As DataRow
         Dim xCou = 1
-        For Each array As UserInfoItem In Emplyee.UserInfoSearch.UserInfo
+        For Each userItem As UserInfoItem In searchRoot.UserInfoSearch.UserInfo
             dr_ = DT_.NewRow
 
             ' Trailing NUL characters are stripped so card IDs match the database values.
-            dr_!PersonCardID = array.employeeNo.TrimEnd(ChrW(0)) & ""
-            dr_!FnameE = array.name.TrimEnd(ChrW(0)) & ""
+            dr_!PersonCardID = userItem.employeeNo.TrimEnd(ChrW(0)) & ""
+            dr_!FnameE = userItem.name.TrimEnd(ChrW(0)) & ""
 
-            dr_!userType = array.userType.TrimEnd(ChrW(0)) & ""
-            dr_!doorRight = array.doorRight.TrimEnd(ChrW(0)) & ""
-            dr_!belongGroup = array.belongGroup.TrimEnd(ChrW(0)) & ""
+            dr_!userType = userItem.userType.TrimEnd(ChrW(0)) & ""
+            dr_!doorRight = userItem.doorRight.TrimEnd(ChrW(0)) & ""
+            dr_!belongGroup = userItem.belongGroup.TrimEnd(ChrW(0)) & ""
 
             ' Card numbers are not read from the device, so CardProx is always empty here.
             dr_!CardProx = ""
 
-            dr_!StartDate = Date.Parse(array.Valid.beginTime, cien)
-            dr_!EndDate = Date.Parse(array.Valid.endTime, cien)
+            dr_!StartDate = Date.Parse(userItem.Valid.beginTime, cien)
+            dr_!EndDate = Date.Parse(userItem.Valid.endTime, cien)
 
-            dr_!pass_Word = array.password.TrimEnd(ChrW(0)) & ""
+            dr_!pass_Word = userItem.password.TrimEnd(ChrW(0)) & ""
 
             Try
                 ' "true" maps to privilege 14; anything else, or a missing field, maps to 0.
                 ' Set_Person applies the reverse mapping.
-                If array.localUIRight.TrimEnd(ChrW(0)) & "" = "true" Then
+                If userItem.localUIRight.TrimEnd(ChrW(0)) & "" = "true" Then
                     dr_!privilege_ = 14
                 Else
                     dr_!privilege_ = 0
@@ -435,7 +435,7 @@ Public Class C_GetPerson
     ''' result is "1" when none match, the single ID for one row, or a comma list such as "2,5,7"
     ''' for several. An ID is repeated if several doors give it.
     ''' </summary>
-    Public Function FindplanTemplateNo(ByVal machid As String, ByVal p As String) As String
+    Public Function FindplanTemplateNo(ByVal machid As String, ByVal PersonCardID As String) As String
         Dim result = ""
         ' Local ds_ and da_ hide the fields, so this lookup does not touch the tables other
         ' methods return.
@@ -453,7 +453,7 @@ Public Class C_GetPerson
         sqlStr += " INNER JOIN ZFP_Level ON ZFP_Level_Door.LevelID = ZFP_Level.LevelID "
         sqlStr += " INNER JOIN ZFP_Door ON ZFP_Level_Door.DoorID = ZFP_Door.DoorID "
 
-        sqlStr += " where ZFP_Door.MachID=" & Val(machid & "") & " and ZFP_Level_Person.PersonCardID ='" & Replace(p, "'", "''") & "' "
+        sqlStr += " where ZFP_Door.MachID=" & Val(machid & "") & " and ZFP_Level_Person.PersonCardID ='" & Replace(PersonCardID, "'", "''") & "' "
         da_.GetDataset(ds_, sqlStr, "ZFP_Level_Door", False)
         If ds_.Tables("ZFP_Level_Door").Rows.Count = 0 Then
             result = "1"
@@ -520,10 +520,10 @@ Public Class C_GetPerson
         End If
 
         Dim OutBuffLen = 5120
-        Dim xClass As New C_ConfigMethod(struPTXML, m_szUrl)
-        xClass.ConfigMethod(ptrCfg, strTemp, m_strInputXml, OutBuffLen)
-        struPTXML = xClass.struPTXML
-        m_szUrl = xClass.m_szUrl
+        Dim configBuilder As New C_ConfigMethod(struPTXML, m_szUrl)
+        configBuilder.ConfigMethod(ptrCfg, strTemp, m_strInputXml, OutBuffLen)
+        struPTXML = configBuilder.struPTXML
+        m_szUrl = configBuilder.m_szUrl
 
         If Not HCEHomeCMS.NET_ECMS_PutPTXMLConfig(Machine.m_iUserID, ptrCfg) Then
             Main.WriteText_To_Listbox(Machine.DeviceID_ & "-->Set_Person : " & EmployeeNo & "|Error : " & HCEHomeCMS.NET_ECMS_GetLastError)
@@ -547,14 +547,14 @@ Public Class C_GetPerson
         Dim Result_ As Integer = 1
         Try
             If Not buffStr = String.Empty Then
-                Dim ZZ As ResponseStatus = JsonConvert.DeserializeObject(Of ResponseStatus)(buffStr)
+                Dim status As ResponseStatus = JsonConvert.DeserializeObject(Of ResponseStatus)(buffStr)
 
-                If 1 = ZZ.statusCode Then '1 สำเร็จ
+                If 1 = status.statusCode Then '1 สำเร็จ
                     Main.WriteText_To_Listbox(Machine.DeviceID_ & "--> เริ่มส่งรหัสพนักงาน : " & EmployeeNo & " สำเร็จ " & Now.ToString("dd-MM-yyyy HH:mm:ss"))
                     Result_ = 0
                 Else
-                    Main.WriteText_To_Listbox(Machine.DeviceID_ & "--> เริ่มส่งรหัสพนักงาน : " & EmployeeNo & " Set Employee Failed | statusCode = " & ZZ.statusCode & " " & Now.ToString("dd-MM-yyyy HH:mm:ss"))
-                    Result_ = ZZ.statusCode
+                    Main.WriteText_To_Listbox(Machine.DeviceID_ & "--> เริ่มส่งรหัสพนักงาน : " & EmployeeNo & " Set Employee Failed | statusCode = " & status.statusCode & " " & Now.ToString("dd-MM-yyyy HH:mm:ss"))
+                    Result_ = status.statusCode
                 End If
 
             End If
@@ -578,10 +578,10 @@ Public Class C_GetPerson
         Dim result = 0
         strTemp = "/ISAPI/AccessControl/UserInfo/Count?format=json"
         Dim OutBuffLen As Integer = 1024
-        Dim xClass As New C_ConfigMethod(struPTXML, m_szUrl)
-        xClass.ConfigMethod(ptrCfg, strTemp, m_strInputXml, OutBuffLen)
-        struPTXML = xClass.struPTXML
-        m_szUrl = xClass.m_szUrl
+        Dim configBuilder As New C_ConfigMethod(struPTXML, m_szUrl)
+        configBuilder.ConfigMethod(ptrCfg, strTemp, m_strInputXml, OutBuffLen)
+        struPTXML = configBuilder.struPTXML
+        m_szUrl = configBuilder.m_szUrl
 
         If Not HCEHomeCMS.NET_ECMS_GetPTXMLConfig(m_lUserID, ptrCfg) Then
             Main.WriteText_To_Listbox("Count_Person|Error:" & HCEHomeCMS.NET_ECMS_GetLastError)
@@ -601,26 +601,26 @@ Public Class C_GetPerson
             Marshal.FreeHGlobal(struPTXML.pOutBuffer)
             Return 0
         End Try
-        Dim xReturn As String = ""
-        Dim xChar = 0
-        Dim m_What As Boolean = False
+        Dim countText As String = ""
+        Dim lastColon = 0
+        Dim found As Boolean = False
         If Not strOutXML = String.Empty Then
             ' Takes the first digits after the last ':' up to the next line feed. For a tail of ":
             ' 125" followed by a line feed, the result is 125. With no line feed after the number,
             ' the result stays 0.
-            xChar = strOutXML.LastIndexOf(":")
-            For i = xChar To strOutXML.Length - 1
+            lastColon = strOutXML.LastIndexOf(":")
+            For i = lastColon To strOutXML.Length - 1
                 If strOutXML(i) >= "0"c AndAlso strOutXML(i) <= "9"c Then
                     For r = i To strOutXML.Length - 1
                         If strOutXML(r) = vbLf Then
-                            xReturn = strOutXML.Substring(i, r - i)
-                            m_What = True
+                            countText = strOutXML.Substring(i, r - i)
+                            found = True
                             Exit For
                         End If
                     Next
                 End If
-                If m_What Then
-                    result = CInt(xReturn)
+                If found Then
+                    result = CInt(countText)
                     Exit For
                 End If
             Next
@@ -643,10 +643,10 @@ Public Class C_GetPerson
         m_strInputXml = String.Concat("{""UserInfoDelCond"":{""EmployeeNoList"":[{""employeeNo"":""" & EmployeeNo, """}],""operateType"":""byTerminal"",""terminalNoList"":[1]}}")
 
         Dim OutBuffLen As Integer = 1024
-        Dim xClass As New C_ConfigMethod(struPTXML, m_szUrl)
-        xClass.ConfigMethod(ptrCfg, strTemp, m_strInputXml, OutBuffLen)
-        struPTXML = xClass.struPTXML
-        m_szUrl = xClass.m_szUrl
+        Dim configBuilder As New C_ConfigMethod(struPTXML, m_szUrl)
+        configBuilder.ConfigMethod(ptrCfg, strTemp, m_strInputXml, OutBuffLen)
+        struPTXML = configBuilder.struPTXML
+        m_szUrl = configBuilder.m_szUrl
 
         If Not HCEHomeCMS.NET_ECMS_PutPTXMLConfig(Machine.m_iUserID, ptrCfg) Then
             Main.WriteText_To_Listbox(Machine.DeviceID_ & "-->Del_Person|Error:" & EmployeeNo & ":NET_ECMS_PutPTXMLConfig")
@@ -663,11 +663,11 @@ Public Class C_GetPerson
             Catch ex As ArgumentException
             End Try
             If Not strOutXML = String.Empty Then
-                Dim ZZ As ResponseStatus = JsonConvert.DeserializeObject(Of ResponseStatus)(strOutXML)
-                If 1 = ZZ.statusCode Then '1 สำเร็จ
+                Dim status As ResponseStatus = JsonConvert.DeserializeObject(Of ResponseStatus)(strOutXML)
+                If 1 = status.statusCode Then '1 สำเร็จ
                     Main.WriteText_To_Listbox(Machine.DeviceID_ & "--> เริ่มลบรหัสพนักงาน :" & EmployeeNo & " สำเร็จ " & Now.ToString("dd-MM-yyyy HH:mm:ss"))
                 Else
-                    Main.WriteText_To_Listbox(Machine.DeviceID_ & "--> เริ่มลบรหัสพนักงาน : " & EmployeeNo & " Delete Employee Failed | statusCode = " & ZZ.statusCode & " " & Now.ToString("dd-MM-yyyy HH:mm:ss"))
+                    Main.WriteText_To_Listbox(Machine.DeviceID_ & "--> เริ่มลบรหัสพนักงาน : " & EmployeeNo & " Delete Employee Failed | statusCode = " & status.statusCode & " " & Now.ToString("dd-MM-yyyy HH:mm:ss"))
 
                 End If
             End If
@@ -694,10 +694,10 @@ Public Class C_GetPerson
                         """orgNoList"": [ 1, 2, 3, 4 ]}}"
 
         Dim OutBuffLen As Integer = 1024
-        Dim xClass As New C_ConfigMethod(struPTXML, m_szUrl)
-        xClass.ConfigMethod(ptrCfg, strTemp, m_strInputXml, OutBuffLen)
-        struPTXML = xClass.struPTXML
-        m_szUrl = xClass.m_szUrl
+        Dim configBuilder As New C_ConfigMethod(struPTXML, m_szUrl)
+        configBuilder.ConfigMethod(ptrCfg, strTemp, m_strInputXml, OutBuffLen)
+        struPTXML = configBuilder.struPTXML
+        m_szUrl = configBuilder.m_szUrl
 
         If Not HCEHomeCMS.NET_ECMS_PutPTXMLConfig(Machine.m_iUserID, ptrCfg) Then
             Main.WriteText_To_Listbox(Machine.DeviceID_ & "-->Del_PersonAll|Error:NET_ECMS_PutPTXMLConfig")
@@ -715,11 +715,11 @@ Public Class C_GetPerson
 
             End Try
             If Not strOutXML = String.Empty Then
-                Dim ZZ As ResponseStatus = JsonConvert.DeserializeObject(Of ResponseStatus)(strOutXML)
-                If 1 = ZZ.statusCode Then '1 สำเร็จ
+                Dim status As ResponseStatus = JsonConvert.DeserializeObject(Of ResponseStatus)(strOutXML)
+                If 1 = status.statusCode Then '1 สำเร็จ
                     Main.WriteText_To_Listbox(Machine.DeviceID_ & "-->ลบข้อมูลพนักงานทั้งหมด สำเร็จ " & Now.ToString("dd-MM-yyyy HH:mm:ss"))
                 Else
-                    Main.WriteText_To_Listbox(Machine.DeviceID_ & "-->ลบข้อมูลพนักงานทั้งหมด |Error !!! : " & ZZ.errorMsg)
+                    Main.WriteText_To_Listbox(Machine.DeviceID_ & "-->ลบข้อมูลพนักงานทั้งหมด |Error !!! : " & status.errorMsg)
                 End If
             End If
 
@@ -777,16 +777,16 @@ Public Class C_GetPerson
                 End Try
             Else
 
-                Dim xID_doc As String
+                Dim newPersonID As String
                 sqlStr = " select top 1 PersonID From ZFP_Person order by PersonID desc "
                 xConn.sqlStr = sqlStr
                 xConn.cmdTxt()
                 Try
                     ' The next PersonID is the highest plus one, so 57 becomes 58. An empty table
                     ' or a non-numeric value gives "1".
-                    xID_doc = (CDbl(xConn.ExecuteScalar("", Nothing)) + 1)
+                    newPersonID = (CDbl(xConn.ExecuteScalar("", Nothing)) + 1)
                 Catch ex As Exception
-                    xID_doc = "1"
+                    newPersonID = "1"
                 End Try
 
 
@@ -797,7 +797,7 @@ Public Class C_GetPerson
                         & " Values(?,?,?,?,?,?,?,?,?,?,?,?)"
                     xConn.cmdTxt()
 
-                    xConn.sqlParameter_Value("@p1", "NM", Val(xID_doc))
+                    xConn.sqlParameter_Value("@p1", "NM", Val(newPersonID))
                     ' PersonCode and PersonCardID both take the card ID.
                     xConn.sqlParameter_Value("@p2", "NV", xID)
                     xConn.sqlParameter_Value("@p3", "NV", xID)

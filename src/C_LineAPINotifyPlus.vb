@@ -42,7 +42,7 @@ Public Class C_LineAPINotifyPlus
         If Mem_LineUID Is Nothing Then
             Mem_LineUID = New Dictionary(Of String, Line_PersonPlus)
             Dim DsUid As New DataSet
-            Dim MyConn3 As New Mydata(adoConn, "", "")
+            Dim MyAdo As New Mydata(adoConn, "", "")
             Try
                 DsUid.Tables("UID").Clear()
             Catch ex As Exception
@@ -52,7 +52,7 @@ Public Class C_LineAPINotifyPlus
             If PersoncardID <> "" Then
                 sqlStr &= " and ZFP_Person.PersonCardID='" & Replace(PersoncardID, "'", "''") & "'"
             End If
-            MyConn3.GetDataset(DsUid, sqlStr, "UID", False)
+            MyAdo.GetDataset(DsUid, sqlStr, "UID", False)
 
             For Each dr As DataRow In DsUid.Tables("UID").Rows
                 ' A row needs a card ID and at least one token, personal or group.
@@ -87,7 +87,7 @@ Public Class C_LineAPINotifyPlus
             Mem_LineMachineUID = New Dictionary(Of String, Line_MachinePlus)
             Dim DsUid_Machine As New DataSet
 
-            Dim MyConn4 As New Mydata(adoConn, "", "")
+            Dim MyAdo As New Mydata(adoConn, "", "")
             Try
                 DsUid_Machine.Tables("UID_Machine").Clear()
             Catch ex As Exception
@@ -95,7 +95,7 @@ Public Class C_LineAPINotifyPlus
 
             sqlStr = sql_Machine
             sqlStr &= " where UID <> '' "
-            MyConn4.GetDataset(DsUid_Machine, sqlStr, "UID_Machine", False)
+            MyAdo.GetDataset(DsUid_Machine, sqlStr, "UID_Machine", False)
 
             For Each dr As DataRow In DsUid_Machine.Tables("UID_Machine").Rows
 
@@ -132,7 +132,7 @@ Public Class C_LineAPINotifyPlus
                 If dPerson.LastTime >= TimeStampR Then Exit Sub
             Else
                 Dim DsUid As New DataSet
-                Dim MyConn3 As New Mydata(adoConn, "", "")
+                Dim MyAdo As New Mydata(adoConn, "", "")
                 Dim dr As DataRow
                 Try
                     DsUid.Tables("UID").Clear()
@@ -141,7 +141,7 @@ Public Class C_LineAPINotifyPlus
 
                 sqlStr = sql_person
                 sqlStr &= "  Where ZFP_Person.PersonCardID='" & Replace(personCode, "'", "''") & "'"
-                MyConn3.GetDataset(DsUid, sqlStr, "UID", False)
+                MyAdo.GetDataset(DsUid, sqlStr, "UID", False)
 
                 ' A person found here is cached even with empty UID and UIDGroup, so later scans
                 ' skip the query. An unknown card is not cached and is queried again on every
@@ -268,7 +268,7 @@ Public Class C_LineAPINotifyPlus
     End Sub
     Sub MapMachine_LineUID(SN As String, TimeStampR As Date, temperature As String, personcode As String, Mask As String, xMain As Mainserver)
         Dim strResult As String
-        Dim Namepp As String = ""
+        Dim personName As String = ""
         Try
             ' Val reads leading digits only. An empty code, "0" or "A12" counts as an outsider,
             ' while "12A" is read as 12.
@@ -297,7 +297,7 @@ Public Class C_LineAPINotifyPlus
                 If Machine.LastTime >= TimeStampR Then Exit Sub
             Else
                 Dim DsUid_Machine As New DataSet
-                Dim MyConn4 As New Mydata(adoConn, "", "")
+                Dim MyAdo As New Mydata(adoConn, "", "")
                 Dim drM As DataRow
                 Try
                     DsUid_Machine.Tables("UID_Machine").Clear()
@@ -305,7 +305,7 @@ Public Class C_LineAPINotifyPlus
                 End Try
 
                 sqlStr = "select SN, UID, MachName FROM ZFM_Machine where SN='" & Replace(SN, "'", "''") & "'"
-                MyConn4.GetDataset(DsUid_Machine, sqlStr, "UID_Machine", False)
+                MyAdo.GetDataset(DsUid_Machine, sqlStr, "UID_Machine", False)
 
                 ' A device found here is cached even if its UID is empty. An unknown SN is queried
                 ' again on every scan.
@@ -328,9 +328,9 @@ Public Class C_LineAPINotifyPlus
                         GetNamePerson(personcode, SendLang)
                     End If
                     Try
-                        Namepp = CStr(Mem_NamePerson(personcode))
+                        personName = CStr(Mem_NamePerson(personcode))
                     Catch ex As Exception
-                        Namepp = ""
+                        personName = ""
                     End Try
 
                 End If
@@ -342,7 +342,7 @@ Public Class C_LineAPINotifyPlus
                 If Ck_LineNotifyImage = False Then
                     Dim Message As String = ""
                     Message = strResult & vbCrLf
-                    Message &= "ชื่อ : " & Namepp & vbCrLf
+                    Message &= "ชื่อ : " & personName & vbCrLf
                     Message &= "วันที่ : " & TimeStampR.ToString("dd/MMMM/yyyy HH:mm:ss", CITH) & vbCrLf
                     Message &= "ชื่อเครื่อง : " & Machine.MachName & vbCrLf
                     If useTemp Then
@@ -353,9 +353,9 @@ Public Class C_LineAPINotifyPlus
                         End If
                     End If
                     xMain.WriteError_To_Listbox("เริ่มส่งแบบรายเครื่อง " & strResult)
-                    Dim sd As String = ""
-                    sd = SendMessages(Machine.UID, Message)
-                    xMain.WriteError_To_Listbox("ผลการส่งแบบรายเครื่อง : " & sd)
+                    Dim sendResult As String = ""
+                    sendResult = SendMessages(Machine.UID, Message)
+                    xMain.WriteError_To_Listbox("ผลการส่งแบบรายเครื่อง : " & sendResult)
                 Else
                     ' The key is SN, a dash and the scan time in the en-US culture, so the year
                     ' stays Gregorian. Device "ABC" at 08:15:30 on 1 May 2024 gives
@@ -407,7 +407,7 @@ Public Class C_LineAPINotifyPlus
     Sub GetNamePerson(p As String, lang As String)
 
         Dim DsP As New DataSet
-        Dim MyConn2 As New Mydata(adoConn, "", "")
+        Dim MyAdo As New Mydata(adoConn, "", "")
         Try
             DsP.Tables("ZFP_Person").Clear()
         Catch ex As Exception
@@ -416,7 +416,7 @@ Public Class C_LineAPINotifyPlus
         ' {0} is replaced by lang to pick the name columns, so "T" reads FnameT and LnameT.
         ' Missing parts become empty, which leaves a single space.
         sqlStr = "select isnull(Fname{0},'')+' '+isnull(Lname{0},'') as nname FROM ZFP_Person where PersonCardID='" + Replace(p, "'", "''") + "'"
-        MyConn2.GetDataset(DsP, String.Format(sqlStr, lang), "ZFP_Person", False)
+        MyAdo.GetDataset(DsP, String.Format(sqlStr, lang), "ZFP_Person", False)
         If DsP.Tables("ZFP_Person").Rows.Count > 0 Then
             Try
                 ' Add throws if the card is already cached. The empty Catch leaves the first name
@@ -502,7 +502,7 @@ Public Class C_LineAPINotifyPlus
             Dim strResult As String = ""
             Dim personcode As String = ""
             Dim Temp As String = ""
-            Dim Namepp2 As String = ""
+            Dim personName As String = ""
             Try
                 Dim Machine As Line_MachinePlus
                 If Mem_LineMachineUID.ContainsKey(TDBName & "_" & SN) = True Then
@@ -531,16 +531,16 @@ Public Class C_LineAPINotifyPlus
                     strResult = "รหัสบัตรรูด : " & personcode
 
                     Try
-                        Namepp2 = CStr(Mem_NamePerson(personcode))
+                        personName = CStr(Mem_NamePerson(personcode))
                     Catch ex As Exception
-                        Namepp2 = ""
+                        personName = ""
                     End Try
 
 
                 End If
                 Dim Message As String = ""
                 Message = strResult & vbCrLf
-                Message &= "ชื่อ : " & Namepp2 & vbCrLf
+                Message &= "ชื่อ : " & personName & vbCrLf
                 Message &= "วันที่ : " & TimeStampR.ToString("dd/MMMM/yyyy HH:mm:ss", CITH) & vbCrLf
                 Message &= "ชื่อเครื่อง : " & Machine.MachName & vbCrLf
 
@@ -560,9 +560,8 @@ Public Class C_LineAPINotifyPlus
 
                     Dim ls As String = ""
 
-                    Dim Env As String = LineNotifyURL
                     client.Timeout = New TimeSpan(0, 0, 60)
-                    client.BaseAddress = New Uri(Env)
+                    client.BaseAddress = New Uri(LineNotifyURL)
                     client.DefaultRequestHeaders.Add("Authorization", "Bearer " & Machine.UID) ' คีย์ไลน์
                     Dim PersonImage As Byte() = convertImage(ImagePerson)
                     Dim formContent As New MultipartFormDataContent
@@ -571,7 +570,7 @@ Public Class C_LineAPINotifyPlus
 
                     ' PostAsync does not throw on an error status, so the success line below
                     ' follows any completed response.
-                    Await client.PostAsync(Env, formContent)
+                    Await client.PostAsync(LineNotifyURL, formContent)
                     xMain.WriteError_To_Listbox("ส่งรูป : " & personcode & " สำเร็จ")
 
                 End If
@@ -598,9 +597,8 @@ Public Class C_LineAPINotifyPlus
 
                 Dim ls As String = ""
 
-                Dim Env As String = LineNotifyURL
                 client.Timeout = New TimeSpan(0, 0, 60)
-                client.BaseAddress = New Uri(Env)
+                client.BaseAddress = New Uri(LineNotifyURL)
                 client.DefaultRequestHeaders.Add("Authorization", "Bearer " & UID) ' คีย์ไลน์
 
                 ' A one-space message keeps the message field non-empty. The text alert was
@@ -613,7 +611,7 @@ Public Class C_LineAPINotifyPlus
                 formContent.Add(New StringContent(Message), "message")
                 formContent.Add(New ByteArrayContent(PersonImage), "imageFile", Guid.NewGuid.ToString + ".jpg")
 
-                Await client.PostAsync(Env, formContent)
+                Await client.PostAsync(LineNotifyURL, formContent)
 
                 xMain.WriteError_To_Listbox("ส่งรูป : " & personCode & " สำเร็จ")
 
@@ -643,9 +641,8 @@ Public Class C_LineAPINotifyPlus
 
                 Dim ls As String = ""
 
-                Dim Env As String = LineNotifyURL
                 client.Timeout = New TimeSpan(0, 0, 60)
-                client.BaseAddress = New Uri(Env)
+                client.BaseAddress = New Uri(LineNotifyURL)
                 client.DefaultRequestHeaders.Add("Authorization", "Bearer " & UIDGroup) ' คีย์ไลน์
 
                 Message = " "
@@ -656,7 +653,7 @@ Public Class C_LineAPINotifyPlus
                 formContent.Add(New StringContent(Message), "message")
                 formContent.Add(New ByteArrayContent(PersonImage), "imageFile", Guid.NewGuid.ToString + ".jpg")
 
-                Await client.PostAsync(Env, formContent)
+                Await client.PostAsync(LineNotifyURL, formContent)
 
                 xMain.WriteError_To_Listbox("ส่งรูป : " & personCode & " สำเร็จ")
 

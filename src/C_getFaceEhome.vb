@@ -124,15 +124,14 @@ Public Class C_getFaceEhome
 
         RecieveData = Marshal.PtrToStringAnsi(struPTXML.pOutBuffer, struPTXML.dwOutSize)
 
-        Dim strMachineTime As String = ""
         Dim CountZ = 0
         Dim IsReady As Boolean = False
         If (RecieveData <> String.Empty) Then
             Dim faceRoot As Root = JsonConvert.DeserializeObject(Of Root)(RecieveData)
-            Dim VucItem As Object = JsonConvert.DeserializeObject(RecieveData)
-            For Each Z In VucItem("FDRecordDataInfo")
-                If Z("FDID").ToString = "1" Then
-                    Count_Face = CInt(Z("recordDataNumber").ToString)
+            Dim countReply As Object = JsonConvert.DeserializeObject(RecieveData)
+            For Each record In countReply("FDRecordDataInfo")
+                If record("FDID").ToString = "1" Then
+                    Count_Face = CInt(record("recordDataNumber").ToString)
                     Exit For
                 End If
             Next
@@ -171,23 +170,23 @@ Public Class C_getFaceEhome
             Return 0
         End Try
 
-        Dim strMachineTime As String = ""
+        Dim countText As String = ""
         Dim CountT = 0
         Dim IsReady As Boolean = False
         If (RecieveData <> String.Empty) Then
-            Dim Cot = RecieveData.LastIndexOf(":")
-            For j = Cot To RecieveData.Length - 1
+            Dim lastColon = RecieveData.LastIndexOf(":")
+            For j = lastColon To RecieveData.Length - 1
                 If Not (RecieveData.Chars(j) < "0"c OrElse RecieveData.Chars(j) > "9"c) Then
                     For z = j To RecieveData.Length - 1
                         If RecieveData(z) = vbLf Then
-                            strMachineTime = RecieveData.Substring(j, (z - j))
+                            countText = RecieveData.Substring(j, (z - j))
                             IsReady = True
                             Exit For
                         End If
                     Next
                 End If
                 If IsReady = True Then
-                    PersonCount = CInt(strMachineTime)
+                    PersonCount = CInt(countText)
                     Exit For
                 End If
             Next
@@ -240,17 +239,17 @@ Public Class C_getFaceEhome
                                 End If
                                 Exit For
                             End If
-                            Dim strdec As String = "/kms/services/rest/dataInfoService/downloadFile?id="
-                            Dim strdec2 As String = "/pic"
-                            If Surl.Contains(strdec) Then
-                                Dim Mylen = strdec.Length
+                            Dim downloadPrefix As String = "/kms/services/rest/dataInfoService/downloadFile?id="
+                            Dim picPrefix As String = "/pic"
+                            If Surl.Contains(downloadPrefix) Then
+                                Dim Mylen = downloadPrefix.Length
                                 Surl = Surl.Substring(Mylen, Surl.Length - Mylen)
-                            ElseIf Surl.Contains(strdec2) Then
+                            ElseIf Surl.Contains(picPrefix) Then
                                 Surl = Surl.Substring(5, Surl.Length - 5)
                             End If
-                            Dim strthirdnew As String = tmpSTORAGE_PATH
+                            Dim downloadedPath As String = tmpSTORAGE_PATH
                             Dim strfpid As String = Item.FPID & ".jpg"
-                            strthirdnew = strthirdnew & "\" & Surl
+                            downloadedPath = downloadedPath & "\" & Surl
                             ' A picture URL or person ID that leads out of the temp or picture folder counts as a
                             ' picture that could not be fetched.
                             Dim IsInside As Boolean = IsInsideFolders(Surl, strfpid)
@@ -265,7 +264,7 @@ Public Class C_getFaceEhome
                             If IsInside AndAlso (Not File.Exists(tmpSTORAGE_PATH & "\" & strfpid)) Then
                                 Try
                                     Try
-                                        My.Computer.FileSystem.RenameFile(strthirdnew, strfpid)
+                                        My.Computer.FileSystem.RenameFile(downloadedPath, strfpid)
                                         My.Computer.FileSystem.CopyFile(tmpSTORAGE_PATH & "\" & strfpid, webPicturePATH & "\" & strfpid, True)
                                     Catch ex As Exception
                                         If strPersonID = "" Then
@@ -276,8 +275,8 @@ Public Class C_getFaceEhome
 
                                         Dim NewSurl = Surl
                                         NewSurl = NewSurl.Substring(0, NewSurl.Length - 4)
-                                        strthirdnew = tmpSTORAGE_PATH & "\" & NewSurl
-                                        My.Computer.FileSystem.RenameFile(strthirdnew, strfpid)
+                                        downloadedPath = tmpSTORAGE_PATH & "\" & NewSurl
+                                        My.Computer.FileSystem.RenameFile(downloadedPath, strfpid)
                                         My.Computer.FileSystem.CopyFile(tmpSTORAGE_PATH & "\" & strfpid, webPicturePATH & "\" & strfpid, True)
                                     End Try
                                 Catch ex As Exception
@@ -359,17 +358,17 @@ Public Class C_getFaceEhome
                                         End If
                                         Continue For
                                     End If
-                                    Dim strdec As String = "/kms/services/rest/dataInfoService/downloadFile?id="
-                                    Dim strdec2 As String = "/pic"
-                                    If Surl.Contains(strdec) Then
-                                        Dim Mylen = strdec.Length
+                                    Dim downloadPrefix As String = "/kms/services/rest/dataInfoService/downloadFile?id="
+                                    Dim picPrefix As String = "/pic"
+                                    If Surl.Contains(downloadPrefix) Then
+                                        Dim Mylen = downloadPrefix.Length
                                         Surl = Surl.Substring(Mylen, Surl.Length - Mylen)
-                                    ElseIf Surl.Contains(strdec2) Then
+                                    ElseIf Surl.Contains(picPrefix) Then
                                         Surl = Surl.Substring(5, Surl.Length - 5)
                                     End If
-                                    Dim strthirdnew As String = tmpSTORAGE_PATH
+                                    Dim downloadedPath As String = tmpSTORAGE_PATH
                                     Dim strfpid As String = Item.FPID & ".jpg"
-                                    strthirdnew = strthirdnew & "\" & Surl
+                                    downloadedPath = downloadedPath & "\" & Surl
                                     ' A picture URL or person ID that leads out of the temp or picture folder counts as a
                                     ' picture that could not be fetched.
                                     Dim IsInside As Boolean = IsInsideFolders(Surl, strfpid)
@@ -383,7 +382,7 @@ Public Class C_getFaceEhome
                                     If IsInside AndAlso (Not File.Exists(tmpSTORAGE_PATH & "\" & strfpid)) Then
                                         Try
                                             Try
-                                                My.Computer.FileSystem.RenameFile(strthirdnew, strfpid)
+                                                My.Computer.FileSystem.RenameFile(downloadedPath, strfpid)
                                                 My.Computer.FileSystem.CopyFile(tmpSTORAGE_PATH & "\" & strfpid, webPicturePATH & "\" & strfpid, True)
                                             Catch ex As Exception
                                                 If strPersonID = "" Then
@@ -393,8 +392,8 @@ Public Class C_getFaceEhome
                                                 End If
                                                 Dim NewSurl = Surl
                                                 NewSurl = NewSurl.Substring(0, NewSurl.Length - 4)
-                                                strthirdnew = tmpSTORAGE_PATH & "\" & NewSurl
-                                                My.Computer.FileSystem.RenameFile(strthirdnew, strfpid)
+                                                downloadedPath = tmpSTORAGE_PATH & "\" & NewSurl
+                                                My.Computer.FileSystem.RenameFile(downloadedPath, strfpid)
                                                 My.Computer.FileSystem.CopyFile(tmpSTORAGE_PATH & "\" & strfpid, webPicturePATH & "\" & strfpid, True)
                                             End Try
                                         Catch ex As Exception
