@@ -27,12 +27,12 @@ Public Class C_LoadComman
         Dim sr As IDataReader
         Dim idx As Integer
         idx = 1
-        Dim WithCon As New SqlClient.SqlConnection(sqlcon)
+        Dim updateConn As New SqlClient.SqlConnection(sqlcon)
         Try
-            WithCon.Open()
+            updateConn.Open()
             con.Open()
             ' The reader keeps this connection busy until it is closed, so the update inside the
-            ' loop runs on the separate WithCon connection. Val turns a missing or non-numeric
+            ' loop runs on the separate updateConn connection. Val turns a missing or non-numeric
             ' MachID into 0.
             sr = con.ExecuteReader("select top 1000 * from ZFP_CommanManchine with(nolock) Where CmdTransTime is null and MachID= " & Val(MachID & "") & " Order by Cmd_ID", Nothing, CommandBehavior.Default)
             While sr.Read
@@ -40,7 +40,7 @@ Public Class C_LoadComman
                 ' command is not sent now; the row stays queued for the next pass.
                 sqlStr = "update ZFP_CommanManchine set CmdTransTime = getdate()  Where Cmd_ID=" & Val(sr("Cmd_ID") & "")
                 Try
-                    Dim cmd As New SqlClient.SqlCommand(sqlStr, WithCon)
+                    Dim cmd As New SqlClient.SqlCommand(sqlStr, updateConn)
                     cmd.ExecuteNonQuery()
                 Catch ex As Exception
                     Continue While
@@ -54,12 +54,12 @@ Public Class C_LoadComman
             End While
             sr.Close()
             con.Close()
-            WithCon.Close()
+            updateConn.Close()
         Catch ex As Exception
             Main.WriteError_To_Listbox(ehomename & "Error LoadCommand :" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
             If sr IsNot Nothing Then sr.Close()
             con.Close()
-            WithCon.Close()
+            updateConn.Close()
         End Try
         Main.Ehome_loadcommand.Start()
         Return re
@@ -169,24 +169,24 @@ Public Class C_LoadComman
         Return re
     End Function
 
-    Public Sub SendToMachine(ip As String, param As String, Cmd_ID As String, CmdContent As String, Optional ipReal As String = "")
-        Dim m_sBasicTest As String = ""
+    Public Sub SendToMachine(DeviceID As String, CmdName As String, Cmd_ID As String, CmdContent As String, Optional ipReal As String = "")
+        Dim commandName As String = ""
         Try
-            ' The terminal is looked up by the name passed in as ip. If it is not found, or its
+            ' The terminal is looked up by DeviceID. If it is not found, or its
             ' m_iUserID is negative, the command is dropped, although it is already marked as
             ' sent.
-            Dim xi = Main.Ehome.ck_manchineEhome.ckEhome(ip)
+            Dim xi = Main.Ehome.ck_manchineEhome.ckEhome(DeviceID)
             If xi Is Nothing Then Exit Sub
             If xi.m_iUserID < 0 Then Exit Sub
             Try
-                m_sBasicTest = param
+                commandName = CmdName
             Catch ex As Exception
 
             End Try
 
             Main.Ehome.FilePath_Facehttp = FilePath_Facehttp
 
-            Select Case m_sBasicTest
+            Select Case commandName
                 ' allsenduser matches but does nothing.
                 Case "allsenduser"
                 Case "senduser"
@@ -204,34 +204,34 @@ Public Class C_LoadComman
                 Case "getuserall"
                     Main.Ehome.cThreading.getUserandFaceAllfromMachin(xi, Cmd_ID)
                 Case "relog"
-                    Dim log1 As String = ""
-                    Dim log2 As String = ""
+                    Dim startTime As String = ""
+                    Dim endTime As String = ""
 
-                    Dim param1 As String()
+                    Dim cmdParts As String()
                     ' Content is expected as "key=start,end". Without a comma, the end index
                     ' throws here, outside the inner Try blocks.
-                    param1 = CmdContent.Split("=")
-                    log1 = param1(1).Split(",")(0)
-                    log2 = param1(1).Split(",")(1)
+                    cmdParts = CmdContent.Split("=")
+                    startTime = cmdParts(1).Split(",")(0)
+                    endTime = cmdParts(1).Split(",")(1)
                     Try
                         ' A value in the form "date time" becomes "dateTtime+07:00". If there is
                         ' no time part, the Catch keeps the date alone.
-                        log1 = param1(1).Split(",")(0).Split(" ")(0) & "T" & param1(1).Split(",")(0).Split(" ")(1) & "+07:00"
+                        startTime = cmdParts(1).Split(",")(0).Split(" ")(0) & "T" & cmdParts(1).Split(",")(0).Split(" ")(1) & "+07:00"
                     Catch ex As Exception
                         ' A date with no time starts at the beginning of the day.
-                        log1 = log1 & "T" & "00:00:00+07:00"
+                        startTime = startTime & "T" & "00:00:00+07:00"
                     End Try
                     Try
-                        log2 = param1(1).Split(",")(1).Split(" ")(0) & "T" & param1(1).Split(",")(1).Split(" ")(1) & "+07:00"
+                        endTime = cmdParts(1).Split(",")(1).Split(" ")(0) & "T" & cmdParts(1).Split(",")(1).Split(" ")(1) & "+07:00"
                     Catch ex As Exception
                         ' A date with no time ends at the last second of the day, so the range
                         ' covers whole days.
-                        log2 = log2 & "T" & "23:59:59+07:00"
+                        endTime = endTime & "T" & "23:59:59+07:00"
                     End Try
                     If xi.TypeRelog = 1 Then
-                        Main.Ehome.cThreading.getEventLog(xi, log1, log2, Cmd_ID)
+                        Main.Ehome.cThreading.getEventLog(xi, startTime, endTime, Cmd_ID)
                     Else
-                        Main.Ehome.cThreading.getEventLogHTTP(xi, log1, log2, Cmd_ID, xi.ip, xi.username, xi.pass)
+                        Main.Ehome.cThreading.getEventLogHTTP(xi, startTime, endTime, Cmd_ID, xi.ip, xi.username, xi.pass)
                     End If
 
                 Case "getuser"

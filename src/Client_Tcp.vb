@@ -4,7 +4,7 @@ Imports Newtonsoft.Json
 Public Class Client_Tcp
     Dim PathofImage As String = ""
     Private sMimeType1 As String = "text/plain"
-    Private machineSN, IP, Cmd_ID, CmdContent As String
+    Private machineSN, DeviceID, Cmd_ID, CmdContent As String
     Dim sHttpVersion As String = ""
     Public mySocket As Socket
     Dim ck_manchine As C_Machine
@@ -33,21 +33,21 @@ Public Class Client_Tcp
                 getrequestProcess(bReceive)
 
             Catch ex As Exception
-                Main.WriteError_To_Listbox(IP & "-->Receive getrequest:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
+                Main.WriteError_To_Listbox(DeviceID & "-->Receive getrequest:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
             End Try
 
         End If
     End Sub
     Public Function TimeStampReTime() As Double
         Dim d As Date = (Now.AddDays(-1))
-        Dim Ticks As Double = 0.0
-        Ticks = ((d.Year - 2000) * 12 * 31 + (d.Month - 1) * 31 + (d.Day - 1))
-        Ticks *= 86400
+        Dim Seconds As Double = 0.0
+        Seconds = ((d.Year - 2000) * 12 * 31 + (d.Month - 1) * 31 + (d.Day - 1))
+        Seconds *= 86400
 
-        Ticks += (d.Hour * 60 * 60)
-        Ticks += (d.Minute * 60)
-        Ticks += d.Second
-        Return Ticks
+        Seconds += (d.Hour * 60 * 60)
+        Seconds += (d.Minute * 60)
+        Seconds += d.Second
+        Return Seconds
     End Function
     Public Sub ProcessLineNotify(bReceive As Byte())
         '   /getrequest/<db>/Line/clr_Line/<TYPE>/<arg>/
@@ -79,7 +79,7 @@ Public Class Client_Tcp
     End Sub
     Public Sub getrequestProcess(bReceive As Byte())
         Dim sGETstr As String = System.Text.Encoding.UTF8.GetString(bReceive)
-        Dim sReceive As String = ""
+        Dim sReply As String = ""
         Dim iTotBytes As Integer = 0
 
 
@@ -90,35 +90,35 @@ Public Class Client_Tcp
             Main.WriteError_To_Listbox("Update Config from web")
         Else
             sHttpVersion = ""
-            Dim sResponse As String = ""
+            Dim sCommand As String = ""
             Try
                 sHttpVersion = sGETstr.Substring(sGETstr.IndexOf("HTTP", 1), 8)
-                IP = Nothing
+                DeviceID = Nothing
                 Dim Url As String = sGETstr.Substring(0, sGETstr.IndexOf("HTTP", 1))
-                Dim str1s() As String = Url.Split("/")
-                IP = str1s(2)
+                Dim urlParts() As String = Url.Split("/")
+                DeviceID = urlParts(2)
                 Try
-                    Cmd_ID = "" & str1s(4)
+                    Cmd_ID = "" & urlParts(4)
                 Catch ex As Exception
                     Cmd_ID = ""
                 End Try
 
-                Dim boolCK As Boolean = False
+                Dim machineFound As Boolean = False
                 Try
-                    Dim ck_maChineEhome = Main.Ehome.ck_manchineEhome.ckEhome(IP)
+                    Dim ck_maChineEhome = Main.Ehome.ck_manchineEhome.ckEhome(DeviceID)
                     If ck_maChineEhome IsNot Nothing Then
                         If ck_maChineEhome.m_iUserID >= 0 Then
-                            boolCK = True
+                            machineFound = True
 
                             Try
-                                sResponse = Trim(str1s(3) & "")
+                                sCommand = Trim(urlParts(3) & "")
                             Catch ex As Exception
 
                             End Try
 
                             Main.Ehome.FilePath_Facehttp = FilePath_Facehttp
 
-                            Select Case sResponse
+                            Select Case sCommand
                                 Case "allsenduser"
                                     Dim dt As DataTable = Main.Ehome.GetPerson.getDataUserAll(ck_maChineEhome.MachID)
                                     If Not dt Is Nothing Then
@@ -181,7 +181,7 @@ Public Class Client_Tcp
 
                                     End If
                                 Case "info"
-                                    Main.Ehome.cThreading.Info(ck_maChineEhome, "") 'ดึง sn,ip
+                                    Main.Ehome.cThreading.Info(ck_maChineEhome, "") 'ดึง sn,DeviceID
                                 Case "clrDataAll"
                                     Main.Ehome.cThreading.ClearDataAll(ck_maChineEhome, "")    'ลบข้อมูลทั้งหมด
                                 Case "reboot"
@@ -194,25 +194,25 @@ Public Class Client_Tcp
                         End If
                     End If
 
-                    If boolCK = False Then
+                    If machineFound = False Then
 
-                        Main.WriteError_To_Listbox("!!! ไม่พบ EhomeName : " & IP & " ในระบบ    " & Now.ToString("dd-MM-yyyy HH:mm:ss"))
+                        Main.WriteError_To_Listbox("!!! ไม่พบ EhomeName : " & DeviceID & " ในระบบ    " & Now.ToString("dd-MM-yyyy HH:mm:ss"))
                     End If
 
                 Catch ex As Exception
                 End Try
             Catch ex As Exception
-                Main.WriteError_To_Listbox(IP & "-->getrequestProcess: Error :" & ex.Message & "|" & ex.StackTrace & " " & Format(Now, "dd-MMM-yyy HH:mm"))
+                Main.WriteError_To_Listbox(DeviceID & "-->getrequestProcess: Error :" & ex.Message & "|" & ex.StackTrace & " " & Format(Now, "dd-MMM-yyy HH:mm"))
                 Return
             End Try
         End If
-        sReceive = "OK"
-        Dim bSendData As Byte() = System.Text.Encoding.GetEncoding("UTF-8").GetBytes(sReceive)
+        sReply = "OK"
+        Dim bSendData As Byte() = System.Text.Encoding.GetEncoding("UTF-8").GetBytes(sReply)
         iTotBytes = bSendData.Length
         SendHeader(sHttpVersion, sMimeType1, iTotBytes, " 200 OK")
         SendToBrowser(bSendData)
         mySocket.Close()
-        sReceive = ""
+        sReply = ""
         Application.DoEvents()
 
     End Sub
@@ -226,7 +226,7 @@ Public Class Client_Tcp
         sBuffer = sBuffer & "Content-Type: " & sMIMEHeader & vbCrLf
         sBuffer = sBuffer & "Accept-Ranges: bytes" & vbCrLf
 
-        Dim date1 As String = DateTime.UtcNow.DayOfWeek.ToString.Remove(3)
+        Dim dayName As String = DateTime.UtcNow.DayOfWeek.ToString.Remove(3)
         Dim month As String = ""
         Select Case DateTime.UtcNow.Month
             Case 1
@@ -258,7 +258,7 @@ Public Class Client_Tcp
         Dim min As String = DateTime.UtcNow.Minute.ToString("00")
         Dim sec As String = DateTime.UtcNow.Second.ToString("00")
 
-        sBuffer = sBuffer & "Date: " & date1 & ", " & DateTime.UtcNow.Day & " " & month & " " & DateTime.UtcNow.Year & " " & hr & ":" & min & ":" & sec & " GMT" & vbCrLf
+        sBuffer = sBuffer & "Date: " & dayName & ", " & DateTime.UtcNow.Day & " " & month & " " & DateTime.UtcNow.Year & " " & hr & ":" & min & ":" & sec & " GMT" & vbCrLf
 
         sBuffer = sBuffer & "Content-Length: " & iTotBytes & vbCrLf & vbCrLf
 

@@ -61,12 +61,12 @@ Public Class Mainserver
             TPW = cfg.zkPWD.Text
         End Using
         adoConn = 1
-        Dim con As String = "server=" + TSVName + ";database=" + TDBName + ";uid=" + TUID + ";pwd=" + TPW
+        Dim connString As String = "server=" + TSVName + ";database=" + TDBName + ";uid=" + TUID + ";pwd=" + TPW
         Try
-            Using conn As New SqlClient.SqlConnection(con)
+            Using conn As New SqlClient.SqlConnection(connString)
                 conn.Open()
             End Using
-            sqlcon = con
+            sqlcon = connString
             WriteText_To_Listbox("Connect database : " & TSVName & " " & TDBName)
             Return True
         Catch ex As Exception
