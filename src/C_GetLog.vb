@@ -95,9 +95,9 @@ Public Class C_GetLog
         m_lLogNum = 0
         ' The same size is used for the allocation and for the length passed to
         ' NET_DVR_StartRemoteConfig.
-        Dim Ck_NumType = Marshal.SizeOf(m_struAcsEventCond)
+        Dim dwCondSize = Marshal.SizeOf(m_struAcsEventCond)
 
-        Dim ptr As IntPtr = Marshal.AllocHGlobal(Ck_NumType)
+        Dim ptr As IntPtr = Marshal.AllocHGlobal(dwCondSize)
         Marshal.StructureToPtr(m_struAcsEventCond, ptr, False)
 
         sb = New StringBuilder()
@@ -112,7 +112,7 @@ Public Class C_GetLog
             g_fGetAcsEventCallback = New RemoteConfigCallback(AddressOf ProcessGetAcsEventCallback)
             ' Me.Handle is the user data the SDK hands back to ProcessGetAcsEventCallback as
             ' pUserData, which is where messages 1002 and 1003 are posted.
-            m_lGetAcsEvent = NET_DVR_StartRemoteConfig(m_lUserID, NET_DVR_GET_ACS_EVENT, ptr, Ck_NumType, g_fGetAcsEventCallback, Me.Handle)
+            m_lGetAcsEvent = NET_DVR_StartRemoteConfig(m_lUserID, NET_DVR_GET_ACS_EVENT, ptr, dwCondSize, g_fGetAcsEventCallback, Me.Handle)
 
             Main.WriteText_To_Listbox(IP + " m_lGetAcsEvent " & m_lGetAcsEvent)
             ' A negative handle means the read did not start. Last_Time is updated only when it

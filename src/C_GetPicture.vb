@@ -22,81 +22,81 @@ Public Class C_GetPicture
     ''' second are dropped.
     ''' </summary>
     Sub GETEVEN_(ByVal TS As Date, ByVal TE As Date)
-        Dim EventChannel As Integer = -1
-        Dim Days As String = Nothing
-        Dim AllCheck As String = Nothing
-        Dim M_EventChannel As New CHCNetSDK.NET_DVR_ACS_EVENT_COND
+        Dim lGetAcsEvent As Integer = -1
+        Dim MinorType As String = Nothing
+        Dim MajorType As String = Nothing
+        Dim struAcsEventCond As New CHCNetSDK.NET_DVR_ACS_EVENT_COND
 
-        M_EventChannel.Init()
+        struAcsEventCond.Init()
         ' dwSize must equal the marshalled size before the struct is copied to unmanaged memory.
-        M_EventChannel.dwSize = Marshal.SizeOf(M_EventChannel)
-        AllCheck = "Event"
-        M_EventChannel.dwMajor = 0
-        Days = "All"
-        M_EventChannel.dwMinor = 0
+        struAcsEventCond.dwSize = Marshal.SizeOf(struAcsEventCond)
+        MajorType = "Event"
+        struAcsEventCond.dwMajor = 0
+        MinorType = "All"
+        struAcsEventCond.dwMinor = 0
 
-        M_EventChannel.struStartTime.dwYear = TS.Year
-        M_EventChannel.struStartTime.dwMonth = TS.Month
-        M_EventChannel.struStartTime.dwDay = TS.Day
-        M_EventChannel.struStartTime.dwHour = TS.Hour
-        M_EventChannel.struStartTime.dwMinute = TS.Minute
-        M_EventChannel.struStartTime.dwSecond = TS.Second
+        struAcsEventCond.struStartTime.dwYear = TS.Year
+        struAcsEventCond.struStartTime.dwMonth = TS.Month
+        struAcsEventCond.struStartTime.dwDay = TS.Day
+        struAcsEventCond.struStartTime.dwHour = TS.Hour
+        struAcsEventCond.struStartTime.dwMinute = TS.Minute
+        struAcsEventCond.struStartTime.dwSecond = TS.Second
 
-        M_EventChannel.struEndTime.dwYear = TE.Year
-        M_EventChannel.struEndTime.dwMonth = TE.Month
-        M_EventChannel.struEndTime.dwDay = TE.Day
-        M_EventChannel.struEndTime.dwHour = TE.Hour
-        M_EventChannel.struEndTime.dwMinute = TE.Minute
-        M_EventChannel.struEndTime.dwSecond = TE.Second
+        struAcsEventCond.struEndTime.dwYear = TE.Year
+        struAcsEventCond.struEndTime.dwMonth = TE.Month
+        struAcsEventCond.struEndTime.dwDay = TE.Day
+        struAcsEventCond.struEndTime.dwHour = TE.Hour
+        struAcsEventCond.struEndTime.dwMinute = TE.Minute
+        struAcsEventCond.struEndTime.dwSecond = TE.Second
 
         ' Requests photo data with each event; events that come back without a picture are skipped
         ' in ProcessAcsEvent.
-        M_EventChannel.byPicEnable = 1
-        M_EventChannel.szMonitorID = ""
-        M_EventChannel.wInductiveEventType = &HFFFF
+        struAcsEventCond.byPicEnable = 1
+        struAcsEventCond.szMonitorID = ""
+        struAcsEventCond.wInductiveEventType = &HFFFF
 
-        Dim size As UInteger = M_EventChannel.dwSize
+        Dim size As UInteger = struAcsEventCond.dwSize
         ' lpCond is unmanaged memory and must be freed on every exit path, both on the failure
         ' return and after the loop.
         Dim lpCond As IntPtr = Marshal.AllocHGlobal(CInt(size))
-        Marshal.StructureToPtr(M_EventChannel, lpCond, False)
-        EventChannel = CHCNetSDK.NET_DVR_StartRemoteConfig(Machine.m_iUserID, CHCNetSDK.NET_DVR_GET_ACS_EVENT, lpCond,
+        Marshal.StructureToPtr(struAcsEventCond, lpCond, False)
+        lGetAcsEvent = CHCNetSDK.NET_DVR_StartRemoteConfig(Machine.m_iUserID, CHCNetSDK.NET_DVR_GET_ACS_EVENT, lpCond,
                                                           CInt(size), Nothing, IntPtr.Zero)
 
-        If EventChannel = -1 Then
+        If lGetAcsEvent = -1 Then
             Marshal.FreeHGlobal(lpCond)
             Main.WriteText_To_Listbox(Machine.IP_ + "-->C_GetPicture|GETEVEN_ : NET_DVR_StartRemoteConfig FAIL, ERROR CODE" + CHCNetSDK.NET_DVR_GetLastError.ToString + "")
             Return
         End If
-        Dim Stateindex As Integer = 0
+        Dim iStatus As Integer = 0
         Dim Loopre As Boolean = True
         Dim struResult As New CHCNetSDK.NET_DVR_ACS_EVENT_CFG
         struResult.dwSize = Marshal.SizeOf(struResult)
-        Dim dwCCStatusSize As Integer = CInt(struResult.dwSize)
+        Dim dwOutBuffSize As Integer = CInt(struResult.dwSize)
         struResult.init()
         While Loopre
             ' struResult is reused and overwritten on every call, so ProcessAcsEvent copies the
             ' picture bytes out before the next call.
-            Stateindex = CHCNetSDK.NET_DVR_GetNextRemoteConfig(EventChannel, struResult, dwCCStatusSize)
-            Select Case Stateindex
+            iStatus = CHCNetSDK.NET_DVR_GetNextRemoteConfig(lGetAcsEvent, struResult, dwOutBuffSize)
+            Select Case iStatus
                 Case CHCNetSDK.NET_SDK_GET_NEXT_STATUS_SUCCESS
                     ' An exception while saving clears Loopre, which stops the remote
                     ' configuration and ends the loop after this record.
                     ProcessAcsEvent(struResult, Loopre)
-                    If Not Loopre Then CHCNetSDK.NET_DVR_StopRemoteConfig(EventChannel)
+                    If Not Loopre Then CHCNetSDK.NET_DVR_StopRemoteConfig(lGetAcsEvent)
                 Case CHCNetSDK.NET_SDK_GET_NEXT_STATUS_NEED_WAIT
                     ' The loop has no retry limit while the device keeps answering NEED_WAIT; it
                     ' polls every 200 ms.
                     System.Threading.Thread.Sleep(200)
                 Case CHCNetSDK.NET_SDK_GET_NEXT_STATUS_FAILED
-                    CHCNetSDK.NET_DVR_StopRemoteConfig(EventChannel)
+                    CHCNetSDK.NET_DVR_StopRemoteConfig(lGetAcsEvent)
                     Main.WriteText_To_Listbox(Machine.IP_ + "-->C_GetPicture|GETEVEN_ : NET_SDK_GET_NEXT_STATUS_FAILED" + CHCNetSDK.NET_DVR_GetLastError.ToString + "")
                     Loopre = False
                 Case CHCNetSDK.NET_SDK_GET_NEXT_STATUS_FINISH
-                    CHCNetSDK.NET_DVR_StopRemoteConfig(EventChannel)
+                    CHCNetSDK.NET_DVR_StopRemoteConfig(lGetAcsEvent)
                     Loopre = False
                 Case Else
-                    CHCNetSDK.NET_DVR_StopRemoteConfig(EventChannel)
+                    CHCNetSDK.NET_DVR_StopRemoteConfig(lGetAcsEvent)
                     Main.WriteText_To_Listbox(Machine.IP_ + "-->C_GetPicture|GETEVEN_ : NET_SDK_GET_NEXT_STATUS_UNKOWN" + CHCNetSDK.NET_DVR_GetLastError.ToString + "")
                     Loopre = False
             End Select
@@ -128,13 +128,13 @@ Public Class C_GetPicture
         Dim tmpBuffer As Byte() = New Byte(9) {}
         Dim CurrTemperature As String = ""
         Dim MaskWear As String = ""
-        Dim tepemp As String = ""
+        Dim temperature As String = ""
         Dim PictureArrayData As Byte() = Nothing, strTime As String = ""
         ' Throws if the device reports an invalid date; the caller's Catch then logs it and stops
         ' the download.
         Dim T_Time = New DateTime(AcsEventCfg.struTime.dwYear, AcsEventCfg.struTime.dwMonth, AcsEventCfg.struTime.dwDay, AcsEventCfg.struTime.dwHour, AcsEventCfg.struTime.dwMinute, AcsEventCfg.struTime.dwSecond)
         path_temperature = FilePath_temperature
-        tepemp = AcsEventCfg.struAcsEventInfo.fCurrTemperature.ToString
+        temperature = AcsEventCfg.struAcsEventInfo.fCurrTemperature.ToString
         ' Mask codes map 2 to without, 3 to with, and 0 or 1 to unknown; any other code leaves
         ' MaskWear empty.
         If AcsEventCfg.struAcsEventInfo.byMask = 2 Then
@@ -180,7 +180,7 @@ Public Class C_GetPicture
                             ' An insert error is logged and the picture removed, so a later
                             ' download of the window handles the event again; the method still
                             ' returns 1.
-                            Insert_DB(AcsEventCfg.struAcsEventInfo.dwEmployeeNo, T_Time.ToString("yyyy-MM-dd HH:mm:ss"), tepemp, "", MaskWear, temperatureFile, PictureArrayData)
+                            Insert_DB(AcsEventCfg.struAcsEventInfo.dwEmployeeNo, T_Time.ToString("yyyy-MM-dd HH:mm:ss"), temperature, "", MaskWear, temperatureFile, PictureArrayData)
                         Catch exs As Exception
                             Main.WriteText_To_Listbox(Machine.IP_ + "-->C_GetPicture|Insert_DB :" + exs.Message)
                             File.Delete(path_temperatureFile)

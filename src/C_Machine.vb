@@ -63,9 +63,9 @@ Public Class C_Machine
         getDataIP(IP)
         m_iUserID = -1
 
-        Dim Bl As Boolean = CHCNetSDK.NET_DVR_Init()
+        Dim bInitOk As Boolean = CHCNetSDK.NET_DVR_Init()
 
-        If Bl = False Then
+        If bInitOk = False Then
             Main.WriteText_To_Listbox(IP & "-->C_Machine|Init_SDK:" & Format(Now, "dd-MMM-yyy HH:mm ") & " NET_DVR_Init error!")
             Return Me
         End If

@@ -53,12 +53,12 @@ Public Class C_SendFace
                 Continue For
             End If
 
-            Dim xSize As Long = My.Computer.FileSystem.GetFileInfo(FullPicturePath).Length
-            If xSize = 0 Then
+            Dim fileSize As Long = My.Computer.FileSystem.GetFileInfo(FullPicturePath).Length
+            If fileSize = 0 Then
                 Me.Main.WriteError_To_Listbox(IP & "-->C_SendFace|CheckPicture:" & Format(Now, "dd-MMM-yyy HH:mm ") & ARow("PersonCardID") & " - The face picture is 0k,please input another picture!")
                 ARow.Delete()
                 Continue For
-            ElseIf xSize > 200 * 1024 Then
+            ElseIf fileSize > 200 * 1024 Then
                 Me.Main.WriteError_To_Listbox(IP & "-->C_SendFace|CheckPicture:" & Format(Now, "dd-MMM-yyy HH:mm ") & ARow("PersonCardID") & " - The face picture is larger than 200k,please input another picture!")
                 ARow.Delete()
                 Continue For
@@ -69,37 +69,37 @@ Public Class C_SendFace
         ' LpArr. dwFaceNum and SendNextFace both rely on that count.
         Me.dtZFP_Person.AcceptChanges()
 
-        Dim X As New CHCNetSDK.NET_DVR_FACE_PARAM_CFG
-        X.Init()
+        Dim struFaceCfg As New CHCNetSDK.NET_DVR_FACE_PARAM_CFG
+        struFaceCfg.Init()
 
         For Each ARow In Me.dtZFP_Person.Rows
             Dim FullPicturePath = Me.FilePath_Face & "\" & Val(ARow("PersonCardID") & "") & ".jpg"
 
-            X.dwSize = System.Runtime.InteropServices.Marshal.SizeOf(X)
-            X.byFaceDataType = 1
+            struFaceCfg.dwSize = System.Runtime.InteropServices.Marshal.SizeOf(struFaceCfg)
+            struFaceCfg.byFaceDataType = 1
 
             ' A new 32-byte array is made for every row. A card number longer than 32 bytes makes
             ' CopyTo throw.
-            X.byCardNo = New Byte((32) - 1) {}
+            struFaceCfg.byCardNo = New Byte((32) - 1) {}
             If (ARow("CardProx") & "") = "" Then
                 CardNo = ARow("PersonCardID") & ""
             Else
                 CardNo = ARow("CardProx") & ""
             End If
-            Dim tmpbyte() As Byte = Encoding.Default.GetBytes(CardNo)
-            tmpbyte.CopyTo(X.byCardNo, 0)
+            Dim cardNoBytes() As Byte = Encoding.Default.GetBytes(CardNo)
+            cardNoBytes.CopyTo(struFaceCfg.byCardNo, 0)
 
-            GetCardReaderIndex(X.byEnableCardReader)
+            GetCardReaderIndex(struFaceCfg.byEnableCardReader)
 
-            X.byFaceID = Convert.ToByte("1")
+            struFaceCfg.byFaceID = Convert.ToByte("1")
             ' ReDim gives a fresh zeroed array for every row, so a shorter path keeps no trailing
             ' bytes from the previous row and no two list entries share a path array.
-            ReDim X.byRes(X.byRes.Length - 1)
+            ReDim struFaceCfg.byRes(struFaceCfg.byRes.Length - 1)
 
-            Dim temp() As Byte = System.Text.Encoding.Default.GetBytes(FullPicturePath)
-            temp.CopyTo(X.byRes, 0)
+            Dim pathBytes() As Byte = System.Text.Encoding.Default.GetBytes(FullPicturePath)
+            pathBytes.CopyTo(struFaceCfg.byRes, 0)
 
-            LpArr.Add(X)
+            LpArr.Add(struFaceCfg)
         Next
 
         ' This data type is used for every SendRemoteConfig call in the session.
@@ -202,22 +202,22 @@ Public Class C_SendFace
 
         If (tempBool) Then
             tempIntPtr = m.WParam
-            Dim dwState As IntPtr = tempIntPtr
+            Dim ptrCfg As IntPtr = tempIntPtr
             Dim struCfg As New CHCNetSDK.NET_DVR_FACE_PARAM_CFG()
 
-            struCfg = Marshal.PtrToStructure(dwState, GetType(CHCNetSDK.NET_DVR_FACE_PARAM_CFG))
-            Marshal.FreeHGlobal(dwState)
+            struCfg = Marshal.PtrToStructure(ptrCfg, GetType(CHCNetSDK.NET_DVR_FACE_PARAM_CFG))
+            Marshal.FreeHGlobal(ptrCfg)
 
             If (struCfg.dwSize = 0) Then
                 Return
             End If
         Else
             tempIntPtr = m.WParam
-            Dim dwState As IntPtr = tempIntPtr
+            Dim ptrCfg As IntPtr = tempIntPtr
             Dim struCfg As New CHCNetSDK.NET_DVR_FAILED_FACE_INFO()
 
-            struCfg = Marshal.PtrToStructure(dwState, GetType(CHCNetSDK.NET_DVR_FAILED_FACE_INFO))
-            Marshal.FreeHGlobal(dwState)
+            struCfg = Marshal.PtrToStructure(ptrCfg, GetType(CHCNetSDK.NET_DVR_FAILED_FACE_INFO))
+            Marshal.FreeHGlobal(ptrCfg)
 
             If (struCfg.dwSize = 0) Then
                 Return

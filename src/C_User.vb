@@ -155,8 +155,8 @@ Public Class C_User
             ' every card would write into the template's byCardNo. More than 32 encoded bytes
             ' makes CopyTo throw.
             m_struCardInfo(J).byCardNo = New Byte(31) {}
-            Dim srcBytes As Byte() = System.Text.Encoding.[Default].GetBytes(CardNumber.ToString())
-            srcBytes.CopyTo(m_struCardInfo(J).byCardNo, 0)
+            Dim cardNoBytes As Byte() = System.Text.Encoding.[Default].GetBytes(CardNumber.ToString())
+            cardNoBytes.CopyTo(m_struCardInfo(J).byCardNo, 0)
             ' Val keeps the leading number, e.g. "00123X" gives 123. If the parse fails, TryParse
             ' writes 0 over the template's employee number.
             UInteger.TryParse(Val(Row("PersonCardID") & ""), m_struCardInfo(J).dwEmployeeNo)
@@ -164,9 +164,9 @@ Public Class C_User
             ' Fresh buffer for the same reason as byCardNo. A name longer than the buffer is cut
             ' to the buffer's length.
             m_struCardInfo(J).byName = New Byte(m_struCardInfo(J).byName.Length - 1) {}
-            Dim srcBytes1 As Byte() = System.Text.Encoding.[Default].GetBytes(Row("FnameE") & "")
+            Dim nameBytes As Byte() = System.Text.Encoding.[Default].GetBytes(Row("FnameE") & "")
 
-            Array.Copy(srcBytes1, m_struCardInfo(J).byName, Math.Min(srcBytes1.Length, m_struCardInfo(J).byName.Length))
+            Array.Copy(nameBytes, m_struCardInfo(J).byName, Math.Min(nameBytes.Length, m_struCardInfo(J).byName.Length))
 
             ' The conversion on the first line fails before any field is written, so a missing or
             ' non-date StartDate leaves the template's begin time whole.
@@ -370,16 +370,16 @@ Public Class C_User
         UInt32.TryParse("0", m_struCardCfg.dwLockID)
         UInt32.TryParse("0", m_struCardCfg.dwCardUserId)
 
-        Dim txtLockName1 As Byte() = New Byte(7) {}
-        txtLockName1 = System.Text.Encoding.UTF8.GetBytes("")
-        For i As Integer = 0 To txtLockName1.Length - 1
-            m_struCardCfg.byLockCode(i) = txtLockName1(i)
+        Dim byteLockCode As Byte() = New Byte(7) {}
+        byteLockCode = System.Text.Encoding.UTF8.GetBytes("")
+        For i As Integer = 0 To byteLockCode.Length - 1
+            m_struCardCfg.byLockCode(i) = byteLockCode(i)
         Next
 
-        Dim txtCodeName1 As Byte() = New Byte(7) {}
-        txtCodeName1 = System.Text.Encoding.UTF8.GetBytes("")
-        For i As Integer = 0 To txtCodeName1.Length - 1
-            m_struCardCfg.byRoomCode(i) = txtCodeName1(i)
+        Dim byteRoomCode As Byte() = New Byte(7) {}
+        byteRoomCode = System.Text.Encoding.UTF8.GetBytes("")
+        For i As Integer = 0 To byteRoomCode.Length - 1
+            m_struCardCfg.byRoomCode(i) = byteRoomCode(i)
         Next
         Return True
     End Function

@@ -33,14 +33,14 @@ Public Class C_XML
         ' This is the UTF-8 byte count, not the character count, so non-ASCII input still fits the
         ' unmanaged buffer.
         Dim inlen As Integer = encode.GetByteCount(strInBuffer)
-        Dim strUrl As IntPtr = Marshal.StringToCoTaskMemAnsi(strRequestUrl)
+        Dim ptrUrl As IntPtr = Marshal.StringToCoTaskMemAnsi(strRequestUrl)
         Dim ptrOutByte As IntPtr = Marshal.AllocHGlobal(CInt(XML_ABILITY_OUT_LEN))
         Dim ptrStatusByte As IntPtr = Marshal.AllocHGlobal(CInt(XML_ABILITY_OUT_LEN))
         Dim ptrIn As IntPtr = Marshal.AllocHGlobal(inlen)
         Dim struInput As New CHCNetSDK.NET_DVR_XML_CONFIG_INPUT()
         Dim struOutput As New CHCNetSDK.NET_DVR_XML_CONFIG_OUTPUT()
         struInput.dwSize = CType(Marshal.SizeOf(struInput), UInteger)
-        struInput.lpRequestUrl = strUrl
+        struInput.lpRequestUrl = ptrUrl
         struInput.dwRequestUrlLen = CType(strRequestUrl.Length, UInteger)
         Marshal.Copy(encode.GetBytes(strInBuffer), 0, ptrIn, inlen)
         struInput.lpInBuffer = ptrIn
@@ -93,7 +93,7 @@ Public Class C_XML
         Marshal.FreeHGlobal(ptrOutByte)
         Marshal.FreeHGlobal(ptrStatusByte)
         Marshal.FreeHGlobal(ptrIn)
-        Marshal.FreeCoTaskMem(strUrl)
+        Marshal.FreeCoTaskMem(ptrUrl)
     End Sub
     Public Sub SendXML_CountTime(ContenStr As String)
         Dim strRequestUrl As String = "GET /ISAPI/AccessControl/TimeAttendanceNum?format=json"
@@ -102,14 +102,14 @@ Public Class C_XML
         Dim encode As Encoding = System.Text.Encoding.GetEncoding("utf-8")
         strInBuffer = encode.GetString(encode.GetBytes(strInBuffer))
         Dim inlen As Integer = encode.GetByteCount(strInBuffer)
-        Dim strUrl As IntPtr = Marshal.StringToCoTaskMemAnsi(strRequestUrl)
+        Dim ptrUrl As IntPtr = Marshal.StringToCoTaskMemAnsi(strRequestUrl)
         Dim ptrOutByte As IntPtr = Marshal.AllocHGlobal(CInt(XML_ABILITY_OUT_LEN))
         Dim ptrStatusByte As IntPtr = Marshal.AllocHGlobal(CInt(XML_ABILITY_OUT_LEN))
         Dim ptrIn As IntPtr = Marshal.AllocHGlobal(inlen)
         Dim struInput As New CHCNetSDK.NET_DVR_XML_CONFIG_INPUT()
         Dim struOutput As New CHCNetSDK.NET_DVR_XML_CONFIG_OUTPUT()
         struInput.dwSize = CType(Marshal.SizeOf(struInput), UInteger)
-        struInput.lpRequestUrl = strUrl
+        struInput.lpRequestUrl = ptrUrl
         struInput.dwRequestUrlLen = CType(strRequestUrl.Length, UInteger)
         Marshal.Copy(encode.GetBytes(strInBuffer), 0, ptrIn, inlen)
         struInput.lpInBuffer = ptrIn
@@ -149,7 +149,7 @@ Public Class C_XML
         Marshal.FreeHGlobal(ptrOutByte)
         Marshal.FreeHGlobal(ptrStatusByte)
         Marshal.FreeHGlobal(ptrIn)
-        Marshal.FreeCoTaskMem(strUrl)
+        Marshal.FreeCoTaskMem(ptrUrl)
     End Sub
     ''' <summary>
     ''' Writes the given count into TransactionCount for the row whose MachID equals this instance's

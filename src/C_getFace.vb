@@ -105,9 +105,9 @@ Public Class C_getFace
                 Main.WriteText_To_Listbox(IP & "-->C_getFace|ProcessGetFaceParam:" & Format(Now(), "dd-MMM-yyy HH:mm ") & "GetFaceParam Failed:" & ByteArrayToStr(struFaceParamCfg.byCardNo))
             End If
             ' Face data type 1 is saved as .jpg. Any other type is saved as .dat.
-            Dim str As String = "dat"
+            Dim fileExt As String = "dat"
             If 1 = struFaceParamCfg.byFaceDataType Then
-                str = "jpg"
+                fileExt = "jpg"
             End If
             Dim sFaceFileName As String = Nothing
             'byCardNo to filename
@@ -126,7 +126,7 @@ Public Class C_getFace
             ' Val turns the ID into a number, so "00123" in folder C:\Faces gives
             ' C:\Faces\123.jpg. An ID that does not start with digits, such as "A12", becomes
             ' 0.jpg.
-            sFaceFileName = FilePath_Face & "\" & Val(PersonID) & "." & str
+            sFaceFileName = FilePath_Face & "\" & Val(PersonID) & "." & fileExt
             ' The path is copied into byRes so that the structure posted below carries the file
             ' name.
             StrToByteArray(struFaceParamCfg.byRes, sFaceFileName)
@@ -138,9 +138,9 @@ Public Class C_getFace
 
                 Using fs As New IO.FileStream(sFaceFileName, IO.FileMode.Create)
                     Dim faceLen As Integer = CInt(struFaceParamCfg.dwFaceLen)
-                    Dim by(faceLen - 1) As Byte
-                    Marshal.Copy(struFaceParamCfg.pFaceBuffer, by, 0, faceLen)
-                    fs.Write(by, 0, faceLen)
+                    Dim faceData(faceLen - 1) As Byte
+                    Marshal.Copy(struFaceParamCfg.pFaceBuffer, faceData, 0, faceLen)
+                    fs.Write(faceData, 0, faceLen)
                 End Using
             Catch ex As Exception
                 Main.WriteError_To_Listbox(IP & "-->C_getFace|ProcessGetFaceParam:" & Format(Now(), "dd-MMM-yyy HH:mm ") & " Error")

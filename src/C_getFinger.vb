@@ -113,17 +113,17 @@ Public Class C_getFinger
 
         Dim szCardNo As String = System.Text.Encoding.UTF8.GetString(struCardInfo.byCardNo)
         szCardNo = szCardNo.TrimEnd(New Char() {Chr(0)})
-        Dim szCardNo_ As String = System.Text.Encoding.UTF8.GetString(struCardInfo.byEmployeeNo)
-        szCardNo_ = szCardNo_.TrimEnd(New Char() {Chr(0)})
+        Dim szEmployeeNo As String = System.Text.Encoding.UTF8.GetString(struCardInfo.byEmployeeNo)
+        szEmployeeNo = szEmployeeNo.TrimEnd(New Char() {Chr(0)})
         Dim ExecuteDB As connExecute = New connExecute(0)
-        Dim Rows As Integer = 0
+        Dim rowCount As Integer = 0
         ExecuteDB.Open()
         ' Single quotes in the card number are doubled so the literal stays closed.
-        Rows = ExecuteDB.ExecuteScalar("select  count(PersonCardID) as C  from ZFP_BioTemplate with(nolock) Where PersonCardID= " & "'" & szCardNo.Replace("'", "''") & "' " &
+        rowCount = ExecuteDB.ExecuteScalar("select  count(PersonCardID) as C  from ZFP_BioTemplate with(nolock) Where PersonCardID= " & "'" & szCardNo.Replace("'", "''") & "' " &
                                        " and TemplateNo =" & "" & "'" & struCardInfo.byFingerPrintID & "'" & "  ", Nothing)
         ExecuteDB.SqlParameterClear()
         ' A template already stored is kept as it is.
-        If Rows > 0 Then
+        If rowCount > 0 Then
         Else
             Try
 

@@ -8,7 +8,7 @@ Public Class C_getUser
     End Sub
 
     Public Function getDataBYUser(ByVal MachID As Double, ByVal strComman As String, ByVal Case_ As String) As DataTable
-        Dim sqlstr2() As String
+        Dim cmdParts() As String
         Try
             ' The table does not exist before the first fill, so Clear can throw; the empty Catch
             ' allows for that.
@@ -33,26 +33,26 @@ Public Class C_getUser
                 Try
                     ' CmdContent is expected to look like "<command>=<PersonCardID>". A command
                     ' without "=" throws here and is skipped.
-                    sqlstr2 = Split(s("CmdContent"), "=")
+                    cmdParts = Split(s("CmdContent"), "=")
                     If Case_ = "send" Then
                         ' "send" returns the person only if they are assigned to this machine;
                         ' "del" looks the person up regardless of assignment.
                         sqlStr = " SELECT  ZFP_Person.*  FROM  ZFP_Person INNER JOIN  ZFP_Person_Machine ON ZFP_Person.PersonCardID =ZFP_Person_Machine.PersonCardID " &
-                                "Where  ZFP_Person.PersonCardID='" & Replace(sqlstr2(1), "'", "''") & "' and  ZFP_Person_Machine.MachID = " & MachID
+                                "Where  ZFP_Person.PersonCardID='" & Replace(cmdParts(1), "'", "''") & "' and  ZFP_Person_Machine.MachID = " & MachID
                     End If
 
                     If Case_ = "del" Then
                         sqlStr = " SELECT  ZFP_Person.*  FROM  ZFP_Person " &
-                       "Where  PersonCardID='" & Replace(sqlstr2(1), "'", "''") & "'  "
+                       "Where  PersonCardID='" & Replace(cmdParts(1), "'", "''") & "'  "
                     End If
 
                     da_.GetDataset(ds_, sqlStr, "ZFP_Person", False)
 
                     If AddPersonCardID = "" Then
                         ' Builds a comma-separated list of card IDs, for example "A1,B2".
-                        AddPersonCardID = sqlstr2(1)
+                        AddPersonCardID = cmdParts(1)
                     Else
-                        AddPersonCardID &= "," + sqlstr2(1)
+                        AddPersonCardID &= "," + cmdParts(1)
                     End If
 
                 Catch ex As Exception
@@ -77,12 +77,12 @@ Public Class C_getUser
 
     Public Function getDataUserAll(ByVal MachID As Double) As DataTable
         Dim cn = New connExecute(0)
-        Dim da As Integer = 0
+        Dim pendingCount As Integer = 0
         cn.Open()
         ' Persons are loaded, and the command is marked sent, only when an 'allsenduser' command
         ' is pending for this machine; otherwise the result is Nothing.
-        da = cn.ExecuteScalar("select  count(*) as C  from ZFP_CommanManchine with(nolock) Where  statusDel=0 and  CmdContent='allsenduser'  and  CmdTransTime is null and MachID= " & MachID & "  ", Nothing)
-        If da > 0 Then
+        pendingCount = cn.ExecuteScalar("select  count(*) as C  from ZFP_CommanManchine with(nolock) Where  statusDel=0 and  CmdContent='allsenduser'  and  CmdTransTime is null and MachID= " & MachID & "  ", Nothing)
+        If pendingCount > 0 Then
             Try
                 ds_.Tables("ZFP_Person").Clear()
             Catch ex As Exception
@@ -106,14 +106,13 @@ Public Class C_getUser
 
         cn.Close()
 
-        Return If(da > 0, ds_.Tables("ZFP_Person"), Nothing)
+        Return If(pendingCount > 0, ds_.Tables("ZFP_Person"), Nothing)
     End Function
 
     ''' <summary>
     ''' Returns all persons assigned to the machine without reading or updating the command table.
     ''' </summary>
     Public Function getDataAll_user(ByVal MachID As Double) As DataTable
-        Dim da As Integer = 0
         Try
             ds_.Tables("ZFP_Person").Clear()
         Catch ex As Exception

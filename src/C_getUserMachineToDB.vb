@@ -167,10 +167,10 @@ Public Class C_getUserMachineToDB
                     Dim Str_name As String
                     Dim str_employeeNo As String
                     Dim str_passWord As String
-                    Dim strBegin As NET_DVR_TIME_EX
-                    Dim strEnd As NET_DVR_TIME_EX
-                    Dim dwStartDate As DateTime
-                    Dim dwEndDate As DateTime
+                    Dim struBeginTime As NET_DVR_TIME_EX
+                    Dim struEndTime As NET_DVR_TIME_EX
+                    Dim startDate As DateTime
+                    Dim endDate As DateTime
 
                     strCardNO = System.Text.Encoding.UTF8.GetString(struCardInfo.byCardNo)
                     ' The byte arrays are fixed-size, so trailing NUL padding is cut off.
@@ -182,19 +182,19 @@ Public Class C_getUserMachineToDB
                     str_passWord = System.Text.Encoding.UTF8.GetString(struCardInfo.byCardPassword)
                     str_passWord = str_passWord.TrimEnd(Chr(0))
 
-                    strBegin = struCardInfo.struValid.struBeginTime
-                    strEnd = struCardInfo.struValid.struEndTime
+                    struBeginTime = struCardInfo.struValid.struBeginTime
+                    struEndTime = struCardInfo.struValid.struEndTime
                     ' An unset or invalid time on the terminal (month 0, for example) throws. It
                     ' then falls back to DateTime.MinValue, 01/01/0001 00:00:00.
                     Try
-                        dwStartDate = New DateTime(strBegin.wYear, strBegin.byMonth, strBegin.byDay, strBegin.byHour, strBegin.byMinute, strBegin.bySecond)
+                        startDate = New DateTime(struBeginTime.wYear, struBeginTime.byMonth, struBeginTime.byDay, struBeginTime.byHour, struBeginTime.byMinute, struBeginTime.bySecond)
                     Catch ex As Exception
-                        dwStartDate = New DateTime
+                        startDate = New DateTime
                     End Try
                     Try
-                        dwEndDate = New DateTime(strEnd.wYear, strEnd.byMonth, strEnd.byDay, strEnd.byHour, strEnd.byMinute, strEnd.bySecond)
+                        endDate = New DateTime(struEndTime.wYear, struEndTime.byMonth, struEndTime.byDay, struEndTime.byHour, struEndTime.byMinute, struEndTime.bySecond)
                     Catch ex As Exception
-                        dwEndDate = New DateTime
+                        endDate = New DateTime
                     End Try
 
                     ' This only stages the row in memory. SaveToDatabase writes it later. A
@@ -206,8 +206,8 @@ Public Class C_getUserMachineToDB
                         dr("PersonCode") = str_employeeNo
                         dr("pass_Word") = str_passWord
                         dr("CardProx") = strCardNO
-                        dr("StartDate") = dwStartDate
-                        dr("EndDate") = dwEndDate
+                        dr("StartDate") = startDate
+                        dr("EndDate") = endDate
                         ds_.Tables("ZFP_Person").Rows.Add(dr)
                     Catch ex As Exception
                     End Try
@@ -226,7 +226,7 @@ Public Class C_getUserMachineToDB
         Dim cls As New connExecute(0)
         Dim cnt As Integer = 0
         cls.Open()
-        Dim str1 As String
+        Dim paddedCardID As String
 
 
         ' Loops over a copy, so the normalised PersonCardID written below stays in the copy and
@@ -237,13 +237,13 @@ Public Class C_getUserMachineToDB
             ' Left-pads with zeros to the length of formatpersonCode. With a length of 6, "123"
             ' becomes "0000000000000123", and Mid from position 11 gives "000123".
             If (Len(dr("PersonCardID") & "") <= Len(formatpersonCode)) Then
-                str1 = "0000000000000" & dr("PersonCardID")
-                str1 = Mid(str1, str1.Length - (Len(formatpersonCode) - 1), str1.Length)
+                paddedCardID = "0000000000000" & dr("PersonCardID")
+                paddedCardID = Mid(paddedCardID, paddedCardID.Length - (Len(formatpersonCode) - 1), paddedCardID.Length)
             Else
-                str1 = dr("PersonCardID")
+                paddedCardID = dr("PersonCardID")
             End If
             ' The padded ID decides between update and insert.
-            cnt = cls.ExecuteScalar("select  count(PersonID) as C  from ZFP_Person with(nolock) Where  PersonCardID= '" & str1 & "' ", Nothing)
+            cnt = cls.ExecuteScalar("select  count(PersonID) as C  from ZFP_Person with(nolock) Where  PersonCardID= '" & paddedCardID & "' ", Nothing)
             cls.SqlParameterClear()
             If cnt > 0 Then
                 ' For an existing person, only the password and validity dates are overwritten.
@@ -255,7 +255,7 @@ Public Class C_getUserMachineToDB
                 cls.sqlParameter_Value("@p1", "NV", dr("pass_Word"))
                 cls.sqlParameter_Value("@p2", "DT", dr("StartDate"))
                 cls.sqlParameter_Value("@p3", "DT", dr("EndDate"))
-                cls.sqlParameter_Value("@p4", "NV", str1)
+                cls.sqlParameter_Value("@p4", "NV", paddedCardID)
                 cls.ExecuteNonQuery()
             Else
                 Try
@@ -266,8 +266,8 @@ Public Class C_getUserMachineToDB
                     cls.cmdTxt()
 
                     cls.sqlParameter_Value("@p1", "NM", Val(dr("PersonCardID")))
-                    cls.sqlParameter_Value("@p2", "NV", str1)
-                    cls.sqlParameter_Value("@p3", "NV", str1)
+                    cls.sqlParameter_Value("@p2", "NV", paddedCardID)
+                    cls.sqlParameter_Value("@p3", "NV", paddedCardID)
                     cls.sqlParameter_Value("@p4", "NV", dr("FnameE"))
                     cls.sqlParameter_Value("@p5", "NV", dr("pass_Word"))
                     cls.sqlParameter_Value("@p6", "NM", 1)

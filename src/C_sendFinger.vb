@@ -76,7 +76,7 @@ Public Class C_sendFinger
     ''' This builds one record. If parsing fails, the field stays 0, and the arrays are allocated
     ''' before dwSize is taken.
     ''' </summary>
-    Private Function AddFinger(PersonCard As String, DataLength As String, FingerPrintNumber As String, EmployeeNo As String, ba As Byte()) As CHCNetSDK.NET_DVR_FINGER_PRINT_CFG_V50
+    Private Function AddFinger(PersonCard As String, DataLength As String, FingerPrintNumber As String, EmployeeNo As String, templateData As Byte()) As CHCNetSDK.NET_DVR_FINGER_PRINT_CFG_V50
         Dim FingerPrintCardInfo As CHCNetSDK.NET_DVR_FINGER_PRINT_CFG_V50
         FingerPrintCardInfo = New CHCNetSDK.NET_DVR_FINGER_PRINT_CFG_V50
         FingerPrintCardInfo.byCardNo = New Byte(31) {}
@@ -113,11 +113,11 @@ Public Class C_sendFinger
 
         ' A template over 768 bytes, which is the size of byFingerData, returns the record with no
         ' template bytes copied.
-        If ba.Count > 768 Then
+        If templateData.Count > 768 Then
             Return FingerPrintCardInfo
         End If
-        For i As Integer = 0 To ba.Count - 1
-            FingerPrintCardInfo.byFingerData(i) = ba(i)
+        For i As Integer = 0 To templateData.Count - 1
+            FingerPrintCardInfo.byFingerData(i) = templateData(i)
         Next
 
         Return FingerPrintCardInfo

@@ -50,9 +50,9 @@ Public Class C_setTime
         Dim ptrTime As IntPtr
         ptrTime = Marshal.AllocHGlobal(dwSize)
         Marshal.StructureToPtr(struTime, ptrTime, True)
-        Dim byRet As Boolean = CHCNetSDK.NET_DVR_SetDVRConfig(m_loginID, CHCNetSDK.NET_DVR_SET_TIMECFG, 0, ptrTime, CUInt(dwSize))
+        Dim bRet As Boolean = CHCNetSDK.NET_DVR_SetDVRConfig(m_loginID, CHCNetSDK.NET_DVR_SET_TIMECFG, 0, ptrTime, CUInt(dwSize))
 
-        If byRet = True Then
+        If bRet = True Then
             Main.WriteText_To_Listbox(IP + "-->C_setTime|set_Time:" + Format(Now(), "dd-MMM-yyy HH:mm ") + "OPERATION_SUCC_T")
         Else
             Main.WriteText_To_Listbox(IP + "-->C_setTime|set_Time:" + Format(Now(), "dd-MMM-yyy HH:mm ") + "OPERATION_FAIL_T")

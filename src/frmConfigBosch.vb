@@ -12,31 +12,31 @@ Public Class frmConfigBosch
         Try
             fsFile = New FileStream(Application.StartupPath + "\ConfigBosch.cfg", FileMode.Open, FileAccess.Read)
             Dim Sreader As New StreamReader(fsFile)
-            Dim ms As String
+            Dim configLine As String
             ' Skips the first line, which holds the plug-in type written on save.
-            ms = Sreader.ReadLine
-            ms = Sreader.ReadLine
-            zkServer.Text = ms
-            ms = Sreader.ReadLine
-            zkDatabase.Text = ms
-            ms = Sreader.ReadLine
+            configLine = Sreader.ReadLine
+            configLine = Sreader.ReadLine
+            zkServer.Text = configLine
+            configLine = Sreader.ReadLine
+            zkDatabase.Text = configLine
+            configLine = Sreader.ReadLine
             ' A leading "#" marks an encrypted value. Save writes the "#" only for non-empty
             ' values, so an empty field is read back as plain text.
-            If ms.StartsWith("#") AndAlso ms.Length > 0 Then
+            If configLine.StartsWith("#") AndAlso configLine.Length > 0 Then
                 Dim an As MyCrypt
                 an = New MyCrypt
-                ms = ms.Substring(1)
-                ms = an.Decrypt(ms, "lanvavia")
+                configLine = configLine.Substring(1)
+                configLine = an.Decrypt(configLine, "lanvavia")
             End If
-            zkUser.Text = ms
-            ms = Sreader.ReadLine
-            If ms.StartsWith("#") AndAlso ms.Length > 0 Then
+            zkUser.Text = configLine
+            configLine = Sreader.ReadLine
+            If configLine.StartsWith("#") AndAlso configLine.Length > 0 Then
                 Dim an As MyCrypt
                 an = New MyCrypt
-                ms = ms.Substring(1)
-                ms = an.Decrypt(ms, "lanvavia")
+                configLine = configLine.Substring(1)
+                configLine = an.Decrypt(configLine, "lanvavia")
             End If
-            zkPWD.Text = ms
+            zkPWD.Text = configLine
 
             Sreader.Close()
             fsFile.Close()
@@ -96,7 +96,7 @@ Public Class frmConfigBosch
 
     Private Sub Button3_Click(sender As Object, e As EventArgs) Handles Button3.Click
         Try
-            Dim vstring As String
+            Dim sqlVersion As String
             ' The test uses the values typed in the form, not the saved file, and writes nothing.
             sqlcon = "server=" + zkServer.Text + ";database=" + zkDatabase.Text + ";uid=" + zkUser.Text + ";pwd=" + zkPWD.Text
             Dim conn As New SqlClient.SqlConnection(sqlcon)
@@ -104,11 +104,11 @@ Public Class frmConfigBosch
             Dim comm As SqlClient.SqlCommand
             comm = conn.CreateCommand
             comm.CommandText = "SELECT SERVERPROPERTY('ProductVersion') AS 'ProductVersion'"
-            vstring = comm.ExecuteScalar & ""
+            sqlVersion = comm.ExecuteScalar & ""
             conn.Close()
             ' Val reads only the leading number, so "10.50.2500" gives 10.5 and "9.00.5000" gives
             ' 9. Version 10 and up is accepted; an empty result gives 0 and is rejected.
-            If Val(vstring) < 10 Then  '10.02770.xx
+            If Val(sqlVersion) < 10 Then  '10.02770.xx
                 MessageBox.Show("ไม่สามารถใช้กับ SQL Server ที่ต่ำกว่า SQL 2008 ได้", "Alert", MessageBoxButtons.OK, MessageBoxIcon.None)
                 Exit Sub
             End If
